@@ -1,0 +1,55 @@
+Partial Class FrmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents ChkModifyRule As CheckBox
+    Friend WithEvents ChkOutDir1 As CheckBox
+    Friend WithEvents ChkOutDir2 As CheckBox
+    Friend WithEvents BtnBrowse_OutDir2 As Button
+    Friend WithEvents TxtOutDir2 As TextBox
+    Friend WithEvents ChkOutDir3 As CheckBox
+    Friend WithEvents BtnBrowse_OutDir3 As Button
+    Friend WithEvents TxtOutDir3 As TextBox
+    Friend WithEvents TxtPic_Cover As TextBox
+    Friend WithEvents Label5 As Label
+    Friend WithEvents TxtPic_Logo As TextBox
+    Friend WithEvents Label36 As Label
+    Friend WithEvents BtnBrowse_Cover As Button
+    Friend WithEvents BtnBrowse_Logo As Button
+    Friend WithEvents Label37 As Label
+    Friend WithEvents Txt_ProjectName As TextBox
+    Friend WithEvents Label38 As Label
+    Friend WithEvents MonthCalendar1 As MonthCalendar
+    Friend WithEvents TxtCheckDate As TextBox
+    Friend WithEvents ChkOutDir4 As CheckBox
+    Friend WithEvents ChkOutDir5 As CheckBox
+    Friend WithEvents ChkOutDir6 As CheckBox
+    Friend WithEvents ChkOutDir7 As CheckBox
+    Friend WithEvents ChkOutDir8 As CheckBox
+    Friend WithEvents BtnBrowse_OutDir4 As Button
+    Friend WithEvents TxtOutDir4 As TextBox
+    Friend WithEvents BtnBrowse_OutDir5 As Button
+    Friend WithEvents TxtOutDir5 As TextBox
+    Friend WithEvents BtnBrowse_OutDir6 As Button
+    Friend WithEvents TxtOutDir6 As TextBox
+    Friend WithEvents BtnBrowse_OutDir7 As Button
+    Friend WithEvents TxtOutDir7 As TextBox
+    Friend WithEvents BtnBrowse_OutDir8 As Button
+    Friend WithEvents TxtOutDir8 As TextBox
+    Friend WithEvents BtnLoad As Button
+    Friend WithEvents TxtStatus As Label
+    Friend WithEvents BtnLanguage As Button
+    Friend WithEvents CmbReportTemplate As ComboBox
+    Friend WithEvents ContextMenuStrip1 As ContextMenuStrip
+    Friend WithEvents 清除选中ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem1 As ToolStripSeparator
+    Friend WithEvents 清除全部ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ChkForcePagebreak As CheckBox
+    Friend WithEvents Cmb_UnitConversion As ComboBox
+    Friend WithEvents Label39 As Label
+    Friend WithEvents Cmb_Rule As ComboBox
+    Friend WithEvents Chk_Chatper41_Pic As CheckBox
+    Friend WithEvents TxtChapter41_Pic_Back As TextBox
+    Friend WithEvents Label40 As Label
+    Friend WithEvents TxtChapter41_Pic_Front As TextBox
+    Friend WithEvents TxtChapter41_Pic_Dir As TextBox
+End Class

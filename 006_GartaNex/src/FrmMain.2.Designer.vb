@@ -1,0 +1,51 @@
+Partial Class FrmMain
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents SplitContainer1 As SplitContainer
+    Friend WithEvents Pic_Main As PictureBox
+    Friend WithEvents TableLayoutPanel1 As TableLayoutPanel
+    Friend WithEvents ContextMenu_Picload As ContextMenuStrip
+    Friend WithEvents 加载图片ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents 清空图片ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem1 As ToolStripSeparator
+    Friend WithEvents 顶点描线矩形ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents 顶点描线多边形ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem9 As ToolStripSeparator
+    Friend WithEvents 重新加载ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ContextMenu_List As ContextMenuStrip
+    Friend WithEvents 反选ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem6 As ToolStripSeparator
+    Friend WithEvents 删除全部ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ContextMenu_Main As ContextMenuStrip
+    Friend WithEvents 设定裁剪范围ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents ToolStripMenuItem2 As ToolStripSeparator
+    Friend WithEvents 确定裁剪ToolStripMenuItem As ToolStripMenuItem
+    Friend WithEvents Panel1 As Panel
+    Friend WithEvents Panel2 As Panel
+    Friend WithEvents TableLayoutPanel4 As TableLayoutPanel
+    Friend WithEvents Label7 As Label
+    Friend WithEvents Label6 As Label
+    Friend WithEvents Label5 As Label
+    Friend WithEvents Btn41_Del As Button
+    Friend WithEvents Btn41_Pickup As Button
+    Friend WithEvents Txt31_XY As TextBox
+    Friend WithEvents Pic_3 As PictureBox
+    Friend WithEvents Btn31_Pickup As Button
+    Friend WithEvents Btn31_Del As Button
+    Friend WithEvents Btn32_Del As Button
+    Friend WithEvents Btn33_Del As Button
+    Friend WithEvents Btn34_Del As Button
+    Friend WithEvents Btn32_Pickup As Button
+    Friend WithEvents Btn33_Pickup As Button
+    Friend WithEvents Btn34_Pickup As Button
+    Friend WithEvents Txt32_XY As TextBox
+    Friend WithEvents Txt33_XY As TextBox
+    Friend WithEvents Txt34_XY As TextBox
+    Friend WithEvents Lst41_XY As ListBox
+    Friend WithEvents Btn_MoveDown As Button
+    Friend WithEvents Btn_MoveUp As Button
+    Friend WithEvents Label4 As Label
+    Friend WithEvents Panel3 As Panel
+    Friend WithEvents TableLayoutPanel3 As TableLayoutPanel
+    Friend WithEvents Txt21_XY As TextBox
+End Class

@@ -1,0 +1,112 @@
+Partial Public Class FrmMain
+    Inherits System.Windows.Forms.Form
+
+    ''' <summary>
+    ''' End stops the process at once, so FormClosing and FormClosed handlers do not run for this
+    ''' exit.
+    ''' </summary>
+    Private Sub Btn_Exit_Click(sender As Object, e As EventArgs) Handles Btn_Exit.Click
+        End
+    End Sub
+
+    ''' <summary>
+    ''' DragDrop only fires if DragEnter sets an effect other than None, so non-file drags never
+    ''' reach the drop handler.
+    ''' </summary>
+    Private Sub TableLayoutPanel2_DragEnter(sender As Object, e As DragEventArgs) Handles TableLayoutPanel2.DragEnter
+        ' 检查拖动的数据是否是文件
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then
+            ' 设置允许拖动的效果，这里设置为复制
+            e.Effect = DragDropEffects.Copy
+        Else
+            ' 如果拖动的数据不是文件，则不允许拖动
+            e.Effect = DragDropEffects.None
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Drops onto this panel set the photo for Pic_1. Panels 3 and 4 repeat the same steps for
+    ''' Pic_2 and Pic_3.
+    ''' </summary>
+    Private Sub TableLayoutPanel2_DragDrop(sender As Object, e As DragEventArgs) Handles TableLayoutPanel2.DragDrop
+        ' 获取拖入的文件路径
+        Dim filePaths As String() = e.Data.GetData(DataFormats.FileDrop)
+        ' Only a single dropped item is taken. A drop of several files is ignored without a
+        ' message.
+        If filePaths.Length = 1 Then
+            Dim filePath As String = filePaths(0)
+            ' A dropped folder is rejected with a warning, and only a file path goes on to be
+            ' loaded.
+            If IO.Directory.Exists(filePath) Then
+                MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Else
+                ' The path is stored before loading, so if FromFile throws on a non-image file,
+                ' Pic_1_Path already points at it while the old image stays shown.
+                Pic_1_Path = filePath
+                ' Image.FromFile keeps the file open until the image is disposed.
+                Pic_1_Image = Image.FromFile(Pic_1_Path)
+                Pic_1.Image = Pic_1_Image
+            End If
+        End If
+    End Sub
+
+    Private Sub TableLayoutPanel3_DragEnter(sender As Object, e As DragEventArgs) Handles TableLayoutPanel3.DragEnter
+        ' 检查拖动的数据是否是文件
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then
+            ' 设置允许拖动的效果，这里设置为复制
+            e.Effect = DragDropEffects.Copy
+        Else
+            ' 如果拖动的数据不是文件，则不允许拖动
+            e.Effect = DragDropEffects.None
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Only this panel calls CheckAndCreadSaveDir, so the save folder always follows the photo
+    ''' dropped on Pic_2, not those on Pic_1 or Pic_3.
+    ''' </summary>
+    Private Sub TableLayoutPanel3_DragDrop(sender As Object, e As DragEventArgs) Handles TableLayoutPanel3.DragDrop
+        ' 获取拖入的文件路径
+        Dim filePaths As String() = e.Data.GetData(DataFormats.FileDrop)
+        If filePaths.Length = 1 Then
+            Dim filePath As String = filePaths(0)
+            If IO.Directory.Exists(filePath) Then
+                MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Else
+                'pic path
+                Pic_2_Path = filePath
+                Pic_2_Image = Image.FromFile(Pic_2_Path)
+                Pic_2.Image = Pic_2_Image
+                '保存路径
+                CheckAndCreadSaveDir(filePath)
+            End If
+        End If
+    End Sub
+
+    Private Sub TableLayoutPanel4_DragEnter(sender As Object, e As DragEventArgs) Handles TableLayoutPanel4.DragEnter
+        ' 检查拖动的数据是否是文件
+        If e.Data.GetDataPresent(DataFormats.FileDrop) Then
+            ' 设置允许拖动的效果，这里设置为复制
+            e.Effect = DragDropEffects.Copy
+        Else
+            ' 如果拖动的数据不是文件，则不允许拖动
+            e.Effect = DragDropEffects.None
+        End If
+    End Sub
+
+    Private Sub TableLayoutPanel4_DragDrop(sender As Object, e As DragEventArgs) Handles TableLayoutPanel4.DragDrop
+        ' 获取拖入的文件路径
+        Dim filePaths As String() = e.Data.GetData(DataFormats.FileDrop)
+        If filePaths.Length = 1 Then
+            Dim filePath As String = filePaths(0)
+            If IO.Directory.Exists(filePath) Then
+                MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Else
+                Pic_3_Path = filePath
+                Pic_3_Image = Image.FromFile(Pic_3_Path)
+                Pic_3.Image = Pic_3_Image
+            End If
+        End If
+    End Sub
+
+End Class
