@@ -204,12 +204,12 @@ Partial Public Class FrmMain
         If Pic_Zoomer.Visible = True Then
             Try
                 If ScaleType = 1 Then
-                    ' ScaleType 1 scales both axes by Pic_Main.Width / Pic_Main_Image.Width,
+                    ' ScaleType 1 scales both axes by Pic_Main_Image.Width / Pic_Main.Width,
                     ' keeping the aspect ratio. With a control width of 800 and an image width of
-                    ' 1600, converted coordinates are halved. ScaleType 2 uses the height ratio
+                    ' 1600, converted coordinates are doubled. ScaleType 2 uses the height ratio
                     ' instead.
-                    RealMousX = Math.Round(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X * Pic_Main.Width / Pic_Main_Image.Width)
-                    RealMousY = Math.Round(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y * Pic_Main.Width / Pic_Main_Image.Width)
+                    RealMousX = Math.Round(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X / Pic_Main.Width * Pic_Main_Image.Width)
+                    RealMousY = Math.Round(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y / Pic_Main.Width * Pic_Main_Image.Width)
                 End If
                 If ScaleType = 2 Then
                     RealMousX = Math.Round(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X / Pic_Main.Height * Pic_Main_Image.Height)
@@ -278,7 +278,7 @@ Partial Public Class FrmMain
             For i = 0 To UBound(TBArray)
                 If TBArray(i).Name = "Txt" & Button_Is_Selected_CutBtnAndPickup & "_XY" Then
                     If ScaleType = 1 Then
-                        TBArray(i).Text = Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X * Pic_Main.Width / Pic_Main_Image.Width) & "," & Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y * Pic_Main.Width / Pic_Main_Image.Width)
+                        TBArray(i).Text = Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X / Pic_Main.Width * Pic_Main_Image.Width) & "," & Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y / Pic_Main.Width * Pic_Main_Image.Width)
                     End If
                     If ScaleType = 2 Then
                         TBArray(i).Text = Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X / Pic_Main.Height * Pic_Main_Image.Height) & "," & Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y / Pic_Main.Height * Pic_Main_Image.Height)
@@ -293,7 +293,7 @@ Partial Public Class FrmMain
 
         If func = 2 Then
             If ScaleType = 1 Then
-                Lst41_XY.Items.Add(Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X * Pic_Main.Width / Pic_Main_Image.Width) & "," & Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y * Pic_Main.Width / Pic_Main_Image.Width))
+                Lst41_XY.Items.Add(Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X / Pic_Main.Width * Pic_Main_Image.Width) & "," & Math.Floor(ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y / Pic_Main.Width * Pic_Main_Image.Width))
 
             End If
             If ScaleType = 2 Then
@@ -329,13 +329,13 @@ Partial Public Class FrmMain
         '=====切图=====
         If func = 4 Then
             If ScaleType = 1 Then
-                _cropStartX = ConvertScreenToImageXY(Pic_Main_Image, x1, y1).X * Pic_Main.Width / Pic_Main_Image.Width
-                _cropStartY = ConvertScreenToImageXY(Pic_Main_Image, x1, y1).Y * Pic_Main.Width / Pic_Main_Image.Width
+                _cropStartX = ConvertScreenToImageXY(Pic_Main_Image, x1, y1).X / Pic_Main.Width * Pic_Main_Image.Width
+                _cropStartY = ConvertScreenToImageXY(Pic_Main_Image, x1, y1).Y / Pic_Main.Width * Pic_Main_Image.Width
                 ' The absolute difference makes width and height independent of drag direction.
                 ' The start point is the mouse-down corner, which is the top-left only when
                 ' dragging right and down.
-                Cropwidth = Math.Floor(Math.Abs(ConvertScreenToImageXY(Pic_Main_Image, x1, y1).X - ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X) * Pic_Main.Width / Pic_Main_Image.Width)
-                Cropheight = Math.Floor(Math.Abs(ConvertScreenToImageXY(Pic_Main_Image, x1, y1).Y - ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y) * Pic_Main.Width / Pic_Main_Image.Width)
+                Cropwidth = Math.Floor(Math.Abs(ConvertScreenToImageXY(Pic_Main_Image, x1, y1).X - ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).X) / Pic_Main.Width * Pic_Main_Image.Width)
+                Cropheight = Math.Floor(Math.Abs(ConvertScreenToImageXY(Pic_Main_Image, x1, y1).Y - ConvertScreenToImageXY(Pic_Main_Image, e.X, e.Y).Y) / Pic_Main.Width * Pic_Main_Image.Width)
             End If
             If ScaleType = 2 Then
                 _cropStartX = ConvertScreenToImageXY(Pic_Main_Image, x1, y1).X / Pic_Main.Height * Pic_Main_Image.Height
