@@ -10,7 +10,7 @@ namespace CalvoRio.Mqtt
     {
         #region Property
 
-        private static readonly string MQTT_END_POINT = "YOUR_MQTT_INSTANCE_ID.mqtt.aliyuncs.com";//设置不同点位使用不同的EndPoint请求连接 
+        private static readonly string MQTT_END_POINT = System.Configuration.ConfigurationManager.AppSettings["MqttEndPoint"] ?? "YOUR_MQTT_INSTANCE_ID.mqtt.aliyuncs.com";//设置不同点位使用不同的EndPoint请求连接 
 
         private static readonly string LANTERIO_MQTT_ACCESSKEY = "YOUR_MQTT_ACCESS_KEY";
         private static readonly string LANTERIO_MQTT_ID = "YOUR_MQTT_INSTANCE_ID";

@@ -424,7 +424,7 @@ namespace DRAREVO.OSS
 
             // Credentials come from the cloud service's token endpoint rather than AliYunHelper,
             // and the bucket is fixed below instead of read from config.
-            var resAccess = CalvoRio.Saas.ApiRequest.getAccessToken("https://api.cloud-service.example");
+            var resAccess = CalvoRio.Saas.ApiRequest.getAccessToken(ConfigurationManager.AppSettings["ProdCloudApiUrl"] ?? "https://api.cloud-service.example");
             if (null == resAccess)
             {
                 return string.Empty;
