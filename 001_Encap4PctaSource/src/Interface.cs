@@ -281,7 +281,7 @@ namespace Encap4Pcta.Source
                             // The loop stops at the first hive that contains the product key, so
                             // at most one user's hive is ever used, in the enumeration order of
                             // HKEY_USERS.
-                            if (subKeyName != null && subKeyName.StartsWith("S"))
+                            if (subKeyName != null && subKeyName.StartsWith("S", StringComparison.OrdinalIgnoreCase))
                             {
                                 // Each opened user subkey is left open, including those where the
                                 // product key is missing.
@@ -335,7 +335,7 @@ namespace Encap4Pcta.Source
                 string[] verNums_string = gstarKey.GetSubKeyNames();
                 foreach (string verNum_string in verNums_string)
                 {
-                    if (verNum_string != null && verNum_string.StartsWith("R"))
+                    if (verNum_string != null && verNum_string.StartsWith("R", StringComparison.OrdinalIgnoreCase))
                     {
                         // Any subkey starting with "R" must be followed by digits only. A name
                         // like "R24.1" or "Rx" throws FormatException and aborts the whole lookup.
@@ -509,7 +509,7 @@ namespace Encap4Pcta.Source
                 if (zhcnKeyPathSplits != null && zhcnKeyPathSplits.Length >= 2)
                 {
                     string verNum_String = zhcnKeyPathSplits[zhcnKeyPathSplits.Length - 2]; // R24
-                    if (verNum_String != null && verNum_String.StartsWith("R"))
+                    if (verNum_String != null && verNum_String.StartsWith("R", StringComparison.OrdinalIgnoreCase))
                     {
                         verNum = int.Parse(verNum_String.Substring(1));
                     }

@@ -61,8 +61,7 @@ namespace CSharp.Winform.UI.Loading
             // Opaque stops the background from being erased, so the tinted fill in OnPaint is the
             // only thing drawn and lets what lies beneath show through.
             this.SetStyle(ControlStyles.UserPaint | ControlStyles.Opaque | ControlStyles.AllPaintingInWmPaint, true);
-            // Forces the window handle to be made now, during construction.
-            CreateControl();
+            // No handle is made here: one made before the control has a parent never paints under Mono.
             if (showLoadingImage)
             {
                 //Animation position
@@ -90,7 +89,6 @@ namespace CSharp.Winform.UI.Loading
         {
             this.SetStyle(ControlStyles.UserPaint | ControlStyles.Opaque | ControlStyles.AllPaintingInWmPaint, true);
             this.Alpha = alpha;
-            CreateControl();
             if (showLoadingImage)
             {
                 //Animation position
