@@ -184,7 +184,7 @@ namespace CalvoRio
                     //将数据读到buffer中
                     fileStream.Read(buffer, 0, buffer.Length);
                     //实例化数据entry并将当前时间赋值给它，即为压缩包里的文件添加时间
-                    ZipEntry entry = new ZipEntry(strFile.Substring(staticFile.LastIndexOf("\\") + 1));
+                    ZipEntry entry = new ZipEntry(strFile.Substring(Math.Max(staticFile.LastIndexOf("\\"), staticFile.LastIndexOf("/")) + 1));
                     // The whole file is read into memory before writing, so a very large file
                     // needs an equally large buffer.
                     entry.DateTime = DateTime.Now;

@@ -424,7 +424,15 @@ namespace DRAREVO.OSS
 
             // Credentials come from the cloud service's token endpoint rather than AliYunHelper,
             // and the bucket is fixed below instead of read from config.
-            var resAccess = CalvoRio.Saas.ApiRequest.getAccessToken(ConfigurationManager.AppSettings["ProdCloudApiUrl"] ?? "https://api.cloud-service.example");
+            AliYunKeys resAccess = null;
+            try
+            {
+                resAccess = CalvoRio.Saas.ApiRequest.getAccessToken(ConfigurationManager.AppSettings["ProdCloudApiUrl"] ?? "https://api.cloud-service.example");
+            }
+            catch (Exception ex)
+            {
+                OutLog.info(string.Format("[AliYunUpLoad][uploadFileProd] getAccessToken failed Msg: {0}", ex.Message));
+            }
             if (null == resAccess)
             {
                 return string.Empty;
