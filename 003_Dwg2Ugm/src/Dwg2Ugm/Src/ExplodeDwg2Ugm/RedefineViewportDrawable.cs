@@ -8,7 +8,6 @@ using Gssoft.Gscad.Geometry;
 using GiDrawable = Gssoft.Gscad.GraphicsInterface.Drawable;
 using GiDrawableFlags = Gssoft.Gscad.GraphicsInterface.DrawableFlags;
 using GiMetafileType = Gssoft.Gscad.GraphicsInterface.MetafileType;
-using Dwg2Ugm.Utils;
 
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 {

@@ -10,6 +10,9 @@ using System.Linq;
 using Point3d = Gssoft.Gscad.Geometry.Point3d;
 using Dwg2Ugm.Src.UgmSdk;
 using Gssoft.Gscad.Colors;
+using Solid = Gssoft.Gscad.DatabaseServices.Solid;
+using Arc = Gssoft.Gscad.DatabaseServices.Arc;
+using Ellipse = Gssoft.Gscad.DatabaseServices.Ellipse;
 
 
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm

@@ -1,4 +1,3 @@
-using MQTTnet.Client;
 using System;
 using System.Collections.Generic;
 using Newtonsoft.Json.Linq;

@@ -9,8 +9,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
-using _Gssoft.Mapgis.CFunctionLib;
-using GssPttoCode.Encap4Pcta.PctaConvert;
 using Drawable = Gssoft.Gscad.GraphicsInterface.Drawable;
 
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm

@@ -1,4 +1,3 @@
-using MQTTnet.Client;
 using System;
 using System.IO;
 using System.Net.Http;

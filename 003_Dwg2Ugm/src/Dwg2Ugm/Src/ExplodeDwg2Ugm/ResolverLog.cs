@@ -12,7 +12,6 @@ using Newtonsoft.Json;
 using WildcardMatch;
 using Dwg2Ugm.Src.Comm;
 using Dwg2Ugm.Src.Log;
-using Dwg2Ugm.Src.Oss;
 
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 {

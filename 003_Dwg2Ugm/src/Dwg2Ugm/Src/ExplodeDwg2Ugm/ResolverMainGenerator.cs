@@ -11,13 +11,10 @@ using RestSharp;
 using System.Threading.Tasks;
 using System.Threading;
 using Dwg2Ugm.Src.Comm;
-using Dwg2Ugm.Src.Objects.Basic_AcDb;
 using Dwg2Ugm.Src.Log;
 using Dwg2Ugm.Src.Support;
-using Dwg2Ugm.Src.Objects.Basic_Ugm;
 using Dwg2Ugm.Src.Trans;
 using Newtonsoft.Json;
-using Dwg2Ugm.Src.Statistics;
 using system = System;
 using System.Windows.Forms;
 

@@ -1,8 +1,5 @@
 using Dwg2Ugm.Src.Comm;
 using Dwg2Ugm.Src.Log;
-using Dwg2Ugm.Src.Pcta;
-using Dwg2Ugm.Src.QueryDwg_Pickself_;
-using Dwg2Ugm.Src.QueryDwg_Pickself_.QueryCommDwg;
 using Dwg2Ugm.Src.Support;
 using Dwg2Ugm.Src.UgmSdk;
 using Gssoft.Gscad.Colors;
@@ -14,6 +11,8 @@ using System;
 using System.Collections.Generic;
 using System.Threading;
 using System.Windows.Forms;
+using Solid = Gssoft.Gscad.DatabaseServices.Solid;
+using Ellipse = Gssoft.Gscad.DatabaseServices.Ellipse;
 
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 {

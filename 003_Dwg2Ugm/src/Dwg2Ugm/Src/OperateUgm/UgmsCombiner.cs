@@ -14,10 +14,8 @@ using Gssoft.Gscad.Geometry;
 using static System.Math;
 using Encap4Pcta;
 using Dwg2Ugm.Src.Support;
-using CoorBimCore.CoorUndergroundVp;
 using Gssoft.Gscad.Runtime;
 using System.Windows.Forms;
-using Dwg2Ugm.Src.SupportFunc;
 
 namespace Dwg2Ugm.Src.OperateUgm
 {

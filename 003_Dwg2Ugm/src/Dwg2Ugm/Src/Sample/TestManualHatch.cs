@@ -11,21 +11,19 @@ using Gssoft.Gscad.EditorInput;
 using Gssoft.Gscad.DatabaseServices.Filters;
 using Gssoft.Gscad.Windows;
 using System.IO;
-using UsingGSGSRoomModel;
 using System.Text;
 using Dwg2Ugm.Src.Support;
+#if STRAIGHTSKELETON
 using Dwg2Ugm.Src.CGAL;
+#endif
 using scan_match.Data;
 using Exception = System.Exception;
 using Dwg2Ugm.Src.Comm;
-using GstGskCHL;
-using Dwg2Ugm.Src.Transfer;
 using static Dwg2Ugm.Src.Comm.GlobalFixedConfig;
 using Dwg2Ugm.Src.ExplodeDwg2Ugm;
 using static Dwg2Ugm.Src.ExplodeDwg2Ugm.ResolverImpx;
-using Gsdb;
-using Encap_methods;
 using Dwg2Ugm.Src.Trans;
+using Line = Gssoft.Gscad.DatabaseServices.Line;
 
 namespace Dwg2Ugm.Src.Sample
 {
@@ -60,6 +58,7 @@ namespace Dwg2Ugm.Src.Sample
             }
         }
 
+#if STRAIGHTSKELETON
         [CommandMethod("TestCGAL",CommandFlags.Session)]
         public static void TestCGAL()
         {
@@ -102,6 +101,7 @@ namespace Dwg2Ugm.Src.Sample
             list.Add(lineSegs_Spokes);
             list.Add(lineSegs_Borders);
         }
+#endif
         [CommandMethod("TestHttp",CommandFlags.Session)]
         public static void TestHttp()
         {

@@ -9,6 +9,7 @@ using Dwg2Ugm.Src.OperateUgm;
 using Dwg2Ugm.Src.ExplodeDwg2Ugm;
 using Newtonsoft.Json.Linq;
 using Dwg2Ugm.Src.Log;
+using Line = Gssoft.Gscad.DatabaseServices.Line;
 
 namespace Dwg2Ugm.Src.Support
 {

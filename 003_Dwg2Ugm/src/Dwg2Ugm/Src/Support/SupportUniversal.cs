@@ -17,7 +17,7 @@ namespace Dwg2Ugm.Src.Support
     /// <summary>
     /// 本文件为程序的支撑函数
     /// </summary>
-    public class SupportUniversal
+    public static partial class SupportUniversal
     {
         /// <summary>
         /// Native export resolved by its mangled C++ name. It fills a two-element long array with
@@ -168,7 +168,7 @@ namespace Dwg2Ugm.Src.Support
             return mat;
         }
         
-        public static bool WildcardsMatch(string str, HashSet<string> wildcards, bool ignoreCase)
+        public static bool WildcardsMatch(this string str, HashSet<string> wildcards, bool ignoreCase = false)
         {
             bool isMatch = false;
             foreach (string wildcard in wildcards)
@@ -190,7 +190,7 @@ namespace Dwg2Ugm.Src.Support
         /// </summary>
         /// <param name="hash"></param>
         /// <returns></returns>
-        public static List<string> ConvertHashSet2List(HashSet<string> hash)
+        public static List<string> ConvertHashSet2List(this HashSet<string> hash)
         {
             List<string> list = new List<string>();
             foreach (string val in hash)
@@ -205,7 +205,7 @@ namespace Dwg2Ugm.Src.Support
         /// </summary>
         /// <param name="dic"></param>
         /// <returns></returns>
-        public static List<string> ExtractDicKey2List(Dictionary<string, HashSet<Entity2Matrix>> dic)
+        public static List<string> ExtractDicKey2List(this Dictionary<string, HashSet<Entity2Matrix>> dic)
         {
             List<string> list = new List<string>();
             foreach (KeyValuePair<string, HashSet<Entity2Matrix>> kvp in dic)
@@ -220,7 +220,7 @@ namespace Dwg2Ugm.Src.Support
         /// </summary>
         /// <param name="addIndentBefore"></param>
         /// <returns></returns>
-        public static List<string> AddIndent(List<string> addIndentBefore)
+        public static List<string> AddIndent(this List<string> addIndentBefore)
         {
             List<string> addenedIndentAfter = new List<string>();
             for (int i = 0; i < addIndentBefore.Count; i++)

@@ -7,7 +7,6 @@ using RestSharp;
 
 using Dwg2Ugm.Src.Comm;
 using Dwg2Ugm.Src.Log;
-using Dwg2Ugm.Src.RecogObj;
 
 namespace Dwg2Ugm.Src.Trans
 {

@@ -19,9 +19,9 @@ namespace Dwg2Ugm.Src.UgmSdk
             // 实例化UGM结构专有对象
             UGM mPlan = new UGM();
             // 调用新用增加ugm图层构造函数
-            Layer layer = mPlan.AddLayer("a", "a_0", type: "mainwall");
+            Layer layer = mPlan.AddLayer("a", "a_0", bcTag: "mainwall");
             // 调用新用增加颜色构造函数
-            RenderMaterial renderMaterial = mPlan.AddMaterial(255, 0, 1,type: "straight");
+            RenderMaterial renderMaterial = mPlan.AddMaterial(255, 0, 1,lineType: "straight");
             // 线条属性(包括和图层进行关联，颜色的获取，完成端点坐标对线条的添加
             Line line = mPlan.AddLine(layer, renderMaterial, new [] { 0.0, 100.0, 0.0 }, new [] { 100.0, 0.0, 0.0});
             //需要与临墙吸附的新墙

@@ -5,7 +5,6 @@ using System.Text;
 using System.IO;
 using System.Reflection;
 using Newtonsoft.Json;
-using AutodeskPlatform;
 using Encap4Pcta;//调用图纸识别dll里的方法
 using WildcardMatch;//将通配符的表达转换为正则表达式格式的C#类
 using System.Net.Http;

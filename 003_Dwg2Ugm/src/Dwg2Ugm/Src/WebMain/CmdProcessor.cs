@@ -6,7 +6,9 @@ using System.Linq;
 using System.Threading;
 
 
+#if WINDOWPLOT
 using Dwg2Img = Dwg2Ugm.Src.Img;
+#endif
 using Dwg2Ugm.Src.Comm;
 using Dwg2Ugm.Src.Log;
 using Dwg2Ugm.Src.MQTT;
@@ -226,18 +228,18 @@ namespace Dwg2Ugm.Src.WebMain
 			}
 
             // 1.0 解压模式
-            Encap4Pcta.Source.InstallTypeEnum mParamType = Encap4Pcta.Source.InstallTypeEnum.Invalid;
+            Encap4Pcta.Source.InstallTypeEnum mParamType = Encap4Pcta.Source.InstallTypeEnum.Null;
             // Arch is checked before the common word, so a path containing both is treated as
-            // Arch; a path with neither stays Invalid.
+            // Arch; a path with neither stays Null.
             if (GlobalFixedConfig.mBaseApp_FolderPath != null)
             {
                 if (GlobalFixedConfig.mBaseApp_FolderPath.Contains(GlobalFixedConfig.mGstarArch_Word))
                 {
-                    mParamType = Encap4Pcta.Source.InstallTypeEnum.Arch;
+                    mParamType = Encap4Pcta.Source.InstallTypeEnum.GstarArch;
                 }
                 else if (GlobalFixedConfig.mBaseApp_FolderPath.Contains(GlobalFixedConfig.mGstarCAD_Word))
                 {
-                    mParamType = Encap4Pcta.Source.InstallTypeEnum.Common;
+                    mParamType = Encap4Pcta.Source.InstallTypeEnum.GstarCAD;
                 }
             }
             // 2.0 参数文件（N个）
@@ -298,7 +300,9 @@ namespace Dwg2Ugm.Src.WebMain
 
 					if (mUserInput == "_UWindowDwg2Jpg")
 					{
+#if WINDOWPLOT
 						Dwg2Img.WindowPlot.WindowPlotImgFromDwg();
+#endif
 
 					}
                     else if (mUserInput == "_Quit")
