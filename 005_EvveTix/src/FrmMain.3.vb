@@ -145,7 +145,7 @@ Partial Public Class FrmMain
         End Try
     End Sub
 
-    Private Sub FrmMain_Load(sender As Object, e As EventArgs)
+    Private Sub FrmMain_Load(sender As Object, e As EventArgs) Handles Me.Load
         If My.Application.CommandLineArgs.Count > 0 Then
             ' 获取第一个传入的参数 json，可以是传入的任意多个参数，但现在只解析第一个为json文件
             ' 仅在第一次有用，后续点击重置按钮不会重新加载
@@ -356,7 +356,7 @@ Partial Public Class FrmMain
 
     End Sub
 
-    Private Sub FrmMain_DragDrop(sender As Object, e As DragEventArgs)
+    Private Sub FrmMain_DragDrop(sender As Object, e As DragEventArgs) Handles Me.DragDrop
         '  拖放操作的处理方法
         Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop), String())
 
@@ -385,7 +385,7 @@ Partial Public Class FrmMain
 
     End Sub
 
-    Private Sub FrmMain_DragEnter(sender As Object, e As DragEventArgs)
+    Private Sub FrmMain_DragEnter(sender As Object, e As DragEventArgs) Handles Me.DragEnter
         If e.Data.GetDataPresent(DataFormats.FileDrop) Then
             ' 设置拖放效果
             e.Effect = DragDropEffects.Copy

@@ -65,7 +65,7 @@ Partial Public Class FrmMain
         ' The index, not the text, is saved, so the order of the combo box items must match across
         ' runs.
         myWriteINI(IniFile, "设置", "单位转换", UnitConversion)
-        UnitScale = Unit_Conversion(UnitConversion)
+        UnitScale = Unit_Conversion(UnitConversionString)
 
     End Sub
 
@@ -93,17 +93,17 @@ Partial Public Class FrmMain
             Try
                 TxtChapter41_Pic_Front.Text = ImgFilename(2)
             Catch ex As Exception
-                TxtChapter41_Pic_Front.Text = "meshes_trans\mesh"
+                TxtChapter41_Pic_Front.Text = "墙体-"
             End Try
             Try
                 TxtChapter41_Pic_Back.Text = ImgFilename(3)
             Catch ex As Exception
-                TxtChapter41_Pic_Back.Text = "墙体-"
+                TxtChapter41_Pic_Back.Text = ".jpg"
             End Try
             Try
                 TxtChapter45F_Front.Text = ImgFilename(4)
             Catch ex As Exception
-                TxtChapter45F_Front.Text = ".jpg"
+                TxtChapter45F_Front.Text = "meshes_trans\mesh"
             End Try
             Try
                 TxtChapter45F_Back.Text = ImgFilename(5)
