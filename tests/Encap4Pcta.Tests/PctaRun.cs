@@ -54,6 +54,14 @@ namespace Encap4Pcta.Tests
             ProcessStartInfo info = new ProcessStartInfo("mono", args) { UseShellExecute = false, RedirectStandardOutput = true };
             if (asNobody && Environment.UserName == "root")
             {
+                // The host is laid anew in the test's folder, which nobody may read and write (and the build folder may not be).
+                string host = Path.Combine(Dir, "host");
+                foreach (string file in new[] { "PCTA.exe", "Encap4Pcta.dll", "Newtonsoft.Json.dll", @"CADPlugIn/Encap4PctaDll/EncapConfig/EncapConfig.json" })
+                {
+                    Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(host, file)));
+                    File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, file), Path.Combine(host, file));
+                }
+                args = args.Replace(pcta, Path.Combine(host, "PCTA.exe"));
                 Directory.CreateDirectory(Path.Combine(Dir, "registry"));
                 Shell("chmod", $"-R a+rwX '{Dir}'");
                 info = new ProcessStartInfo("setpriv", "--reuid=65534 --regid=65534 --clear-groups mono " + args) { UseShellExecute = false, RedirectStandardOutput = true };
