@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using System.Configuration;
 using System.Diagnostics;
 using System.IO;
 using System.Net;
@@ -66,7 +65,6 @@ namespace CalvoRio.Tests
             process.BeginErrorReadLine();
             Assert.True(ready.WaitOne(30000), "CloudServer did not start");
             ApiRequest.setCloudApiUrl(Url);
-            SetAppSetting("ProdCloudApiUrl", Url);
         }
 
         public string Url { get; }
@@ -87,16 +85,6 @@ namespace CalvoRio.Tests
             int port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
             return port;
-        }
-
-        public static void SetAppSetting(string key, string value)
-        {
-            var map = new ExeConfigurationFileMap { ExeConfigFilename = AppDomain.CurrentDomain.SetupInformation.ConfigurationFile };
-            Configuration config = ConfigurationManager.OpenMappedExeConfiguration(map, ConfigurationUserLevel.None);
-            config.AppSettings.Settings.Remove(key);
-            config.AppSettings.Settings.Add(key, value);
-            config.Save(ConfigurationSaveMode.Modified);
-            ConfigurationManager.RefreshSection("appSettings");
         }
 
         public void Dispose()
