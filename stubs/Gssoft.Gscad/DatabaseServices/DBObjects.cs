@@ -409,7 +409,7 @@ namespace Gssoft.Gscad.DatabaseServices
         }
     }
 
-    public abstract class SymbolTable : DBObject, IEnumerable
+    public abstract class SymbolTable : DBObject, IEnumerable<ObjectId>
     {
         private readonly List<ObjectId> mRecords = new List<ObjectId>();
 
@@ -460,9 +460,14 @@ namespace Gssoft.Gscad.DatabaseServices
             return id;
         }
 
-        public IEnumerator GetEnumerator()
+        public IEnumerator<ObjectId> GetEnumerator()
         {
             return mRecords.Where(id => !id.IsErased).ToList().GetEnumerator();
+        }
+
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
         }
     }
 

@@ -399,7 +399,7 @@ namespace Gssoft.Gscad.DatabaseServices
     {
     }
 
-    public sealed class BlockTableRecord : SymbolTableRecord, IEnumerable
+    public sealed class BlockTableRecord : SymbolTableRecord, IEnumerable<ObjectId>
     {
         public const string ModelSpaceName = "*Model_Space";
         private readonly List<ObjectId> mEntities = new List<ObjectId>();
@@ -463,9 +463,14 @@ namespace Gssoft.Gscad.DatabaseServices
             return ext;
         }
 
-        public IEnumerator GetEnumerator()
+        public IEnumerator<ObjectId> GetEnumerator()
         {
             return mEntities.Where(id => !id.IsErased).ToList().GetEnumerator();
+        }
+
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
         }
 
         // The CAD draws a block by drawing each of its entities through the geometry.
