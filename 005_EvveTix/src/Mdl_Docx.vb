@@ -67,21 +67,21 @@ Partial Module Mdl_DocX
                             Case "41"
                                 Dim rules As New List(Of String()) From {New String() {frm.TxtChapter41_Front.Text, frm.TxtChapter41_Back.Text, ""}}
                                 If frm.Chk_Chatper41_Pic.Checked Then rules.Add({frm.TxtChapter41_Pic_Dir.Text & frm.TxtChapter41_Pic_Front.Text, frm.TxtChapter41_Pic_Back.Text, ""})
-                                obj = PictureTable(doc, rules, "chapter41整面墙体等高线", missing)
+                                PutPictures(doc, key, rules, "chapter41整面墙体等高线", missing)
                             Case "42", "43", "44"
                                 obj = ResultTable(doc, key)
                             Case "45"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter45F_Front.Text, frm.TxtChapter45F_Back.Text, "平整度"}, New String() {frm.TxtChapter45V_Front.Text, frm.TxtChapter45V_Back.Text, "垂直度"}}, "chapter45墙面下尺数据", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter45F_Front.Text, frm.TxtChapter45F_Back.Text, "平整度"}, New String() {frm.TxtChapter45V_Front.Text, frm.TxtChapter45V_Back.Text, "垂直度"}}, "chapter45墙面下尺数据", missing)
                             Case "5"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter5F_Front.Text, frm.TxtChapter5F_Back.Text, "平整度"}, New String() {frm.TxtChapter5V_Front.Text, frm.TxtChapter5V_Back.Text, "垂直度"}}, "chapter5检测区间垂平数据结果", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter5F_Front.Text, frm.TxtChapter5F_Back.Text, "平整度"}, New String() {frm.TxtChapter5V_Front.Text, frm.TxtChapter5V_Back.Text, "垂直度"}}, "chapter5检测区间垂平数据结果", missing)
                             Case "6"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter6_Front.Text, frm.TxtChapter6_Back.Text, ""}}, "chapter6检测区间缺陷修补建议", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter6_Front.Text, frm.TxtChapter6_Back.Text, ""}}, "chapter6检测区间缺陷修补建议", missing)
                             Case "7"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter7_Front.Text, frm.TxtChapter7_Back.Text, ""}}, "chapter7层间K板接缝处检测数据结果", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter7_Front.Text, frm.TxtChapter7_Back.Text, ""}}, "chapter7层间K板接缝处检测数据结果", missing)
                             Case "8"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter8_Front.Text, frm.TxtChapter8_Back.Text, ""}}, "chapter8层间接缝处检测结果", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter8_Front.Text, frm.TxtChapter8_Back.Text, ""}}, "chapter8层间接缝处检测结果", missing)
                             Case "9"
-                                obj = PictureTable(doc, New List(Of String()) From {New String() {frm.TxtChapter9_Front.Text, frm.TxtChapter9_Back.Text, ""}}, "chapter9层间接缝处缺陷修补建议图", missing)
+                                PutPictures(doc, key, New List(Of String()) From {New String() {frm.TxtChapter9_Front.Text, frm.TxtChapter9_Back.Text, ""}}, "chapter9层间接缝处缺陷修补建议图", missing)
                         End Select
                     End If
                     If obj Is Nothing Then
@@ -137,13 +137,13 @@ Partial Module Mdl_DocX
     End Function
 
     ''' <summary>
-    ''' One picture a row for each wall and each rule {front, back, caption}: the file is the
-    ''' folder &amp; front &amp; wall num &amp; back ("out\" at the start of front stands for the folder, a
-    ''' rooted front stands alone), its height the section's 高N for folder N (高1 when there is
-    ''' none), its width in proportion. Missing pictures are counted and left out; Nothing when
-    ''' none is there.
+    ''' For each wall and each rule {front, back, caption}, a centred paragraph after the chapter's
+    ''' &lt;Chapter..&gt; paragraph with the picture and its caption: the file is the folder &amp; front
+    ''' &amp; wall num &amp; back ("out\" at the start of front stands for the folder, a rooted front stands
+    ''' alone), its height the section's 高N for folder N (高1 when there is none), its width in
+    ''' proportion. Missing pictures are counted and left out.
     ''' </summary>
-    Private Function PictureTable(doc As DocX, rules As List(Of String()), iniSection As String, missing As List(Of String)) As Xceed.Document.NET.Table
+    Private Sub PutPictures(doc As DocX, key As String, rules As List(Of String()), iniSection As String, missing As List(Of String))
         Dim pics As New List(Of Tuple(Of String, String, Single))
         For Each w In Walls()
             Dim height_cm As Single = Val(myReadINI(IniFile, iniSection, "高" & w.Item1, myReadINI(IniFile, iniSection, "高1", "10")))
@@ -158,17 +158,17 @@ Partial Module Mdl_DocX
                 End If
             Next
         Next
-        If pics.Count = 0 Then Return Nothing
+        Dim place = doc.Paragraphs.FirstOrDefault(Function(p) p.Text.Contains("<Chapter" & key & ">"))
+        If place Is Nothing Then Exit Sub
 
-        Dim t = doc.AddTable(pics.Count, 1)
-        t.AutoFit = AutoFit.Window
-        For k As Integer = 0 To pics.Count - 1
+        '倒序插入到占位段落之后，顺序不变
+        For k As Integer = pics.Count - 1 To 0 Step -1
             Dim width_cm As Single
             Using fs = File.OpenRead(pics(k).Item1), bmp = System.Drawing.Image.FromStream(fs)
                 width_cm = pics(k).Item3 * bmp.Width / bmp.Height
             End Using
             Dim pic = doc.AddImage(pics(k).Item1).CreatePicture(ConvertCmToPoints(pics(k).Item3), ConvertCmToPoints(width_cm))
-            Dim para = t.Rows(k).Cells(0).Paragraphs(0)
+            Dim para = place.InsertParagraphAfterSelf("")
             para.AppendPicture(pic).Append(vbLf & pics(k).Item2)
             para.Alignment = Alignment.center
             '强制换页：每张图片后换页
@@ -176,8 +176,7 @@ Partial Module Mdl_DocX
                 para.InsertPageBreakAfterSelf()
             End If
         Next
-        Return t
-    End Function
+    End Sub
 
     ''' <summary>
     ''' The result tables from the walls of result.json: 4.2 the floors' ruler values, 4.3 the

@@ -190,6 +190,9 @@ namespace Xceed.Document.NET
 
         public Table AddTable(int rowCount, int columnCount) => new Table(this, rowCount, columnCount);
 
+        /// <summary>The paragraphs of the body, those in tables too, in document order.</summary>
+        public List<Paragraph> Paragraphs => MainPart.Document.Body.Descendants<W.Paragraph>().Select(p => new Paragraph(this, p)).ToList();
+
         /// <summary>Puts the picture, hyperlink or table where SearchValue stands; a table takes the place of the text's paragraph.</summary>
         public bool ReplaceTextWithObject(ObjectReplaceTextOptions options)
         {

@@ -237,7 +237,7 @@ namespace Xceed.Document.NET
         }
     }
 
-    /// <summary>A paragraph of a table cell.</summary>
+    /// <summary>A paragraph of the body or of a table cell.</summary>
     public class Paragraph : DocumentElement
     {
         private readonly Document _doc;
@@ -263,6 +263,17 @@ namespace Xceed.Document.NET
                         : value == Alignment.right ? W.JustificationValues.Right : W.JustificationValues.Both
                 };
             }
+        }
+
+        /// <summary>The paragraph's text.</summary>
+        public string Text => Document.TextOf(Element);
+
+        /// <summary>A new paragraph holding text, right after this one.</summary>
+        public Paragraph InsertParagraphAfterSelf(string text)
+        {
+            var p = new W.Paragraph();
+            Element.InsertAfterSelf(p);
+            return new Paragraph(_doc, p).Append(text);
         }
 
         public Paragraph Append(string text)
