@@ -356,6 +356,8 @@ namespace Gssoft.Gscad.DatabaseServices
     {
         private readonly List<DBDictionaryEntry> mEntries = new List<DBDictionaryEntry>();
 
+        protected override string DxfClassName { get { return "AcDbDictionary"; } }
+
         public int Count { get { return mEntries.Count; } }
 
         public bool Contains(string key)

@@ -93,10 +93,12 @@ namespace Gssoft.Gscad.DatabaseServices
             StringBuilder sb = new StringBuilder();
             for (int i = 1; i < s.Length - 1; i++)
             {
-                if (s[i] == '\\' && i + 1 < s.Length - 1)
+                // Escapes: \" \\ \n; any other backslash stays (MText codes such as \P).
+                char next = i + 1 < s.Length - 1 ? s[i + 1] : '\0';
+                if (s[i] == '\\' && (next == '"' || next == '\\' || next == 'n'))
                 {
                     i++;
-                    sb.Append(s[i] == 'n' ? '\n' : s[i]);
+                    sb.Append(next == 'n' ? '\n' : next);
                 }
                 else sb.Append(s[i]);
             }
@@ -399,11 +401,11 @@ namespace Gssoft.Gscad.DatabaseServices
                         ObjectId btr = db.BlockTable.GetRecordId(r.Get("block") ?? throw r.Bad("block missing"));
                         if (btr.IsNull) throw r.Bad("no block " + r.Get("block"));
                         BlockReference br = new BlockReference(r.P("pos"), btr) { Rotation = r.D("rotation") * Math.PI / 180, Normal = r.V("normal", G.Z) };
-                        Point3d s = r.P("scale", new Point3d(1, 1, 1));
-                        if (r.Get("scale") != null && r.Get("scale").IndexOf(',') < 0) s = new Point3d(r.D("scale"), r.D("scale"), r.D("scale"));
-                        br.ScaleX = s.X;
-                        br.ScaleY = s.Y;
-                        br.ScaleZ = r.Get("scale") != null && r.Get("scale").Split(',').Length == 2 ? 1 : s.Z;
+                        // scale=k (all three), x,y (z = 1) or x,y,z
+                        double[] k = (r.Get("scale") ?? "1").Split(',').Select(v => double.Parse(v, Inv)).ToArray();
+                        br.ScaleX = k[0];
+                        br.ScaleY = k.Length > 1 ? k[1] : k[0];
+                        br.ScaleZ = k.Length > 2 ? k[2] : k.Length > 1 ? 1 : k[0];
                         return br;
                     }
                 case "HATCH":

@@ -40,6 +40,8 @@ namespace Gssoft.Gscad.DatabaseServices
             TextString = "";
         }
 
+        protected override string DxfClassName { get { return "AcDbText"; } }
+
         public Point3d Position { get; set; }
         public Point3d AlignmentPoint { get; set; }
         public double Height { get; set; }
@@ -291,9 +293,20 @@ namespace Gssoft.Gscad.DatabaseServices
         public ObjectId DynamicBlockTableRecord { get { return BlockTableRecord; } }
         public AttributeCollection AttributeCollection { get { return mAttributes; } }
 
+        // Copies of the attributes of a cloned reference; they enter the database with it, as in the CAD.
+        private List<AttributeReference> mPending = new List<AttributeReference>();
+
         internal override void CopyOwnData()
         {
+            mPending = Attributes.Select(a => (AttributeReference)a.Clone()).ToList();
             mAttributes = new AttributeCollection(this);
+        }
+
+        internal override void OnAttached()
+        {
+            base.OnAttached();
+            foreach (AttributeReference a in mPending) mAttributes.AppendAttribute(a);
+            mPending.Clear();
         }
 
         // Block coordinates to world: move the block's base point to the origin, scale, turn into the plane of the
@@ -318,7 +331,7 @@ namespace Gssoft.Gscad.DatabaseServices
 
         internal IEnumerable<AttributeReference> Attributes
         {
-            get { return mAttributes.mIds.Select(id => id.Target as AttributeReference).Where(a => a != null && !a.IsErased); }
+            get { return mAttributes.mIds.Select(id => id.Target as AttributeReference).Where(a => a != null && !a.IsErased).Concat(mPending).ToList(); }
         }
 
         public override Extents3d GeometricExtents
