@@ -150,7 +150,7 @@ namespace Gssoft.Gscad.Geometry
             {
                 return t == 0;
             }
-            double slack = tolerance.EqualPoint / len;
+            double slack = tolerance.EqualPoint / len + 1e-12;
             return t >= -slack && t <= 1 + slack;
         }
     }

@@ -88,7 +88,8 @@ namespace Gssoft.Gscad.Geometry
             }
             Point3d a = line.mOrigin;
             Point3d b = line.IsBounded ? line.mOrigin + line.mVector : line.mOrigin + line.mVector.GetNormal();
-            return DistanceToInfiniteLine(a) <= tolerance.EqualPoint && DistanceToInfiniteLine(b) <= tolerance.EqualPoint;
+            double limit = tolerance.EqualPoint + RoundingFloor(line);
+            return DistanceToInfiniteLine(a) <= limit && DistanceToInfiniteLine(b) <= limit;
         }
 
         private double DistanceToInfiniteLine(Point3d point)
@@ -125,7 +126,7 @@ namespace Gssoft.Gscad.Geometry
             double s = (a * e - b * d) / denom;
             Point3d q1 = mOrigin + d1 * t;
             Point3d q2 = line.mOrigin + d2 * s;
-            if (q1.DistanceTo(q2) > tolerance.EqualPoint)
+            if (q1.DistanceTo(q2) > tolerance.EqualPoint + RoundingFloor(line))
             {
                 return null;
             }
@@ -134,6 +135,17 @@ namespace Gssoft.Gscad.Geometry
                 return null;
             }
             return new[] { new Point3d((q1.X + q2.X) / 2, (q1.Y + q2.Y) / 2, (q1.Z + q2.Z) / 2) };
+        }
+
+        /// <summary>Rounding noise of distances between points of the two entities (far-off drawings have large coordinates).</summary>
+        private double RoundingFloor(LinearEntity3d line)
+        {
+            double m = 0;
+            foreach (Point3d p in new[] { mOrigin, mOrigin + mVector, line.mOrigin, line.mOrigin + line.mVector })
+            {
+                m = Math.Max(m, Math.Max(Math.Abs(p.X), Math.Max(Math.Abs(p.Y), Math.Abs(p.Z))));
+            }
+            return m * 1e-12;
         }
 
         internal bool WithinBounds(double t, Tolerance tolerance)
@@ -147,7 +159,7 @@ namespace Gssoft.Gscad.Geometry
             {
                 return t == 0;
             }
-            double slack = tolerance.EqualPoint / len;
+            double slack = tolerance.EqualPoint / len + 1e-12;
             return t >= -slack && t <= 1 + slack;
         }
 
