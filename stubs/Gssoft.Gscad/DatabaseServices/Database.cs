@@ -307,8 +307,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public void SaveAs(string fileName, DwgVersion version)
         {
-            string dir = Path.GetDirectoryName(Path.GetFullPath(fileName));
-            if (!Directory.Exists(dir)) throw new Exception("eFileAccessErr: " + fileName);
             DrawingFile.Write(this, fileName);
             Filename = Path.GetFullPath(fileName);
         }
