@@ -314,6 +314,8 @@ namespace Gssoft.Gscad.DatabaseServices
         protected override void DeleteUnmanagedObject()
         {
             if (HostApplicationServices.WorkingDatabase == this) HostApplicationServices.WorkingDatabase = null;
+            // The objects of a closed drawing are gone: their ObjectIds stop being valid.
+            Clear();
         }
     }
 
@@ -326,6 +328,7 @@ namespace Gssoft.Gscad.DatabaseServices
         {
             get
             {
+                if (mWorking != null && mWorking.IsDisposed) mWorking = null;
                 return mWorking ?? ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument?.Database;
             }
             set

@@ -107,6 +107,8 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public class AttributeDefinition : DBText
     {
+        protected override string DxfClassName { get { return "AcDbAttributeDefinition"; } }
+
         public string Tag { get; set; } = "";
         public string Prompt { get; set; } = "";
         public bool Constant { get; set; }
