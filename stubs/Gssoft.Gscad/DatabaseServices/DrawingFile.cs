@@ -249,7 +249,9 @@ namespace Gssoft.Gscad.DatabaseServices
                             ReadCommon(db, e, r);
                             owner.AppendEntity(e);
                             ReadXData(e, r);
-                            if (e is Viewport vp) vp.Number = owner.Name.Equals(BlockTableRecord.PaperSpace, StringComparison.OrdinalIgnoreCase) ? ++paperViewports : (int)r.D("number", 0);
+                            // Viewports in a paper space are numbered from 2 in file order (1 is the layout's own
+                            // paper space view, which the file does not hold), unless number= says otherwise.
+                            if (e is Viewport vp) vp.Number = r.Get("number") != null ? (int)r.D("number") : owner.Name.StartsWith(BlockTableRecord.PaperSpace, StringComparison.OrdinalIgnoreCase) ? 2 + paperViewports++ : 0;
                             lastInsert = e as BlockReference;
                             if (lastInsert != null && r.Get("clip") != null) AddClip(db, lastInsert, r);
                             break;
