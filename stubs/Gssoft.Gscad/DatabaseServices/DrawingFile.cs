@@ -196,7 +196,7 @@ namespace Gssoft.Gscad.DatabaseServices
             // any BLOCK ... ENDBLOCK).
             BlockTableRecord current = null;
             BlockReference lastInsert = null;
-            int paperViewports = 0;
+            Dictionary<BlockTableRecord, int> paperViewports = new Dictionary<BlockTableRecord, int>();
             foreach (Rec r in recs)
             {
                 switch (r.Kind)
@@ -251,7 +251,7 @@ namespace Gssoft.Gscad.DatabaseServices
                             ReadXData(e, r);
                             // Viewports in a paper space are numbered from 2 in file order (1 is the layout's own
                             // paper space view, which the file does not hold), unless number= says otherwise.
-                            if (e is Viewport vp) vp.Number = r.Get("number") != null ? (int)r.D("number") : owner.Name.StartsWith(BlockTableRecord.PaperSpace, StringComparison.OrdinalIgnoreCase) ? 2 + paperViewports++ : 0;
+                            if (e is Viewport vp) vp.Number = r.Get("number") != null ? (int)r.D("number") : owner.Name.StartsWith(BlockTableRecord.PaperSpace, StringComparison.OrdinalIgnoreCase) ? (paperViewports[owner] = (paperViewports.TryGetValue(owner, out int n) ? n : 1) + 1) : 0;
                             lastInsert = e as BlockReference;
                             if (lastInsert != null && r.Get("clip") != null) AddClip(db, lastInsert, r);
                             break;
