@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using Gssoft.Gscad.ApplicationServices;
 using Gssoft.Gscad.ApplicationServices.Core;
+using Application = Gssoft.Gscad.ApplicationServices.Core.Application;
 
 namespace Dwg2Ugm.Src.Support
 {
