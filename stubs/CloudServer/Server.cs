@@ -53,6 +53,7 @@ namespace CloudServer
     public class Request
     {
         public NameValueCollection Form;
+        public string Body;
         public Session Session;
         public string BaseUrl;
 
@@ -140,7 +141,7 @@ namespace CloudServer
                 {
                     body = reader.ReadToEnd();
                 }
-                var request = new Request { Form = HttpUtility.ParseQueryString(body, Encoding.UTF8), BaseUrl = BaseUrl };
+                var request = new Request { Form = HttpUtility.ParseQueryString(body, Encoding.UTF8), Body = body, BaseUrl = BaseUrl };
                 string answer;
                 try
                 {
