@@ -49,21 +49,29 @@ namespace GcadHost
         [DllImport("libc", SetLastError = true)]
         private static extern int execv(string path, string[] argv);
 
-        // Plug-ins ask for the host's process name (gcad). Mono names the process after the assembly path it was
-        // given, but not when that path holds a backslash, as when Encap4Pcta starts "<Location>\gcad.exe"; then
-        // the program restarts itself in place (same process id, same parent) under the path with slashes.
+        // Plug-ins ask for the host's process name (gcad). From inside, Mono names the process after the assembly path
+        // it was given, but not when that path holds a backslash, as when Encap4Pcta starts "<Location>\gcad.exe";
+        // from outside (other processes, /proc/<id>/exe) after the runtime's file, mono-sgen. So the program restarts
+        // itself in place (same process id, same parent) under the path with slashes and, when /install laid it, under
+        // the copy of the runtime named gcad beside it.
         private static void KeepProcessName(string[] args)
         {
             string self = Environment.GetCommandLineArgs()[0];
-            if (Environment.OSVersion.Platform != PlatformID.Unix || !self.Contains("\\"))
+            if (Environment.OSVersion.Platform != PlatformID.Unix)
             {
                 return;
             }
             string path = Path.GetFullPath(self.Replace('\\', '/'));
-            if (File.Exists(path))
+            string runtime = Path.Combine(Path.GetDirectoryName(path), RuntimeName);
+            bool underRuntime = !File.Exists(runtime) || Path.GetFileName(File.ReadAllText("/proc/self/cmdline").Split('\0')[0]) == RuntimeName;
+            if ((self.Contains("\\") || !underRuntime) && File.Exists(path))
             {
-                execv("/proc/self/exe", new[] { "mono", path }.Concat(args).Concat(new string[] { null }).ToArray());
+                string[] argv = new[] { RuntimeName, path }.Concat(args).Concat(new string[] { null }).ToArray();
+                execv(File.Exists(runtime) ? runtime : "/proc/self/exe", argv);
             }
         }
+
+        // The copy of the Mono runtime that /install lays beside gcad.exe.
+        internal const string RuntimeName = "gcad";
     }
 }

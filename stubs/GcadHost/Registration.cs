@@ -41,6 +41,15 @@ namespace GcadHost
             string folder = ProgramFolder();
             try
             {
+                if (Environment.OSVersion.Platform == PlatformID.Unix)
+                {
+                    // The Mono runtime under the name gcad, so that other processes see this one as gcad too
+                    // (Program.KeepProcessName). Removed first: it may be the very file this process runs from.
+                    string runtime = Path.Combine(folder, Program.RuntimeName);
+                    File.Delete(runtime);
+                    File.Copy("/proc/self/exe", runtime);
+                    Console.WriteLine($"{runtime}: the Mono runtime");
+                }
                 foreach (RegistryKey hive in new[] { Registry.Users.CreateSubKey(UserSid()), Registry.LocalMachine })
                 {
                     using (RegistryKey key = hive.CreateSubKey(keyPath))
