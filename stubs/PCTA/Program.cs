@@ -8,6 +8,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.InteropServices;
 
 namespace PCTA
 {
@@ -18,6 +19,7 @@ namespace PCTA
         //   defaults ApartCombi, Architecture, ModelSpace_)
         public static int Main(string[] args)
         {
+            KeepProcessName(args);
             if (args.Length < 2 || args.Length == 3)
             {
                 Console.Error.WriteLine("usage: PCTA.exe <target folder> <GstarCAD|GstarArch|Null> [<drawing> <output folder> <region>...]");
@@ -41,6 +43,35 @@ namespace PCTA
             }
             Console.WriteLine($"InvokeExe: {encap.InvokeExe(installType)}");
             return 0;
+        }
+
+        [DllImport("libc", SetLastError = true)]
+        private static extern int execv(string path, string[] argv);
+
+        // The plug-in started by the CAD looks for its caller among the processes by name (PCTA). Other processes see
+        // a Mono program under the runtime's file name (mono-sgen), so PCTA.exe restarts itself in place (same process
+        // id) under a copy of the runtime named PCTA beside it, laid on the first run.
+        private static void KeepProcessName(string[] args)
+        {
+            if (Environment.OSVersion.Platform != PlatformID.Unix || Path.GetFileName(File.ReadAllText("/proc/self/cmdline").Split('\0')[0]) == "PCTA")
+            {
+                return;
+            }
+            string self = Path.GetFullPath(Environment.GetCommandLineArgs()[0]);
+            string runtime = Path.Combine(Path.GetDirectoryName(self), "PCTA");
+            try
+            {
+                if (!File.Exists(runtime))
+                {
+                    File.Copy("/proc/self/exe", runtime);
+                }
+            }
+            catch (Exception e) when (e is IOException || e is UnauthorizedAccessException)
+            {
+                Console.Error.WriteLine($"Cannot lay {runtime}: {e.Message}");
+                return;
+            }
+            execv(runtime, new[] { "PCTA", self }.Concat(args).Concat(new string[] { null }).ToArray());
         }
 
         private static void WriteTask(string parJson, string drawing, string outPath, IEnumerable<string> regions)
