@@ -552,7 +552,7 @@ namespace Gssoft.Gscad.DatabaseServices
         public double Width { get; set; } = 100;
     }
 
-    public class PlotSettings : DBObject
+    public partial class PlotSettings : DBObject
     {
         public string PlotSettingsName { get; set; } = "";
         public bool ModelType { get; internal set; }
