@@ -319,7 +319,7 @@ namespace Dwg2Ugm.Src.Img
                         List<Point3d> pointsOut = new List<Point3d>() { printArea.MinPoint, printArea.MaxPoint };
                         // Tile names are zero-padded to four digits so they sort by row and then
                         // column.
-                        string imgName = $"{verticalImgsPath}\\{i.ToString("D4")}_{j.ToString("D4")}.png";
+                        string imgName = Path.Combine(verticalImgsPath, $"{i.ToString("D4")}_{j.ToString("D4")}.png");
                         multiConLogOuts.Add(imgName);
                         #pragma warning disable CA1416
                         try
@@ -344,7 +344,7 @@ namespace Dwg2Ugm.Src.Img
                 {
                     for (int j = 0; j < printAreas[i].Count; j++)
                     {
-                        string imgName = $"{verticalImgsPath}\\{i.ToString("D4")}_{j.ToString("D4")}.png";
+                        string imgName = Path.Combine(verticalImgsPath, $"{i.ToString("D4")}_{j.ToString("D4")}.png");
                         if (File.Exists(imgName))
                         {
                             if (SupportFile.IsFileUsing(imgName))

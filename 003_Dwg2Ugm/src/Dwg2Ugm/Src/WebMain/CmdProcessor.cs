@@ -6,9 +6,7 @@ using System.Linq;
 using System.Threading;
 
 
-#if WINDOWPLOT
 using Dwg2Img = Dwg2Ugm.Src.Img;
-#endif
 using Dwg2Ugm.Src.Comm;
 using Dwg2Ugm.Src.Log;
 using Dwg2Ugm.Src.MQTT;
@@ -300,9 +298,7 @@ namespace Dwg2Ugm.Src.WebMain
 
 					if (mUserInput == "_UWindowDwg2Jpg")
 					{
-#if WINDOWPLOT
 						Dwg2Img.WindowPlot.WindowPlotImgFromDwg();
-#endif
 
 					}
                     else if (mUserInput == "_Quit")
