@@ -28,9 +28,9 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
         public ResolverPs(string _spaceName = "")
         {
             mSpaceName = _spaceName;
-            // Names starting with "PaperSpace_" start in Ps_Ps; any other name, including the
-            // default empty one, is model space.
-            mSpaceStage = _spaceName.StartsWith("PaperSpace_") ? SpaceStage.Ps_Ps : SpaceStage.Ms;
+            // Names starting with "PaperSpace_" start in Ps_Vp (the viewports are gathered first);
+            // any other name, including the default empty one, is model space.
+            mSpaceStage = _spaceName.StartsWith("PaperSpace_") ? SpaceStage.Ps_Vp : SpaceStage.Ms;
             // Runs a lookup in the active document while the object is built, so one must be open;
             // the name without its prefix must match a layout name exactly or the record stays
             // null.

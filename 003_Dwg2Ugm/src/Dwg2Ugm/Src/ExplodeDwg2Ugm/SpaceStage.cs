@@ -1,13 +1,13 @@
 namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 {
     /// <summary>
-    /// Which space the resolver is in: Ms = model space; Ps_Ps = paper space itself, Ps_Vp = a
-    /// viewport on paper space, Ps_Ms = model space seen through a viewport; Standard = none chosen.
+    /// Which space the resolver is in: Ms = model space, the standard stage (Standard); Ps_Vp = the
+    /// viewports of a paper space, Ps_Ps = paper space itself, Ps_Ms = model space seen through a viewport.
     /// </summary>
     public enum SpaceStage
     {
         Standard,
-        Ms,
+        Ms = Standard,
         Ps_Vp,
         Ps_Ps,
         Ps_Ms

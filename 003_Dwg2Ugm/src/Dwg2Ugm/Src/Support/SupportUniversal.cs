@@ -1161,8 +1161,11 @@ namespace Dwg2Ugm.Src.Support
                 for (int i = 0; i < processlist.Length; i++)
                 {
                     System.Diagnostics.Process subProcess = processlist[i];
-                    if (subProcess != null && subProcess.ProcessName != null &&
-                        (subProcess.ProcessName.Contains("PCTA") || subProcess.ProcessName.Contains("VortexClient")))
+                    // A process that ended since the list was taken has no name any more (it throws): skipped.
+                    string subProcessName = null;
+                    try { subProcessName = subProcess?.ProcessName; } catch (InvalidOperationException) { }
+                    if (subProcess != null && subProcessName != null &&
+                        (subProcessName.Contains("PCTA") || subProcessName.Contains("VortexClient")))
                     {
                         logContents.Add($"parentProcessId:{subProcess.Id}    parentProcessName:{subProcess.ProcessName}");
                         ManagementObjectSearcher mos = new ManagementObjectSearcher("Select * From Win32_Process Where ParentProcessID=" + subProcess.Id);
