@@ -2,7 +2,7 @@
 // opens an empty drawing, loads the plug-in assemblies registered for its version (Applications\<name>\LOADER) and
 // those named on its command line, calls their IExtensionApplication.Initialize, raises Application.Idle and runs
 // the [CommandMethod] commands typed on standard input, until "quit" (typed or sent by SendStringToExecute).
-//   mono gcad.exe [plug-in.dll ...]
+//   mono gcad.exe [plug-in.dll ...] [drawing.dwg ...]
 //   mono gcad.exe /install [GstarCAD|GstarArch] [R<nn>] [<language>]    (registers this folder as that CAD version)
 using System;
 using System.IO;
@@ -40,6 +40,12 @@ namespace GcadHost
             }
             foreach (string arg in args)
             {
+                // A drawing named on the command line is opened and made the active document, as the CAD does.
+                if (arg.EndsWith(".dwg", StringComparison.OrdinalIgnoreCase))
+                {
+                    Application.DocumentManager.AppContextOpenDocument(Path.GetFullPath(arg));
+                    continue;
+                }
                 commandLine.Load(arg);
             }
             commandLine.Run();

@@ -38,9 +38,9 @@ namespace Dwg2Ugm.Src.WallTypeRecognize
             // A layer counts when its definition is "Layer" and its bcTag contains "Wall". A wall
             // layer with no lines still gets an empty list.
             var layerIds = jarray.Select(n => new {node = n, data = n["data"]}).Where(a =>
-                a.node["definition"].ToString()=="Layer"  && a.node["bcTag"].ToString().Contains("Wall")).Select(a => a.node["id"].ToString()).ToList();
+                a.data["definition"].ToString()=="Layer"  && a.data["bcTag"].ToString().Contains("Wall")).Select(a => a.data["id"].ToString()).ToList();
             var points = jarray.Select(n => new {node = n, data = n["data"]}).Where(a =>
-                a.node["definition"].ToString() == "Point").Select(a =>a.node.ToObject<UgmSdk.Point>()).ToList();
+                a.data["definition"].ToString() == "Point").Select(a =>a.data.ToObject<UgmSdk.Point>()).ToList();
             // A duplicate point id makes ToDictionary throw.
             var pointDict = points.ToDictionary(point=>point.id,point =>point);
             
