@@ -13,9 +13,7 @@ using Gssoft.Gscad.Windows;
 using System.IO;
 using System.Text;
 using Dwg2Ugm.Src.Support;
-#if STRAIGHTSKELETON
 using Dwg2Ugm.Src.CGAL;
-#endif
 using scan_match.Data;
 using Exception = System.Exception;
 using Dwg2Ugm.Src.Comm;
@@ -58,7 +56,6 @@ namespace Dwg2Ugm.Src.Sample
             }
         }
 
-#if STRAIGHTSKELETON
         [CommandMethod("TestCGAL",CommandFlags.Session)]
         public static void TestCGAL()
         {
@@ -101,7 +98,6 @@ namespace Dwg2Ugm.Src.Sample
             list.Add(lineSegs_Spokes);
             list.Add(lineSegs_Borders);
         }
-#endif
         [CommandMethod("TestHttp",CommandFlags.Session)]
         public static void TestHttp()
         {
