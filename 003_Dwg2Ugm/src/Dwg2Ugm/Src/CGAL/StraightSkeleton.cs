@@ -123,6 +123,8 @@ namespace Dwg2Ugm.Src.CGAL
                     maxX = Math.Max(maxX, v.X);
                     maxY = Math.Max(maxY, v.Y);
                 }
+                // Tolerance for points that meet: a ten-millionth of the outline's size, or some float steps of its
+                // coordinates where they lie far from the origin.
                 eps = Math.Max(Math.Max(maxX - minX, maxY - minY) * 1e-7, Math.Max(Math.Max(-minX, maxX), Math.Max(-minY, maxY)) * 4e-6);
                 foreach (var v in outline)
                 {
