@@ -25,7 +25,8 @@ namespace Dwg2Ugm.Tests
         }
 
         // D24: a large region of long thin loops (spokes about 200 * sqrt 2 / 2, skeleton over 3 times that) or a small
-        // region of flat loops counts; too little area, too short or too long spokes, or too few long loops do not.
+        // region of flat loops counts; too little area (each loop's area with its closing edge), too long spokes, or too
+        // few long loops do not.
         [Fact]
         public void StraightSkeletonEncap_LargeThinOrSmallFlatRegions()
         {
@@ -93,10 +94,11 @@ namespace Dwg2Ugm.Tests
             return pts;
         }
 
-        // A w x h box standing on the X axis at x, as the closed line-segment loop a drawing gives.
+        // A w x h box at (x, 50000), as the closed line-segment loop a drawing gives.
         public static List<LineSegment3d> Box(double x, double w, double h)
         {
-            var p = new[] { new Point3d(x, 0, 0), new Point3d(x, h, 0), new Point3d(x + w, h, 0), new Point3d(x + w, 0, 0) };
+            double y = 50000;
+            var p = new[] { new Point3d(x, y, 0), new Point3d(x, y + h, 0), new Point3d(x + w, y + h, 0), new Point3d(x + w, y, 0) };
             return Enumerable.Range(0, 4).Select(i => new LineSegment3d(p[i], p[(i + 1) % 4])).ToList();
         }
 

@@ -60,7 +60,9 @@ namespace Dwg2Ugm.Src.CGAL
             {
                 // Summed over all loops, so despite its name maxArea is the total area, not the
                 // largest one.
-                maxArea += SupportGeoSpace.CalcPolyArea(vertices_Loops[i]);
+                // CalcPolyArea counts the closing edge only when the last point repeats the first; loops from the
+                // line-segment overload come without it, so the first point is repeated here.
+                maxArea += SupportGeoSpace.CalcPolyArea(vertices_Loops[i].Concat(new[] { vertices_Loops[i][0] }).ToList());
             }
             double totalSkeLength = 0;
             int cnt_45 = 0;
