@@ -320,6 +320,11 @@ Partial Public Class FrmMain
         ' Index i holds TxtOutDir(i+1). BtnCls and BtnBrower depend on this order. Result_Count
         ' must not exceed these eight boxes.
         TextBox_Array = {TxtOutDir1, TxtOutDir2, TxtOutDir3, TxtOutDir4, TxtOutDir5, TxtOutDir6, TxtOutDir7, TxtOutDir8}
+        ' Mono shows a TextBox's own edit menu on right click until ContextMenu is set, even to
+        ' Nothing; then ContextMenuStrip1 opens on these boxes as on Windows.
+        For Each TxtN As TextBox In TextBox_Array
+            TxtN.ContextMenu = Nothing
+        Next
 
         ' 获取res文件夹路径
         Dim resPath As String = Path.Combine(AppPath, "res")
@@ -396,11 +401,13 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub BtnOpenSaveDir_Click(sender As Object, e As EventArgs) Handles BtnOpenSaveDir.Click
-        Process.Start("explorer.exe", SaveDir)
+        ' Mono parses the argument string as a shell would, where a backslash escapes; doubled ones
+        ' reach the program as single ones, and Windows reads a doubled separator as one.
+        Process.Start("explorer.exe", SaveDir.Replace("\", "\\"))
     End Sub
 
     Private Sub BtnOpenINI_Click(sender As Object, e As EventArgs) Handles BtnOpenINI.Click
-        Process.Start("notepad.exe", IniFile)
+        Process.Start("notepad.exe", IniFile.Replace("\", "\\"))
     End Sub
 
     Private Sub Chkbz_CheckedChanged(sender As Object, e As EventArgs) Handles Chkbz.CheckedChanged
