@@ -1,46 +1,15 @@
-Imports Xunit
-Imports System.IO
 Imports System.Reflection
 Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>
-''' For the report (V2) tests: the form as the program makes it, EvveTix's module members, result
-''' folders laid out the way the generator reads them, and the made .docx read back with OpenXml.
+''' For the report (V2) tests, beside Ui: result folders laid out the way the generator reads them,
+''' the form filled for a report, and the made .docx read back with OpenXml.
 ''' </summary>
 Module DocXUi
-    ReadOnly Asm As Assembly = GetType(FrmMain).Assembly
-    Const AnyStatic As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
-
-    ''' <summary>
-    ''' The default instance My.Forms.FrmMain (the one JsonInit reads), shown, with AppPath (res\,
-    ''' setting.ini) at the program's build copy beside the tests rather than the test host's folder.
-    ''' </summary>
-    Function MainForm() As FrmMain
-        Dim appDir As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd("/"c, "\"c)
-        SetField("Mdl_MyFunc", "AppPath", appDir)
-        SetField("Mdl_MyFunc", "IniFile", appDir & "\setting.ini")
-        Dim forms = Asm.GetType("EvveTix.My.MyProject").GetProperty("Forms", AnyStatic).GetValue(Nothing)
-        Dim f = CType(forms.GetType().GetProperty("FrmMain").GetValue(forms), FrmMain)
-        If Not f.Visible Then f.Show()
-        Application.DoEvents()
-        Return f
-    End Function
-
-    Function C(Of T As Control)(f As Form, name As String) As T
-        Return CType(f.Controls.Find(name, True)(0), T)
-    End Function
-
-    Function GetField(moduleName As String, name As String) As Object
-        Return Asm.GetType("EvveTix." & moduleName).GetField(name, AnyStatic).GetValue(Nothing)
-    End Function
-
-    Sub SetField(moduleName As String, name As String, value As Object)
-        Asm.GetType("EvveTix." & moduleName).GetField(name, AnyStatic).SetValue(Nothing, value)
-    End Sub
 
     Function CallDocX(name As String, ParamArray args As Object()) As Object
-        Return Asm.GetType("EvveTix.Mdl_DocX").GetMethod(name, AnyStatic).Invoke(Nothing, args)
+        Return GetType(EvveTix.FrmMain).Assembly.GetType("EvveTix.Mdl_DocX").GetMethod(name, BindingFlags.Static Or BindingFlags.Public).Invoke(Nothing, args)
     End Function
 
     ''' <summary>Picture files of one wall under the default naming rules of each chapter.</summary>
@@ -74,42 +43,35 @@ Module DocXUi
     End Function
 
     ''' <summary>
-    ''' Resets the form (BtnCls), fills the companies, project, date and the given folders, saves
-    ''' into a new folder under root; mm---&gt;cm, no weighted average, no forced page breaks.
+    ''' Starts the form with the companies, project, date and the given folders, mm---&gt;cm, no
+    ''' forced page breaks, saving into root/save/ (SaveDir goes back when the form is disposed).
     ''' </summary>
-    Function Prepare(root As String, ParamArray folders As String()) As FrmMain
-        Dim f = MainForm()
-        C(Of Button)(f, "BtnCls").PerformClick()
-        For i As Integer = 1 To 8
-            C(Of TextBox)(f, "TxtOutDir" & i).Text = If(i <= folders.Length, folders(i - 1), "")
+    Function Prepare(root As String, ParamArray folders As String()) As EvveTix.FrmMain
+        Dim f = Open()
+        For i As Integer = 1 To folders.Length
+            Ctl(Of TextBox)(f, "TxtOutDir" & i).Text = folders(i - 1)
         Next
-        C(Of TextBox)(f, "TxtJSDW").Text = "建设A"
-        C(Of TextBox)(f, "TxtSGDW").Text = "施工B"
-        C(Of TextBox)(f, "TxtJCDW").Text = "检测C"
-        C(Of TextBox)(f, "TxtJLDW").Text = "监理D"
-        C(Of TextBox)(f, "Txt_ProjectName").Text = "测试项目"
-        C(Of TextBox)(f, "TxtCheckDate").Text = "2026年12月15日"
-        C(Of ComboBox)(f, "Cmb_UnitConversion").SelectedIndex = -1
-        C(Of ComboBox)(f, "Cmb_UnitConversion").SelectedIndex = 0
-        C(Of CheckBox)(f, "ChkForcePagebreak").Checked = False
+        Ctl(Of TextBox)(f, "TxtJSDW").Text = "建设A"
+        Ctl(Of TextBox)(f, "TxtSGDW").Text = "施工B"
+        Ctl(Of TextBox)(f, "TxtJCDW").Text = "检测C"
+        Ctl(Of TextBox)(f, "TxtJLDW").Text = "监理D"
+        Ctl(Of TextBox)(f, "Txt_ProjectName").Text = "测试项目"
+        Ctl(Of TextBox)(f, "TxtCheckDate").Text = "2026年12月15日"
+        Ctl(Of ComboBox)(f, "Cmb_UnitConversion").SelectedIndex = 0
+        Chk(f, "ChkForcePagebreak").Checked = False
+        Dim saveDirBefore = GetVar("Mdl_MyFunc", "SaveDir")
+        AddHandler f.Disposed, Sub() SetVar("Mdl_MyFunc", "SaveDir", saveDirBefore)
         Dim save As String = Path.Combine(root, "save") & "/"
         Directory.CreateDirectory(save)
-        SetField("Mdl_MyFunc", "SaveDir", save)
+        SetVar("Mdl_MyFunc", "SaveDir", save)
         Return f
     End Function
 
-    Function NewRoot() As String
-        Dim root = Path.Combine(Path.GetTempPath(), "evvetix-docx-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(root)
-        Return root
-    End Function
-
     ''' <summary>Presses 生成报告 and returns the one .docx made in the save folder.</summary>
-    Function Make(f As FrmMain) As String
-        C(Of Button)(f, "BtnMake").PerformClick()
-        Application.DoEvents()
-        Dim made = Directory.GetFiles(CStr(GetField("Mdl_MyFunc", "SaveDir")), "*.docx")
-        Assert.True(made.Length = 1, C(Of Label)(f, "TxtStatus").Text)
+    Function Make(f As EvveTix.FrmMain) As String
+        Click(f, "BtnMake")
+        Dim made = Directory.GetFiles(CStr(GetVar("Mdl_MyFunc", "SaveDir")), "*.docx")
+        Assert.True(made.Length = 1, Txt(f, "TxtStatus"))
         Return made(0)
     End Function
 
