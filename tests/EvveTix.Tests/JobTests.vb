@@ -222,7 +222,7 @@ Public Class JobTests
             Environment.SetEnvironmentVariable("PATH", oldPath)
         End Try
         Dim lines = File.ReadAllLines(log)
-        Assert.Contains("explorer.exe D:\外立面报告\", lines)
+        Assert.Contains("explorer.exe " & CStr(GetVar("Mdl_MyFunc", "SaveDir")), lines)
         Assert.Contains("notepad.exe " & Dir & "\setting.ini", lines)
     End Sub
 

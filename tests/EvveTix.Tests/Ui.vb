@@ -48,6 +48,9 @@ Module Ui
         Dim app = myProject.GetProperty("Application", Any).GetValue(Nothing)
         app.GetType().GetProperty("InternalCommandLine", Any).SetValue(app, New ReadOnlyCollection(Of String)(args))
         Dim forms = myProject.GetProperty("Forms", Any).GetValue(Nothing)
+        ' A window still open from an earlier test is closed, so the program starts afresh.
+        Dim earlier = CType(forms.GetType().GetField("m_FrmMain", Any).GetValue(forms), Form)
+        If earlier IsNot Nothing Then earlier.Dispose()
         Dim f = CType(forms.GetType().GetProperty("FrmMain", Any).GetValue(forms), EvveTix.FrmMain)
         f.Show()
         Application.DoEvents()
