@@ -232,9 +232,9 @@ Public Class JobTests
             Click(f, "Btn_2In1")
             Dim pen = Ctl(Of NumericUpDown)(f, "Nud_PenWidth")
             Dim scale = Ctl(Of NumericUpDown)(f, "Nud_Scale")
-            Holding(Keys.Control, Sub() Raise(f, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, 120)))
+            Holding(f, Keys.Control, Sub() Raise(f, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, 120)))
             Assert.Equal(3D, scale.Value)
-            Holding(Keys.Alt, Sub() Raise(f, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, -120)))
+            Holding(f, Keys.Alt, Sub() Raise(f, "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 10, 10, -120)))
             Assert.Equal(3D, pen.Value)
             pen.Value = 9
             Ctl(Of TextBox)(f, "Txt21_XY").Text = "20,20"

@@ -158,11 +158,13 @@ Module Ui
     Private Declare Function XTestFakeButtonEvent Lib "libXtst.so.6" (display As IntPtr, button As Integer, isPress As Boolean, delay As IntPtr) As Integer
     Private Declare Function XTestFakeKeyEvent Lib "libXtst.so.6" (display As IntPtr, keycode As Integer, isPress As Boolean, delay As IntPtr) As Integer
 
-    ''' <summary>Holds Ctrl or Alt down on the X display (a real key press) while act runs.</summary>
-    Sub Holding(modifier As Keys, act As Action)
+    ''' <summary>Holds Ctrl or Alt down on the X display (a real key press, pointer on the form) while act runs.</summary>
+    Sub Holding(f As Form, modifier As Keys, act As Action)
         Dim d = XOpenDisplay(IntPtr.Zero)
         Dim code = XKeysymToKeycode(d, New IntPtr(If(modifier = Keys.Control, &HFFE3, &HFFE9)))
+        Dim at = f.PointToScreen(New Point(f.ClientSize.Width \ 2, f.ClientSize.Height \ 2))
         Try
+            XTestFakeMotionEvent(d, -1, at.X, at.Y, IntPtr.Zero)
             XTestFakeKeyEvent(d, code, True, IntPtr.Zero)
             XFlush(d)
             WaitFor(Function() Control.ModifierKeys = modifier)
