@@ -14,13 +14,14 @@ if ! (exec 3<>/dev/tcp/127.0.0.1/1883) 2>/dev/null; then
   mosquitto -p 1883 >/dev/null 2>&1 & mosq=$!
 fi
 trap 'kill $xvfb $mosq 2>/dev/null' EXIT
+for i in $(seq 50); do [ -e /tmp/.X11-unix/X$n ] && break; sleep 0.2; done
 sleep 1
 
 passed=0; failed=0; broken=0
 for proj in tests/*/*.csproj tests/*/*.vbproj; do
   [ -f "$proj" ] || continue
   log=$(mktemp)
-  dotnet test "$proj" --no-build -nologo 2>&1 | tee "$log"
+  timeout 1200 dotnet test "$proj" --no-build -nologo 2>&1 | tee "$log"
   line=$(grep -E '(Passed|Failed)!' "$log" | tail -1)
   if [ -z "$line" ]; then broken=$((broken+1)); failed=$((failed+1)); echo "no result from $proj"; continue; fi
   p=$(sed -E 's/.*Passed: *([0-9]+).*/\1/' <<<"$line"); f=$(sed -E 's/.*Failed: *([0-9]+),.*/\1/' <<<"$line")
