@@ -3,8 +3,5 @@ namespace Emgu.CV.Structure
 {
     public struct Bgr
     {
-        public double Blue;
-        public double Green;
-        public double Red;
     }
 }

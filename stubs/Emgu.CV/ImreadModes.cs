@@ -4,7 +4,6 @@ namespace Emgu.CV.CvEnum
     public enum ImreadModes
     {
         Unchanged = -1,
-        Grayscale = 0,
         Color = 1
     }
 }

@@ -4,7 +4,7 @@ using Emgu.CV.CvEnum;
 
 namespace Emgu.CV
 {
-    public class Mat : System.IDisposable
+    public class Mat
     {
         internal OpenCvSharp.Mat Inner;
 
@@ -30,12 +30,5 @@ namespace Emgu.CV
         public int Height => Inner.Rows;
 
         public System.Drawing.Size Size => new System.Drawing.Size(Inner.Cols, Inner.Rows);
-
-        public int NumberOfChannels => Inner.Channels();
-
-        public void Dispose()
-        {
-            Inner.Dispose();
-        }
     }
 }
