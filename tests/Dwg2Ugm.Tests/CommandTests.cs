@@ -182,13 +182,18 @@ namespace Dwg2Ugm.Tests
             }
         }
 
-        // D15, D20: a storage key from the cloud, then the object downloaded: TestHttp into the plug-in folder,
-        // TestDownload to the fixed desktop path.
+        // D15: TestHttp fetches a storage key from the cloud and downloads the object into the plug-in folder.
         [Fact]
-        public void TestHttpAndTestDownload_FetchObjectsWithCloudKey()
+        public void TestHttp_DownloadsObjectWithCloudKey()
         {
             Assert.Equal("GSCAD-DRAWING 1\n# object dwg/2d6bd5de14f4139474163b414164efd9.dwg\n",
                 File.ReadAllText(Path.Combine(mRuns.Site.DllDir, "2d6bd5de14f4139474163b414164efd9.dwg")));
+        }
+
+        // D20: TestDownload (key, then object) to the fixed desktop path, logged.
+        [Fact]
+        public void TestDownload_DownloadsObjectToDesktop()
+        {
             Assert.Equal("GSCAD-DRAWING 1\n# object dwg/0c636fac69b4c3e2a6f9c3cee6a30a75.dwg\n",
                 File.ReadAllText(Path.Combine(mRuns.Desktop, "testDownload.dwg")));
             Assert.Contains("Get AliyunKey success.", mRuns.Site.Log);
