@@ -33,9 +33,13 @@ namespace Dwg2Ugm.Tests
             }
             tiles.Append("CIRCLE center=400000,400000 radius=1000\n");
             File.WriteAllText(TilesDwg, tiles.ToString());
+            string notDrawing = Path.Combine(Site.Root, "plots", "real.dwg");
+            File.WriteAllText(notDrawing, "AC1032 binary drawing");
             Output = Site.Gcad("UWindowDwg2Img", ImgDwg, "png", "4000,3000", "0,0",
                 "UWindowDwg2Img", ImgDwg, "pdf", "",
-                "UWindowDwg2Imgs", TilesDwg, "quit");
+                "UWindowDwg2Imgs", TilesDwg,
+                "UWindowDwg2Img", Path.Combine(Site.Root, "plots", "missing.dwg"),
+                "UWindowDwg2Imgs", notDrawing, "quit");
         }
 
         public string Result(string dwgName, string endsWith) =>
@@ -118,6 +122,16 @@ namespace Dwg2Ugm.Tests
                     Assert.Contains(Pixels(tile), c => c.R > 200 && c.G < 100);
                 }
             });
+        }
+
+        // A drawing path that does not exist, or a file that is no drawing, ends the command with a failure and no file.
+        [Fact]
+        public void ImageCommands_MissingOrUnreadableDrawing_Fail()
+        {
+            Assert.Contains("Fail:Not exist .dwg with this path", mPlots.Output);
+            Assert.Contains("Fail:Read .dwg failed", mPlots.Output);
+            Assert.Empty(Directory.GetFiles(Path.Combine(mPlots.Site.Root, "plots"), "real_*"));
+            Assert.False(Directory.Exists(Path.Combine(mPlots.Site.Root, "plots", "real")));
         }
 
         // Tile grid: counts rounded up to even, laid from the truncated centre; an empty box gives no tile.
