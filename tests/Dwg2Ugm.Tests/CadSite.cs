@@ -26,7 +26,7 @@ namespace Dwg2Ugm.Tests
         public readonly List<string> CloudLines = new List<string>();
         private readonly Process mCloud;
 
-        public CadSite(string mode, string dllFolder = "Dwg2UgmDll_GstarCAD")
+        public CadSite(string mode, string dllFolder = "Dwg2UgmDll_Gstar2024")
         {
             CadDir = Path.Combine(Root, "浩辰CAD2024");
             PlugInDir = Path.Combine(Root, "CADPlugIn");
@@ -34,7 +34,7 @@ namespace Dwg2Ugm.Tests
             Store = Path.Combine(Root, "oss");
             Registry = Path.Combine(Root, "registry");
             Copy(Path.Combine(Repo, "stubs", "GcadHost", "bin", "Debug", "net48"), CadDir);
-            Copy(Path.Combine(Repo, "003_Dwg2Ugm", "bin", "CADPlugIn", "Dwg2UgmDll_GstarCAD"), DllDir);
+            Copy(Path.Combine(Repo, "003_Dwg2Ugm", "bin", "CADPlugIn", "Dwg2UgmDll_Gstar2024"), DllDir);
             Copy(Path.Combine(Repo, "003_Dwg2Ugm", "bin", "CADPlugIn", "Encap4PctaDll"), Path.Combine(PlugInDir, "Encap4PctaDll"));
 
             int port = FreePort();

@@ -30,7 +30,7 @@ namespace Dwg2Ugm.Tests
             mTemp_FolderPath = Path.Combine(Path.GetTempPath(), "Dwg2Ugm.Tests_" + Guid.NewGuid().ToString("N"));
             mCADPlugIn_FolderPath = Path.Combine(mTemp_FolderPath, "CADPlugIn");
             CopyLayout(installed, mCADPlugIn_FolderPath);
-            mDwg2UgmDll_FolderPath = Path.Combine(mCADPlugIn_FolderPath, "Dwg2UgmDll_GstarCAD");
+            mDwg2UgmDll_FolderPath = Path.Combine(mCADPlugIn_FolderPath, "Dwg2UgmDll_Gstar2024");
 
             mPlugIn = Assembly.LoadFrom(Path.Combine(mDwg2UgmDll_FolderPath, "Dwg2Ugm.dll"));
             AppDomain.CurrentDomain.AssemblyResolve += (s, e) => new AssemblyName(e.Name).Name == "Dwg2Ugm" ? mPlugIn : null;
