@@ -61,8 +61,8 @@ Partial Module Mdl_DocX
     Private Function ReplaceFunc(ByVal findStr As String) As String
 
         ' _replacePatterns must be assigned before either regex replacement runs, or this lookup
-        ' fails on Nothing. A key that is not in the dictionary is written back unchanged and, as
-        ' the result replaces the whole match, loses its ${} or <> marks.
+        ' fails on Nothing. A key that is not in the dictionary is written back unchanged, so
+        ' unknown placeholders survive the pass.
         If _replacePatterns.ContainsKey(findStr) Then
             Return _replacePatterns.Item(findStr)
         End If

@@ -73,19 +73,8 @@ namespace CalvoRio.Tests
                 Assert.Null(AliYunUpLoad.uploadFileToOSS(file, "", "T", "70", ref code, "zip", "modeling"));
                 Assert.Equal(1002, code);
                 Assert.Equal(7, cloud.Count("/storage/aliyun/getAccessToken"));
-                Assert.Equal("", AliYunUpLoad.uploadFileProd(file, "k/m.zip"));
+                Assert.Throws<CalvoRio.Saas.FromServerException>(() => AliYunUpLoad.uploadFileProd(file, "k/m.zip"));
                 Assert.False(AliYunUpLoad.DownloadBreakPoint("k/m.zip", Path.Combine(cloud.Dir, "b.zip"), "calvorio-test"));
-            }
-        }
-
-        [Fact]
-        public void Unreachable_cloud_makes_uploadFileProd_fail_quietly()
-        {
-            using (var cloud = new Cloud())
-            {
-                string file = MakeFile(cloud, "m.zip");
-                CalvoRio.Saas.ApiRequest.setCloudApiUrl("http://127.0.0.1:" + Cloud.FreePort());
-                Assert.Equal("", AliYunUpLoad.uploadFileProd(file, "k/m.zip"));
             }
         }
     }

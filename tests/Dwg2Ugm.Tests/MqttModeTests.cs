@@ -15,7 +15,8 @@ namespace Dwg2Ugm.Tests
     {
         // D2: gcad.exe with GlobalConfig's mode MQTT (it pumps WinForms messages: needs the display test.sh starts) takes
         // tasks from the broker on 127.0.0.1:1883; the drawing comes from the object store, the graph goes back to
-        // it, and "finish" carries each task's time stamp and end state. A failed task does not stop the next one.
+        // it, and "finish" carries each task's time stamp and end state. A message naming no drawing is dropped; a
+        // failed task does not stop the next one.
         [Fact]
         public void MqttTasks_FetchConvertUploadAndPublishFinish()
         {
@@ -37,6 +38,7 @@ namespace Dwg2Ugm.Tests
                     };
                     requester.Connect("Dwg2Ugm.Tests.Mqtt");
                     requester.Subscribe(new[] { "finish" }, new[] { MqttMsgBase.QOS_LEVEL_AT_LEAST_ONCE });
+                    Publish(requester, "{\"timeStamp\":\"m-0\",\"rowId\":\"no drawing\"}");
                     Publish(requester, "{\"timeStamp\":\"m-1\",\"dwgAlyPath\":\"dwg/none.dwg\",\"rowId\":\"M1\",\"reqOrigin\":\"Old\"," +
                         "\"reqSrc\":\"ApartCombi\",\"drawingType\":\"Architecture\"}");
                     Publish(requester, "{\"timeStamp\":\"m-2\",\"dwgAlyPath\":\"dwg/plan.dwg\",\"rectUserInput\":[[-2500,-2500,0],[14500,10500,0]]," +

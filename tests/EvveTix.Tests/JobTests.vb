@@ -141,10 +141,11 @@ Public Class JobTests
         File.Delete(IniPath)
         Using f = Open()
             Dim units = Ctl(Of ComboBox)(f, "Cmb_UnitConversion")
+            units.SelectedIndex = 0
             units.SelectedIndex = 2
             Assert.Equal(0.001F, CSng(GetVar("Mdl_MyFunc", "UnitScale")), 6)
             Assert.Equal("mm--->m", CStr(GetVar("Mdl_MyFunc", "UnitConversionString")))
-            Assert.Contains("单位转换=2", File.ReadAllText(IniPath))
+            Assert.Equal({"单位转换=2"}, File.ReadAllLines(IniPath).Where(Function(l) l.StartsWith("单位转换")).ToArray())
         End Using
         Using f = Open()
             Assert.Equal(2, Ctl(Of ComboBox)(f, "Cmb_UnitConversion").SelectedIndex)

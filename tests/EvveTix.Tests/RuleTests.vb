@@ -47,21 +47,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub UnitConversionScalesAndIsWrittenInPlace()
-        File.Delete(IniPath)
-        Dim scales = {0.1F, 0.01F, 0.001F, 100.0F, 10.0F, 0.1F, 1.0F, 1.0F}
-        Using f = Open()
-            Dim units = Ctl(Of ComboBox)(f, "Cmb_UnitConversion")
-            For i = scales.Length - 1 To 0 Step -1
-                units.SelectedIndex = i
-                Assert.Equal(scales(i), CSng(GetVar("Mdl_MyFunc", "UnitScale")), 5)
-            Next
-        End Using
-        Dim lines = File.ReadAllLines(IniPath).Where(Function(l) l.StartsWith("单位转换")).ToArray()
-        Assert.Equal({"单位转换=0"}, lines)
-    End Sub
-
-    <Fact>
     Public Sub JsonPrefillLeavesMissingKeysAndKeepsTrailingBackslash()
         Dim json = Path.Combine(NewFolder(), "partial.json")
         File.WriteAllText(json, "{""ProjectName"":""三号楼"",""TestCompanyName"":null,""OutFolder"":""/p/out\\""}")

@@ -1,7 +1,7 @@
 // Stand-in of the GstarCAD managed API (namespaces Gssoft.Gscad.ApplicationServices and .Core), written for this
 // project: the application (Idle event, system variables, documents) and documents. The CAD itself is not here:
-// the host program (stubs/GcadHost, gcad.exe) drives it through HostSession (hooks described in
-// /work/notes/gscad-split.txt).
+// the host program (stubs/GcadHost, gcad.exe) drives it through HostSession (hooks described in the README,
+// "The CAD host stand-in gcad.exe").
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -151,7 +151,7 @@ namespace Gssoft.Gscad.ApplicationServices
         }
     }
 
-    // The hooks the host program uses to play the CAD's part (see /work/notes/gscad-split.txt): where the command
+    // The hooks the host program uses to play the CAD's part (README, "The CAD host stand-in gcad.exe"): where the command
     // line reads and writes, the queue of typed input (SendStringToExecute), the Idle event and quitting.
     public static class HostSession
     {

@@ -1,7 +1,7 @@
 // Stand-in of the GstarCAD managed API (namespace Gssoft.Gscad.DatabaseServices), written for this project: the
 // drawing database with handles and ObjectIds, transactions, the default drawing (layer "0", *Model_Space,
 // *Paper_Space, layouts) and the drawing file. No DWG reader can be had, so ReadDwgFile/SaveAs read and write the
-// stand-in's plain text drawing format (DrawingFile.cs, described in /work/notes/readme-gscad.md).
+// stand-in's plain text drawing format (DrawingFile.cs, described in the README).
 using System;
 using System.Collections.Generic;
 using System.IO;

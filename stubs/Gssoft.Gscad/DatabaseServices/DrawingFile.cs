@@ -1,7 +1,7 @@
 // Stand-in of the GstarCAD managed API, written for this project: no DWG reader can be had, so the drawing files
 // the code opens and saves (x.dwg) hold the stand-in's own plain text drawing format, one record per line:
 //   KIND key=value key=value ...     values: numbers, points "x,y[,z]", text in "..." (\" \\ \n escapes)
-// The format is described for users in /work/notes/readme-gscad.md.
+// The format is described for users in the README, "The CAD API stand-in (stubs/Gssoft.Gscad) and its drawing file".
 using System;
 using System.Collections.Generic;
 using System.Globalization;

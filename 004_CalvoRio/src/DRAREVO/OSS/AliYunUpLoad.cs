@@ -424,15 +424,7 @@ namespace DRAREVO.OSS
 
             // Credentials come from the cloud service's token endpoint rather than AliYunHelper,
             // and the bucket is fixed below instead of read from config.
-            AliYunKeys resAccess = null;
-            try
-            {
-                resAccess = CalvoRio.Saas.ApiRequest.getAccessToken(ConfigurationManager.AppSettings["ProdCloudApiUrl"] ?? "https://api.cloud-service.example");
-            }
-            catch (Exception ex)
-            {
-                OutLog.info(string.Format("[AliYunUpLoad][uploadFileProd] getAccessToken failed Msg: {0}", ex.Message));
-            }
+            var resAccess = CalvoRio.Saas.ApiRequest.getAccessToken(ConfigurationManager.AppSettings["ProdCloudApiUrl"] ?? "https://api.cloud-service.example");
             if (null == resAccess)
             {
                 return string.Empty;

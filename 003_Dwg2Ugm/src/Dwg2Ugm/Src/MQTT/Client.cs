@@ -24,7 +24,7 @@ namespace Dwg2Ugm.Src.MQTT
     /// </summary>
     public static class Client
     {
-        public static string mTaskTopic = "task";
+        private static string mTaskTopic = "task";
 
         private static MqttClient mMqttClient;
 
@@ -151,7 +151,7 @@ namespace Dwg2Ugm.Src.MQTT
         /// <summary>
         /// Reads one task message; null when it is not a JSON object or names no drawing.
         /// </summary>
-        public static DrawingTaskParam ResolveTask(string msg)
+        private static DrawingTaskParam ResolveTask(string msg)
         {
             JObject task_JObj;
             try
