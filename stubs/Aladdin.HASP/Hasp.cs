@@ -14,24 +14,13 @@ namespace Aladdin.HASP
     {
         public HaspFeature(int feature)
         {
-            Feature = feature;
         }
-
-        public int Feature { get; }
     }
 
     public class Hasp : IDisposable
     {
         public Hasp(HaspFeature feature)
         {
-            Feature = feature;
-        }
-
-        public HaspFeature Feature { get; }
-
-        public bool IsLoggedIn()
-        {
-            return false;
         }
 
         public HaspStatus Login(string vendorCode, string scope)

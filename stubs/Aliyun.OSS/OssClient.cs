@@ -42,7 +42,7 @@ namespace Aliyun.OSS
         public OssObject GetObject(string bucketName, string key)
         {
             string path = store.ExistingObjectPath(bucketName, key);
-            return new OssObject(bucketName, key, new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read));
+            return new OssObject(new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read));
         }
 
         public bool DoesObjectExist(string bucketName, string key)

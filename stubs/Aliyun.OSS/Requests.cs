@@ -39,15 +39,11 @@ namespace Aliyun.OSS
 
     public class OssObject : IDisposable
     {
-        internal OssObject(string bucketName, string key, Stream content)
+        internal OssObject(Stream content)
         {
-            BucketName = bucketName;
-            Key = key;
             Content = content;
         }
 
-        public string BucketName { get; }
-        public string Key { get; }
         public Stream Content { get; }
 
         public void Dispose()
@@ -60,18 +56,11 @@ namespace Aliyun.OSS
     {
         Private,
         PublicRead,
-        PublicReadWrite,
         Default
     }
 
     public class StreamTransferProgressArgs : EventArgs
     {
-        public StreamTransferProgressArgs(long transferredBytes, long totalBytes)
-        {
-            TransferredBytes = transferredBytes;
-            TotalBytes = totalBytes;
-        }
-
         public long TransferredBytes { get; }
         public long TotalBytes { get; }
     }

@@ -62,7 +62,7 @@ namespace CloudServer
             string value = Form[name];
             if (string.IsNullOrEmpty(value))
             {
-                throw new CloudError("10004", "缺少参数:" + name);
+                throw new CloudError(Server.CodeMissing, "缺少参数:" + name);
             }
             return value;
         }

@@ -17,11 +17,7 @@ namespace uPLibrary.Networking.M2Mqtt
 {
     public enum MqttSslProtocols
     {
-        None,
-        SSLv3,
-        TLSv1_0,
-        TLSv1_1,
-        TLSv1_2
+        None
     }
 
     public class MqttClient
@@ -77,11 +73,6 @@ namespace uPLibrary.Networking.M2Mqtt
         public byte Connect(string clientId)
         {
             return Connect(clientId, null, null, true, 60);
-        }
-
-        public byte Connect(string clientId, string username, string password)
-        {
-            return Connect(clientId, username, password, true, 60);
         }
 
         public byte Connect(string clientId, string username, string password, bool cleanSession, ushort keepAlivePeriod)
@@ -167,11 +158,6 @@ namespace uPLibrary.Networking.M2Mqtt
             return id;
         }
 
-        public ushort Publish(string topic, byte[] message)
-        {
-            return Publish(topic, message, MqttMsgBase.QOS_LEVEL_AT_MOST_ONCE, false);
-        }
-
         public ushort Publish(string topic, byte[] message, byte qosLevel, bool retain)
         {
             if (qosLevel > MqttMsgBase.QOS_LEVEL_EXACTLY_ONCE)
@@ -188,21 +174,19 @@ namespace uPLibrary.Networking.M2Mqtt
             }
             body.Write(message, 0, message.Length);
             int header = (PUBLISH << 4) | (qosLevel << 1) | (retain ? 1 : 0);
-            bool published = true;
             if (qosLevel == 0)
             {
                 Send(header, body.ToArray());
             }
             else if (qosLevel == 1)
             {
-                published = Await(id, header, body.ToArray(), PUBACK);
+                Await(id, header, body.ToArray(), PUBACK);
             }
-            else
+            else if (Await(id, header, body.ToArray(), PUBREC))
             {
-                published = Await(id, header, body.ToArray(), PUBREC)
-                    && Await(id, (PUBREL << 4) | 0x02, new[] { (byte)(id >> 8), (byte)id }, PUBCOMP);
+                Await(id, (PUBREL << 4) | 0x02, new[] { (byte)(id >> 8), (byte)id }, PUBCOMP);
             }
-            Raise(() => MqttMsgPublished?.Invoke(this, new MqttMsgPublishedEventArgs(id, published)));
+            Raise(() => MqttMsgPublished?.Invoke(this, new MqttMsgPublishedEventArgs()));
             return id;
         }
 
@@ -287,7 +271,7 @@ namespace uPLibrary.Networking.M2Mqtt
             }
             if (deliver)
             {
-                var args = new MqttMsgPublishEventArgs(topic, message, (header & 0x08) != 0, (byte)qos, (header & 0x01) != 0);
+                var args = new MqttMsgPublishEventArgs(topic, message);
                 Raise(() => MqttMsgPublishReceived?.Invoke(this, args));
             }
         }

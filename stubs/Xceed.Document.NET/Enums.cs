@@ -8,7 +8,7 @@ namespace Xceed.Document.NET
     public enum AutoFit { Contents, Window, ColumnWidth, Fixed }
     public enum TableBorderType { Top, Bottom, Left, Right, InsideH, InsideV }
     // Border widths in eighths of a point: one = 2 (1/4 pt) ... nine = 48 (6 pt).
-    public enum BorderSize { one = 2, two = 4, three = 6, four = 8, five = 12, six = 18, seven = 24, eight = 36, nine = 48 }
+    public enum BorderSize { one = 2, two = 4, three = 6, four = 8, five = 12, eight = 36, nine = 48 }
     public enum VerticalAlignment { Top, Center, Bottom }
     public enum Alignment { left, center, right, both }
 

@@ -79,7 +79,6 @@ namespace Gssoft.Gscad.ApplicationServices
         public string Name { get; }
         public Database Database { get; private set; }
         public Editor Editor { get; }
-        public bool IsActive { get { return Core.Application.mDocuments.MdiActiveDocument == this; } }
 
         public void CloseAndDiscard()
         {
@@ -105,19 +104,12 @@ namespace Gssoft.Gscad.ApplicationServices
 
         public Document MdiActiveDocument { get; set; }
 
-        public int Count { get { return mDocs.Count; } }
-
         // Opens a drawing (the stand-in's text drawing file under the given name) and makes it the active document.
         public object AppContextOpenDocument(string fileName)
         {
             Database db = new Database(false, false);
             db.ReadDwgFile(fileName, FileShare.ReadWrite, true, "");
             return Add(new Document(Path.GetFullPath(fileName), db));
-        }
-
-        public Document Open(string fileName, bool forReadOnly)
-        {
-            return (Document)AppContextOpenDocument(fileName);
         }
 
         // A new empty drawing named DrawingN.dwg.
@@ -140,11 +132,6 @@ namespace Gssoft.Gscad.ApplicationServices
             if (MdiActiveDocument == doc) MdiActiveDocument = mDocs.LastOrDefault();
         }
 
-        public Document GetDocument(Database db)
-        {
-            return mDocs.FirstOrDefault(d => d.Database == db);
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mDocs.ToList().GetEnumerator();
@@ -165,9 +152,6 @@ namespace Gssoft.Gscad.ApplicationServices
 
         // Set when "quit" was asked for, by SendStringToExecute or typed; the host ends.
         public static bool QuitRequested { get; set; }
-
-        // Raised for each line read from the input (typed commands and prompt answers), so the host can echo it.
-        public static event Action<string> LineRead;
 
         internal static void Queue(string text)
         {
@@ -192,13 +176,7 @@ namespace Gssoft.Gscad.ApplicationServices
                 line = mQueued.Count > 0 ? mQueued.Dequeue() : null;
             }
             if (line == null) line = Input.ReadLine();
-            if (line != null) LineRead?.Invoke(line);
             return line;
-        }
-
-        public static bool HasQueuedInput
-        {
-            get { lock (mQueued) return mQueued.Count > 0; }
         }
 
         // Raises Application.Idle once for every handler subscribed now (handlers may unsubscribe themselves).
@@ -211,8 +189,6 @@ namespace Gssoft.Gscad.ApplicationServices
                 h(null, EventArgs.Empty);
             }
         }
-
-        public static bool HasIdleHandlers { get { return Core.Application.mIdle != null; } }
 
         // Opens the first empty drawing (Drawing1.dwg) as the CAD does at start.
         public static Document NewDocument()

@@ -10,8 +10,6 @@ namespace Gssoft.Gscad.Colors
         ByBlock = 0xC1,
         ByColor = 0xC2,
         ByAci = 0xC3,
-        ByPen = 0xC4,
-        Foreground = 0xC5,
         None = 0xC8,
     }
 
@@ -88,8 +86,6 @@ namespace Gssoft.Gscad.Colors
             get { return ColorMethod == ColorMethod.ByColor ? (short)-1 : mIndex; }
         }
 
-        public bool IsByAci { get { return ColorMethod == ColorMethod.ByAci; } }
-        public bool IsByLayer { get { return ColorMethod == ColorMethod.ByLayer; } }
         public bool IsByColor { get { return ColorMethod == ColorMethod.ByColor; } }
 
         public override string ToString()
@@ -104,11 +100,8 @@ namespace Gssoft.Gscad.Colors
 
     public struct Transparency
     {
-        public byte Alpha { get; }
-
         public Transparency(byte alpha)
         {
-            Alpha = alpha;
         }
     }
 

@@ -36,9 +36,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public override Point3d EndPoint { get; set; }
         public Vector3d Normal { get; set; }
         public double Thickness { get; set; }
-        public Vector3d Delta { get { return G.Sub(EndPoint, StartPoint); } }
-        public double Length { get { return G.Dist(StartPoint, EndPoint); } }
-        public double Angle { get { return G.AngleInEcs(Normal, Delta); } }
 
         public override Extents3d GeometricExtents { get { return G.Of(new[] { StartPoint, EndPoint }); } }
 
@@ -61,11 +58,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public class Circle : Curve
     {
-        public Circle()
-        {
-            Normal = G.Z;
-        }
-
         public Circle(Point3d center, Vector3d normal, double radius)
         {
             Center = center;
@@ -76,8 +68,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public Point3d Center { get; set; }
         public Vector3d Normal { get; set; }
         public double Radius { get; set; }
-        public double Diameter { get { return 2 * Radius; } }
-        public double Circumference { get { return 2 * Math.PI * Radius; } }
         public override Point3d StartPoint { get { return G.Add(Center, G.Mul(G.EcsX(Normal), Radius)); } }
         public override Point3d EndPoint { get { return StartPoint; } }
         public override double EndParam { get { return 2 * Math.PI; } }
@@ -106,16 +96,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public class Arc : Curve
     {
-        public Arc()
-        {
-            Normal = G.Z;
-        }
-
-        public Arc(Point3d center, double radius, double startAngle, double endAngle)
-            : this(center, G.Z, radius, startAngle, endAngle)
-        {
-        }
-
         public Arc(Point3d center, Vector3d normal, double radius, double startAngle, double endAngle)
         {
             Center = center;
@@ -141,7 +121,6 @@ namespace Gssoft.Gscad.DatabaseServices
             }
         }
 
-        public double Length { get { return Radius * TotalAngle; } }
         public override double StartParam { get { return StartAngle; } }
         public override double EndParam { get { return StartAngle + TotalAngle; } }
         public override Point3d StartPoint { get { return PointAt(StartAngle); } }
@@ -179,14 +158,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public class Ellipse : Curve
     {
-        public Ellipse()
-        {
-            Normal = G.Z;
-            MajorAxis = new Vector3d(1, 0, 0);
-            RadiusRatio = 1;
-            EndParam2 = 2 * Math.PI;
-        }
-
         // startAngle/endAngle are angles from the major axis; they are kept as parameters as in the CAD.
         public Ellipse(Point3d center, Vector3d unitNormal, Vector3d majorAxis, double radiusRatio, double startAngle, double endAngle)
         {
@@ -266,7 +237,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public Vector3d Normal { get; set; }
         public double Elevation { get; set; }
-        public double Thickness { get; set; }
         public double ConstantWidth { get; set; }
         public int NumberOfVertices { get { return mVertices.Count; } }
         public override bool Closed { get { return mClosed; } set { mClosed = value; } }
@@ -284,11 +254,6 @@ namespace Gssoft.Gscad.DatabaseServices
             mVertices.Insert(index, new Vertex { Point = pt, Bulge = bulge, StartWidth = startWidth, EndWidth = endWidth });
         }
 
-        public void RemoveVertexAt(int index)
-        {
-            mVertices.RemoveAt(index);
-        }
-
         public Point2d GetPoint2dAt(int index)
         {
             return mVertices[index].Point;
@@ -300,27 +265,10 @@ namespace Gssoft.Gscad.DatabaseServices
             return G.EcsToWorld(Normal, p.X, p.Y, Elevation);
         }
 
-        public void SetPointAt(int index, Point2d pt)
-        {
-            Vertex v = mVertices[index];
-            v.Point = pt;
-            mVertices[index] = v;
-        }
-
         public double GetBulgeAt(int index)
         {
             return mVertices[index].Bulge;
         }
-
-        public void SetBulgeAt(int index, double bulge)
-        {
-            Vertex v = mVertices[index];
-            v.Bulge = bulge;
-            mVertices[index] = v;
-        }
-
-        public double GetStartWidthAt(int index) { return mVertices[index].StartWidth; }
-        public double GetEndWidthAt(int index) { return mVertices[index].EndWidth; }
 
         // Segment i runs from vertex i to vertex i+1 (to vertex 0 for the last one of a closed polyline).
         public SegmentType GetSegmentType(int index)
@@ -363,27 +311,6 @@ namespace Gssoft.Gscad.DatabaseServices
             SegmentEnds(index, SegmentType.Arc, out Point2d a, out Point2d b);
             Point2d m = G.BulgeMid(a, b, mVertices[index].Bulge);
             return new CircularArc3d(G.EcsToWorld(Normal, a.X, a.Y, Elevation), G.EcsToWorld(Normal, m.X, m.Y, Elevation), G.EcsToWorld(Normal, b.X, b.Y, Elevation));
-        }
-
-        public double Length
-        {
-            get
-            {
-                double len = 0;
-                for (int i = 0; i < mVertices.Count; i++)
-                {
-                    SegmentType t = GetSegmentType(i);
-                    Point2d a = mVertices[i].Point, b = mVertices[(i + 1) % mVertices.Count].Point;
-                    if (t == SegmentType.Line) len += a.GetDistanceTo(b);
-                    else if (t == SegmentType.Arc)
-                    {
-                        double sweep = 4 * Math.Atan(Math.Abs(mVertices[i].Bulge));
-                        double r = a.GetDistanceTo(b) / 2 / Math.Sin(sweep / 2);
-                        len += r * sweep;
-                    }
-                }
-                return len;
-            }
         }
 
         // The segments as separate lines and arcs, with this polyline's properties (the CAD's explode).
@@ -470,15 +397,6 @@ namespace Gssoft.Gscad.DatabaseServices
         {
         }
 
-        public Spline(Point3dCollection fitPoints, int order, double fitTolerance)
-        {
-            foreach (Point3d p in fitPoints) mPoints.Add(p);
-            Degree = order;
-        }
-
-        public int Degree { get; set; } = 3;
-        public int NumFitPoints { get { return mPoints.Count; } }
-        public Point3d GetFitPointAt(int index) { return mPoints[index]; }
         public override Point3d StartPoint { get { return mPoints[0]; } }
         public override Point3d EndPoint { get { return mPoints[mPoints.Count - 1]; } }
 
@@ -516,9 +434,6 @@ namespace Gssoft.Gscad.DatabaseServices
         {
         }
 
-        public int NumVertices { get { return mPoints.Count; } }
-        public Point3d VertexAt(int index) { return mPoints[index]; }
-        public int AppendVertex(Point3d vertex) { mPoints.Add(vertex); return mPoints.Count - 1; }
         public override Point3d StartPoint { get { return mPoints[0]; } }
         public override Point3d EndPoint { get { return mPoints[mPoints.Count - 1]; } }
         public Vector3d Normal { get; set; } = G.Z;

@@ -28,10 +28,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public override ObjectId Id { get { return ObjectId; } }
 
-        public bool IsNewObject { get { return false; } }
-        public bool IsWriteEnabled { get { return true; } }
-        public bool IsReadEnabled { get { return true; } }
-
         // The CAD class name; custom objects read from a drawing carry their own.
         internal string ClassNameOverride;
 
@@ -52,14 +48,6 @@ namespace Gssoft.Gscad.DatabaseServices
         }
 
         internal virtual void OnAttached()
-        {
-        }
-
-        public void UpgradeOpen()
-        {
-        }
-
-        public void DowngradeOpen()
         {
         }
 
@@ -105,13 +93,6 @@ namespace Gssoft.Gscad.DatabaseServices
                 groups[groups.Count - 1].Add(tv);
             }
             return groups;
-        }
-
-        public ResultBuffer GetXDataForApplication(string application)
-        {
-            if (mXData == null) return null;
-            List<TypedValue> group = SplitByApp(mXData.AsArray()).FirstOrDefault(g => g[0].Value as string == application);
-            return group == null ? null : new ResultBuffer(group.ToArray());
         }
 
         public void CreateExtensionDictionary()
@@ -198,11 +179,6 @@ namespace Gssoft.Gscad.DatabaseServices
             Value = value;
         }
 
-        public TypedValue(int typeCode)
-            : this(typeCode, null)
-        {
-        }
-
         public override string ToString()
         {
             return "(" + TypeCode + "," + Value + ")";
@@ -231,16 +207,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public TypedValue[] AsArray()
         {
             return mValues.ToArray();
-        }
-
-        // The pointer the CAD's C API hands out for a result-buffer chain: here a handle to a ResultBuffer.
-        public IntPtr UnmanagedObject
-        {
-            get
-            {
-                if (!mSelf.IsAllocated) mSelf = GCHandle.Alloc(this);
-                return GCHandle.ToIntPtr(mSelf);
-            }
         }
 
         public static ResultBuffer Create(IntPtr buffer, bool autoDelete)
@@ -280,21 +246,6 @@ namespace Gssoft.Gscad.DatabaseServices
             return mItems.Count - 1;
         }
 
-        public void Remove(DBObject value)
-        {
-            mItems.Remove(value);
-        }
-
-        public bool Contains(DBObject value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -309,30 +260,9 @@ namespace Gssoft.Gscad.DatabaseServices
         {
         }
 
-        public ObjectIdCollection(ObjectId[] values)
-        {
-            mItems.AddRange(values);
-        }
-
         public int Count { get { return mItems.Count; } }
 
         public ObjectId this[int index] { get { return mItems[index]; } }
-
-        public int Add(ObjectId value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public bool Contains(ObjectId value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public void Remove(ObjectId value)
-        {
-            mItems.Remove(value);
-        }
 
         public IEnumerator GetEnumerator()
         {
@@ -363,11 +293,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public bool Contains(string key)
         {
             return mEntries.Any(e => string.Equals(e.Key, key, StringComparison.OrdinalIgnoreCase));
-        }
-
-        public bool Contains(ObjectId id)
-        {
-            return mEntries.Any(e => e.Value == id);
         }
 
         public ObjectId GetAt(string key)
@@ -447,11 +372,6 @@ namespace Gssoft.Gscad.DatabaseServices
             return !GetRecordId(key).IsNull;
         }
 
-        public bool Has(ObjectId id)
-        {
-            return mRecords.Contains(id) && !id.IsErased;
-        }
-
         public ObjectId Add(SymbolTableRecord value)
         {
             if (Database == null) throw new Exception("eNoDatabase");
@@ -513,12 +433,9 @@ namespace Gssoft.Gscad.DatabaseServices
         public bool IsOff { get; set; }
         public bool IsFrozen { get; set; }
         public bool IsLocked { get; set; }
-        public bool IsPlottable { get; set; } = true;
 
         // Hidden layers are the anonymous ones whose name starts with '*', as in the CAD.
         public bool IsHidden { get { return Name != null && Name.StartsWith("*"); } }
-
-        public bool IsUsed { get { return true; } }
 
         public LineWeight LineWeight { get; set; } = LineWeight.ByLineWeightDefault;
 
@@ -533,23 +450,17 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public sealed class LinetypeTableRecord : SymbolTableRecord
     {
-        public string AsciiDescription { get; set; } = "";
     }
 
     public sealed class TextStyleTableRecord : SymbolTableRecord
     {
         public string FileName { get; set; } = "txt";
-        public string BigFontFileName { get; set; } = "";
         public double TextSize { get; set; }
         public double XScale { get; set; } = 1.0;
-        public double ObliquingAngle { get; set; }
     }
 
     public sealed class ViewportTableRecord : SymbolTableRecord
     {
-        public Point2d CenterPoint { get; set; }
-        public double Height { get; set; } = 100;
-        public double Width { get; set; } = 100;
     }
 
     public partial class PlotSettings : DBObject
@@ -570,19 +481,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public ObjectId BlockTableRecordId { get; internal set; }
         public int TabOrder { get; set; }
-        public bool TabSelected { get { return LayoutManager.Current.CurrentLayout == mName; } }
-
-        public ObjectIdCollection GetViewports()
-        {
-            ObjectIdCollection ids = new ObjectIdCollection();
-            BlockTableRecord btr = BlockTableRecordId.Target as BlockTableRecord;
-            if (btr == null || ModelType) return ids;
-            foreach (ObjectId id in btr)
-            {
-                if (id.Target is Viewport) ids.Add(id);
-            }
-            return ids;
-        }
     }
 
     public sealed class LayoutManager : RXObject
@@ -594,24 +492,6 @@ namespace Gssoft.Gscad.DatabaseServices
         }
 
         public static LayoutManager Current { get { return mCurrent; } }
-
-        public string CurrentLayout { get; set; } = "Model";
-
-        public int LayoutCount
-        {
-            get
-            {
-                Database db = HostApplicationServices.WorkingDatabase;
-                return db == null ? 0 : ((DBDictionary)db.LayoutDictionaryId.Target).Count;
-            }
-        }
-
-        public ObjectId GetLayoutId(string name)
-        {
-            Database db = HostApplicationServices.WorkingDatabase;
-            DBDictionary dict = db?.LayoutDictionaryId.Target as DBDictionary;
-            return dict != null && dict.Contains(name) ? dict.GetAt(name) : ObjectId.Null;
-        }
     }
 
     namespace Filters

@@ -14,16 +14,11 @@ namespace Gssoft.Gscad.DatabaseServices
     {
         ForRead = 0,
         ForWrite = 1,
-        ForNotify = 2,
     }
 
     public enum DwgVersion
     {
         Current = 29,
-        AC1015 = 23,
-        AC1021 = 27,
-        AC1024 = 29,
-        AC1027 = 31,
         AC1032 = 33,
         Newest = 33,
     }
@@ -32,7 +27,6 @@ namespace Gssoft.Gscad.DatabaseServices
     {
         Display = 0,
         Extents = 1,
-        Limits = 2,
         View = 3,
         Window = 4,
         Layout = 5,
@@ -111,13 +105,7 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public bool IsErased { get { DBObject o = Target; return o != null && o.IsErased; } }
 
-        public IntPtr OldIdPtr { get { return new IntPtr(mId); } }
-
         public Database Database { get { return Target?.Database; } }
-
-        public RXClass ObjectClass { get { return Target?.GetRXClass(); } }
-
-        public Handle Handle { get { DBObject o = Target; return o != null ? o.Handle : new Handle(0); } }
 
         public DBObject GetObject(OpenMode mode)
         {
@@ -194,7 +182,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public Point3d Ucsorg { get; set; }
         public Vector3d Ucsxdir { get; set; }
         public Vector3d Ucsydir { get; set; }
-        public bool TileMode { get; set; } = true;
 
         // The drawing extents: as stored in the file, else computed from the model space entities; an empty drawing
         // reports the CAD's inverted extents (1e20, -1e20).
@@ -210,11 +197,7 @@ namespace Gssoft.Gscad.DatabaseServices
             set { mExtmax = value; }
         }
 
-        public ObjectId CurrentSpaceId { get { return ModelSpaceId; } }
-
         internal ObjectId ModelSpaceId { get { return BlockTable?.GetRecordId(BlockTableRecord.ModelSpace) ?? ObjectId.Null; } }
-
-        internal ObjectId PaperSpaceId { get { return BlockTable?.GetRecordId(BlockTableRecord.PaperSpace) ?? ObjectId.Null; } }
 
         internal BlockTable BlockTable { get { return BlockTableId.Target as BlockTable; } }
         internal LayerTable LayerTable { get { return LayerTableId.Target as LayerTable; } }
@@ -245,8 +228,6 @@ namespace Gssoft.Gscad.DatabaseServices
         {
             return mByHandle.TryGetValue(objHandle.Value, out DBObject obj) ? obj.ObjectId : ObjectId.Null;
         }
-
-        internal IEnumerable<DBObject> Objects { get { return mByHandle.Values; } }
 
         private void Clear()
         {
@@ -355,15 +336,6 @@ namespace Gssoft.Gscad.DatabaseServices
             return tr;
         }
 
-        public Transaction TopTransaction { get { return mOpen.Count > 0 ? mOpen[mOpen.Count - 1] : null; } }
-
-        public int NumberOfActiveTransactions { get { return mOpen.Count; } }
-
-        public DBObject GetObject(ObjectId id, OpenMode mode)
-        {
-            return id.GetObject(mode);
-        }
-
         internal void Ended(Transaction tr)
         {
             mOpen.Remove(tr);
@@ -382,8 +354,6 @@ namespace Gssoft.Gscad.DatabaseServices
         {
             mManager = manager;
         }
-
-        public TransactionManager TransactionManager { get { return mManager; } }
 
         public DBObject GetObject(ObjectId id, OpenMode mode)
         {

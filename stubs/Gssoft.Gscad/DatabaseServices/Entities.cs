@@ -12,24 +12,6 @@ using Gssoft.Gscad.Runtime;
 
 namespace Gssoft.Gscad.DatabaseServices
 {
-    public enum TextHorizontalMode
-    {
-        TextLeft = 0,
-        TextCenter = 1,
-        TextRight = 2,
-        TextAlign = 3,
-        TextMid = 4,
-        TextFit = 5,
-    }
-
-    public enum TextVerticalMode
-    {
-        TextBase = 0,
-        TextBottom = 1,
-        TextVerticalMid = 2,
-        TextTop = 3,
-    }
-
     public class DBText : Entity
     {
         public DBText()
@@ -50,15 +32,7 @@ namespace Gssoft.Gscad.DatabaseServices
         public double Oblique { get; set; }
         public string TextString { get; set; }
         public Vector3d Normal { get; set; }
-        public TextHorizontalMode HorizontalMode { get; set; }
-        public TextVerticalMode VerticalMode { get; set; }
         public string TextStyleName { get; set; } = "Standard";
-
-        public ObjectId TextStyleId
-        {
-            get { return Database?.TextStyleTable?.GetRecordId(TextStyleName) ?? ObjectId.Null; }
-            set { TextStyleName = (value.Target as SymbolTableRecord)?.Name ?? "Standard"; }
-        }
 
         internal Vector3d Direction
         {
@@ -122,20 +96,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         protected override string DxfClassName { get { return "AcDbAttribute"; } }
 
-        public void SetAttributeFromBlock(AttributeDefinition definition, Matrix3d blockTransform)
-        {
-            SetPropertiesFrom(definition);
-            Tag = definition.Tag;
-            Invisible = definition.Invisible;
-            TextString = definition.TextString;
-            Position = definition.Position;
-            Height = definition.Height;
-            Rotation = definition.Rotation;
-            WidthFactor = definition.WidthFactor;
-            Normal = definition.Normal;
-            TransformBy(blockTransform);
-        }
-
         public override bool WorldDraw(WorldDraw wd)
         {
             return Invisible || base.WorldDraw(wd);
@@ -145,14 +105,6 @@ namespace Gssoft.Gscad.DatabaseServices
     public enum AttachmentPoint
     {
         TopLeft = 1,
-        TopCenter = 2,
-        TopRight = 3,
-        MiddleLeft = 4,
-        MiddleCenter = 5,
-        MiddleRight = 6,
-        BottomLeft = 7,
-        BottomCenter = 8,
-        BottomRight = 9,
     }
 
     // Multiline text; lines are separated by \P in Contents. Drawn and exploded as one DBText per line, the first
@@ -172,7 +124,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public double Width { get; set; }
         public double Rotation { get; set; }
         public Vector3d Normal { get; set; }
-        public AttachmentPoint Attachment { get; set; } = AttachmentPoint.TopLeft;
         public string TextStyleName { get; set; } = "Standard";
 
         public Vector3d Direction
@@ -291,8 +242,6 @@ namespace Gssoft.Gscad.DatabaseServices
         internal double ScaleX, ScaleY, ScaleZ;
 
         public string Name { get { return (BlockTableRecord.Target as BlockTableRecord)?.Name ?? ""; } }
-        public bool IsDynamicBlock { get { return false; } }
-        public ObjectId DynamicBlockTableRecord { get { return BlockTableRecord; } }
         public AttributeCollection AttributeCollection { get { return mAttributes; } }
 
         // Copies of the attributes of a cloned reference; they enter the database with it, as in the CAD.
@@ -416,7 +365,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public sealed class BlockTableRecord : SymbolTableRecord, IEnumerable<ObjectId>
     {
-        public const string ModelSpaceName = "*Model_Space";
         private readonly List<ObjectId> mEntities = new List<ObjectId>();
 
         public BlockTableRecord()
@@ -430,16 +378,12 @@ namespace Gssoft.Gscad.DatabaseServices
         public Point3d Origin { get; set; }
         public ObjectId LayoutId { get; internal set; }
         public bool IsLayout { get { return !LayoutId.IsNull; } }
-        public bool IsFromExternalReference { get { return false; } }
-        public string Comments { get; set; } = "";
 
         // Anonymous blocks are the *U, *D, *X... blocks the CAD makes (not the layout blocks).
         public bool IsAnonymous
         {
             get { return Name != null && Name.StartsWith("*") && !IsLayout && !Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) && !Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase); }
         }
-
-        public bool HasAttributeDefinitions { get { return Entities.Any(e => e is AttributeDefinition); } }
 
         public ObjectId AppendEntity(Entity entity)
         {
@@ -503,9 +447,7 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public enum HatchPatternType
     {
-        UserDefined = 0,
         PreDefined = 1,
-        CustomDefined = 2,
     }
 
     [Flags]
@@ -592,7 +534,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public HatchPatternType PatternType { get; private set; }
         public double PatternScale { get; set; }
         public double PatternAngle { get; set; }
-        public double PatternSpace { get; set; } = 1;
         public bool Associative { get; set; }
         public bool IsGradient { get; internal set; }
         public bool IsHatch { get { return !IsGradient; } }
@@ -752,11 +693,6 @@ namespace Gssoft.Gscad.DatabaseServices
             Normal = G.Z;
         }
 
-        public Solid(Point3d pointer1, Point3d pointer2, Point3d pointer3)
-            : this(pointer1, pointer2, pointer3, pointer3)
-        {
-        }
-
         public Solid(Point3d pointer1, Point3d pointer2, Point3d pointer3, Point3d pointer4)
             : this()
         {
@@ -764,16 +700,10 @@ namespace Gssoft.Gscad.DatabaseServices
         }
 
         public Vector3d Normal { get; set; }
-        public double Thickness { get; set; }
 
         public Point3d GetPointAt(short index)
         {
             return mPoints[index];
-        }
-
-        public void SetPointAt(short index, Point3d value)
-        {
-            mPoints[index] = value;
         }
 
         internal override void CopyOwnData()
@@ -854,15 +784,10 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public class RotatedDimension : Dimension
     {
-        public Point3d XLine1Point { get; set; }
-        public Point3d XLine2Point { get; set; }
-        public double Rotation { get; set; }
     }
 
     public class AlignedDimension : Dimension
     {
-        public Point3d XLine1Point { get; set; }
-        public Point3d XLine2Point { get; set; }
     }
 
     public class MLeader : GraphicsBlockEntity
@@ -898,7 +823,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public Point2d ViewCenter { get; set; }
         public Point3d ViewTarget { get; set; }
         public Vector3d ViewDirection { get; set; }
-        public double ViewHeight { get { return CustomScale == 0 ? Height : Height / CustomScale; } }
         public double CustomScale { get; set; }
         public double TwistAngle { get; set; }
         public int Number { get; internal set; }

@@ -14,30 +14,7 @@ namespace Gssoft.Gscad.DatabaseServices
         ByLineWeightDefault = -3,
         ByBlock = -2,
         ByLayer = -1,
-        LineWeight000 = 0,
-        LineWeight005 = 5,
-        LineWeight009 = 9,
-        LineWeight013 = 13,
-        LineWeight015 = 15,
-        LineWeight018 = 18,
         LineWeight020 = 20,
-        LineWeight025 = 25,
-        LineWeight030 = 30,
-        LineWeight035 = 35,
-        LineWeight040 = 40,
-        LineWeight050 = 50,
-        LineWeight053 = 53,
-        LineWeight060 = 60,
-        LineWeight070 = 70,
-        LineWeight080 = 80,
-        LineWeight090 = 90,
-        LineWeight100 = 100,
-        LineWeight106 = 106,
-        LineWeight120 = 120,
-        LineWeight140 = 140,
-        LineWeight158 = 158,
-        LineWeight200 = 200,
-        LineWeight211 = 211,
     }
 
     public abstract class Entity : DBObject
@@ -116,8 +93,6 @@ namespace Gssoft.Gscad.DatabaseServices
 
         public bool Visible { get; set; } = true;
 
-        public ObjectId BlockId { get { return OwnerId; } }
-
         public string BlockName { get { return (OwnerId.Target as BlockTableRecord)?.Name ?? ""; } }
 
         internal override void OnAttached()
@@ -148,23 +123,9 @@ namespace Gssoft.Gscad.DatabaseServices
             return GeometricExtents;
         }
 
-        public Extents3d GeometryExtentsBestFit(Matrix3d parentXform)
-        {
-            Entity copy = (Entity)Clone();
-            copy.TransformBy(parentXform);
-            return copy.GeometricExtents;
-        }
-
         public virtual void TransformBy(Matrix3d transform)
         {
             throw new Exception("eNotApplicable");
-        }
-
-        public Entity GetTransformedCopy(Matrix3d transform)
-        {
-            Entity copy = (Entity)Clone();
-            copy.TransformBy(transform);
-            return copy;
         }
 
         // Entities that cannot be exploded throw, as in the CAD (eNotApplicable).

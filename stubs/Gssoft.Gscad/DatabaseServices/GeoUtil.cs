@@ -18,7 +18,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public static double Len(Vector3d a) { return Math.Sqrt(Dot(a, a)); }
         public static Vector3d Unit(Vector3d a) { double l = Len(a); return l < 1e-300 ? a : Mul(a, 1.0 / l); }
         public static double Dist(Point3d a, Point3d b) { return Len(Sub(a, b)); }
-        public static Point3d Mid(Point3d a, Point3d b) { return new Point3d((a.X + b.X) / 2, (a.Y + b.Y) / 2, (a.Z + b.Z) / 2); }
         public static Vector3d Z { get { return new Vector3d(0, 0, 1); } }
 
         // The CAD's arbitrary axis rule: the X axis of the coordinate system of an entity with this normal.
@@ -109,9 +108,6 @@ namespace Gssoft.Gscad.DatabaseServices
             e.AddPoint(b.MaxPoint);
             return e;
         }
-
-        public static Point3d Xf(Matrix3d m, Point3d p) { return m * p; }
-        public static Vector3d Xf(Matrix3d m, Vector3d v) { return m * v; }
 
         // Point in the middle of the bulged segment a-b (bulge = tan(sweep/4), positive = counter-clockwise).
         public static Point2d BulgeMid(Point2d a, Point2d b, double bulge)

@@ -15,10 +15,8 @@ namespace Gssoft.Gscad.EditorInput
     public enum PromptStatus
     {
         None = 5000,
-        Modeless = 5027,
         Other = 5028,
         OK = 5100,
-        Keyword = -5005,
         Cancel = -5002,
         Error = -5001,
     }
@@ -31,7 +29,6 @@ namespace Gssoft.Gscad.EditorInput
         }
 
         public string Message { get; set; }
-        public bool AppendKeywordsToMessage { get; set; } = true;
     }
 
     public sealed class PromptStringOptions : PromptOptions
@@ -41,7 +38,6 @@ namespace Gssoft.Gscad.EditorInput
         {
         }
 
-        public bool AllowSpaces { get; set; } = true;
         public string DefaultValue { get; set; } = "";
         public bool UseDefaultValue { get; set; }
     }
@@ -54,8 +50,6 @@ namespace Gssoft.Gscad.EditorInput
         }
 
         public bool AllowNone { get; set; }
-        public Point3d BasePoint { get; set; }
-        public bool UseBasePoint { get; set; }
     }
 
     public sealed class PromptSelectionOptions
@@ -99,7 +93,6 @@ namespace Gssoft.Gscad.EditorInput
 
     public abstract class SelectionSet : IEnumerable
     {
-        public abstract int Count { get; }
         public abstract ObjectId[] GetObjectIds();
 
         public IEnumerator GetEnumerator()
@@ -116,8 +109,6 @@ namespace Gssoft.Gscad.EditorInput
         {
             mIds = ids;
         }
-
-        public override int Count { get { return mIds.Length; } }
 
         public override ObjectId[] GetObjectIds()
         {
@@ -146,17 +137,10 @@ namespace Gssoft.Gscad.EditorInput
             mDocument = document;
         }
 
-        public Document Document { get { return mDocument; } }
-
         public void WriteMessage(string message)
         {
             HostSession.Output.Write(message);
             HostSession.Output.Flush();
-        }
-
-        public void WriteMessage(string message, params object[] parameter)
-        {
-            WriteMessage(parameter == null || parameter.Length == 0 ? message : string.Format(message, parameter));
         }
 
         private string Ask(string message)
@@ -174,11 +158,6 @@ namespace Gssoft.Gscad.EditorInput
             if (line == null || line == "\u001b" || line == "*Cancel*") return new PromptResult(PromptStatus.Cancel, "");
             if (line.Length == 0 && options.UseDefaultValue) line = options.DefaultValue;
             return new PromptResult(PromptStatus.OK, line);
-        }
-
-        public PromptResult GetString(string message)
-        {
-            return GetString(new PromptStringOptions(message));
         }
 
         // A point is typed as "x,y" or "x,y,z"; an empty line gives None when AllowNone is set.
@@ -201,11 +180,6 @@ namespace Gssoft.Gscad.EditorInput
                 }
                 WriteMessage("\nPoint or option keyword required.");
             }
-        }
-
-        public PromptPointResult GetPoint(string message)
-        {
-            return GetPoint(new PromptPointOptions(message));
         }
 
         private static double[] ParseNumbers(string text)
@@ -244,11 +218,6 @@ namespace Gssoft.Gscad.EditorInput
             if (options.SingleOnly && ids.Count > 1) ids = ids.Take(1).ToList();
             if (ids.Count == 0) return new PromptSelectionResult(PromptStatus.Error, null);
             return new PromptSelectionResult(PromptStatus.OK, new IdSelectionSet(ids.ToArray()));
-        }
-
-        public PromptSelectionResult GetSelection()
-        {
-            return GetSelection(new PromptSelectionOptions());
         }
     }
 }

@@ -19,33 +19,6 @@ namespace Gssoft.Gscad.Geometry
             SetThroughPoints(startPoint, pointOnArc, endPoint, false);
         }
 
-        /// <summary>Full circle.</summary>
-        public CircularArc3d(Point3d center, Vector3d normal, double radius)
-            : this(center, normal, normal.GetPerpendicularVector(), radius, 0, 2 * Math.PI)
-        {
-        }
-
-        public CircularArc3d(Point3d center, Vector3d normal, Vector3d referenceVector, double radius, double startAngle, double endAngle)
-        {
-            mCenter = center;
-            mNormal = normal.GetNormal();
-            // Only the part of the reference vector in the arc's plane counts.
-            Vector3d r = referenceVector - mNormal * referenceVector.DotProduct(mNormal);
-            mReference = r.Length == 0 ? mNormal.GetPerpendicularVector().GetNormal() : r.GetNormal();
-            mRadius = radius;
-            SetAngles(startAngle, endAngle);
-        }
-
-        private void SetAngles(double startAngle, double endAngle)
-        {
-            mStartAngle = startAngle;
-            mEndAngle = endAngle;
-            while (mEndAngle < mStartAngle)
-            {
-                mEndAngle += 2 * Math.PI;
-            }
-        }
-
         private void SetThroughPoints(Point3d p1, Point3d p2, Point3d p3, bool fullCircle)
         {
             Vector3d a = p2 - p1, b = p3 - p1;
@@ -102,11 +75,6 @@ namespace Gssoft.Gscad.Geometry
         public Vector3d Normal
         {
             get { return mNormal; }
-        }
-
-        public Vector3d ReferenceVector
-        {
-            get { return mReference; }
         }
 
         public double Radius
@@ -192,12 +160,6 @@ namespace Gssoft.Gscad.Geometry
             }
         }
 
-        /// <summary>Full ellipse.</summary>
-        public EllipticalArc3d(Point3d center, Vector3d majorAxis, Vector3d minorAxis, double majorRadius, double minorRadius)
-            : this(center, majorAxis, minorAxis, majorRadius, minorRadius, 0, 2 * Math.PI)
-        {
-        }
-
         internal override double StartParameter
         {
             get { return mStartAngle; }
@@ -222,12 +184,6 @@ namespace Gssoft.Gscad.Geometry
         public Vector3d MajorAxis
         {
             get { return mMajorAxis; }
-        }
-
-        /// <summary>Unit vector along the minor axis.</summary>
-        public Vector3d MinorAxis
-        {
-            get { return mMinorAxis; }
         }
 
         public Vector3d Normal
@@ -259,16 +215,6 @@ namespace Gssoft.Gscad.Geometry
         public bool IsCircular(Tolerance tolerance)
         {
             return Math.Abs(mMajorRadius - mMinorRadius) <= tolerance.EqualPoint;
-        }
-
-        public bool IsCircular()
-        {
-            return IsCircular(Tolerance.Global);
-        }
-
-        public bool IsClosed()
-        {
-            return mEndAngle - mStartAngle >= 2 * Math.PI - 1e-12;
         }
 
         public override PointOnCurve3d GetClosestPointTo(Point3d point)

@@ -14,11 +14,6 @@ namespace Gssoft.Gscad.Geometry
         {
         }
 
-        public Point3dCollection(Point3d[] items)
-        {
-            mItems.AddRange(items);
-        }
-
         public int Count
         {
             get { return mItems.Count; }
@@ -34,36 +29,6 @@ namespace Gssoft.Gscad.Geometry
         {
             mItems.Add(value);
             return mItems.Count - 1;
-        }
-
-        public void AddRange(Point3dCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, Point3d value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(Point3d value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(Point3d value)
-        {
-            return mItems.IndexOf(value);
         }
 
         public Point3d[] ToArray()
@@ -108,36 +73,6 @@ namespace Gssoft.Gscad.Geometry
             return mItems.Count - 1;
         }
 
-        public void AddRange(Point2dCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, Point2d value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(Point2d value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(Point2d value)
-        {
-            return mItems.IndexOf(value);
-        }
-
         public Point2d[] ToArray()
         {
             return mItems.ToArray();
@@ -154,67 +89,6 @@ namespace Gssoft.Gscad.Geometry
     {
         private readonly List<Vector3d> mItems = new List<Vector3d>();
 
-        public Vector3dCollection()
-        {
-        }
-
-        public Vector3dCollection(Vector3d[] items)
-        {
-            mItems.AddRange(items);
-        }
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Vector3d this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(Vector3d value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public void AddRange(Vector3dCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, Vector3d value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(Vector3d value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(Vector3d value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public Vector3d[] ToArray()
-        {
-            return mItems.ToArray();
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -228,11 +102,6 @@ namespace Gssoft.Gscad.Geometry
 
         public DoubleCollection()
         {
-        }
-
-        public DoubleCollection(double[] items)
-        {
-            mItems.AddRange(items);
         }
 
         public int Count
@@ -252,41 +121,6 @@ namespace Gssoft.Gscad.Geometry
             return mItems.Count - 1;
         }
 
-        public void AddRange(DoubleCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, double value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(double value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(double value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public double[] ToArray()
-        {
-            return mItems.ToArray();
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -297,15 +131,6 @@ namespace Gssoft.Gscad.Geometry
     public class IntegerCollection : IEnumerable
     {
         private readonly List<int> mItems = new List<int>();
-
-        public IntegerCollection()
-        {
-        }
-
-        public IntegerCollection(int[] items)
-        {
-            mItems.AddRange(items);
-        }
 
         public int Count
         {
@@ -318,47 +143,6 @@ namespace Gssoft.Gscad.Geometry
             set { mItems[index] = value; }
         }
 
-        public int Add(int value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public void AddRange(IntegerCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, int value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(int value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(int value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public int[] ToArray()
-        {
-            return mItems.ToArray();
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -369,67 +153,6 @@ namespace Gssoft.Gscad.Geometry
     public class IntPtrCollection : IEnumerable
     {
         private readonly List<System.IntPtr> mItems = new List<System.IntPtr>();
-
-        public IntPtrCollection()
-        {
-        }
-
-        public IntPtrCollection(System.IntPtr[] items)
-        {
-            mItems.AddRange(items);
-        }
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public System.IntPtr this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(System.IntPtr value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public void AddRange(IntPtrCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, System.IntPtr value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(System.IntPtr value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(System.IntPtr value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public System.IntPtr[] ToArray()
-        {
-            return mItems.ToArray();
-        }
 
         public IEnumerator GetEnumerator()
         {
@@ -444,11 +167,6 @@ namespace Gssoft.Gscad.Geometry
 
         public Curve2dCollection()
         {
-        }
-
-        public Curve2dCollection(Curve2d[] items)
-        {
-            mItems.AddRange(items);
         }
 
         public int Count
@@ -468,41 +186,6 @@ namespace Gssoft.Gscad.Geometry
             return mItems.Count - 1;
         }
 
-        public void AddRange(Curve2dCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, Curve2d value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(Curve2d value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(Curve2d value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public Curve2d[] ToArray()
-        {
-            return mItems.ToArray();
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -516,11 +199,6 @@ namespace Gssoft.Gscad.Geometry
 
         public Line2dCollection()
         {
-        }
-
-        public Line2dCollection(Line2d[] items)
-        {
-            mItems.AddRange(items);
         }
 
         public int Count
@@ -538,41 +216,6 @@ namespace Gssoft.Gscad.Geometry
         {
             mItems.Add(value);
             return mItems.Count - 1;
-        }
-
-        public void AddRange(Line2dCollection values)
-        {
-            mItems.AddRange(values.mItems);
-        }
-
-        public void Insert(int index, Line2d value)
-        {
-            mItems.Insert(index, value);
-        }
-
-        public void RemoveAt(int index)
-        {
-            mItems.RemoveAt(index);
-        }
-
-        public void Clear()
-        {
-            mItems.Clear();
-        }
-
-        public bool Contains(Line2d value)
-        {
-            return mItems.Contains(value);
-        }
-
-        public int IndexOf(Line2d value)
-        {
-            return mItems.IndexOf(value);
-        }
-
-        public Line2d[] ToArray()
-        {
-            return mItems.ToArray();
         }
 
         public IEnumerator GetEnumerator()

@@ -48,13 +48,6 @@ namespace Gssoft.Gscad.Geometry
             }
             return result;
         }
-
-        public abstract Point2d GetClosestPointTo(Point2d point);
-
-        public double GetDistanceTo(Point2d point)
-        {
-            return GetClosestPointTo(point).GetDistanceTo(point);
-        }
     }
 
     public abstract class LinearEntity2d : Curve2d
@@ -94,17 +87,6 @@ namespace Gssoft.Gscad.Geometry
         public Vector2d Direction
         {
             get { return mVector.GetNormal(); }
-        }
-
-        public override Point2d GetClosestPointTo(Point2d point)
-        {
-            double len2 = mVector.DotProduct(mVector);
-            double t = len2 == 0 ? 0 : (point - mOrigin).DotProduct(mVector) / len2;
-            if (IsBounded)
-            {
-                t = Math.Max(0, Math.Min(1, t));
-            }
-            return EvaluatePoint(t);
         }
 
         public bool IsParallelTo(LinearEntity2d line, Tolerance tolerance)
@@ -162,11 +144,6 @@ namespace Gssoft.Gscad.Geometry
         {
         }
 
-        public Line2d(Point2d point1, Point2d point2)
-            : base(point1, point2 - point1)
-        {
-        }
-
         internal override bool IsBounded
         {
             get { return false; }
@@ -183,16 +160,6 @@ namespace Gssoft.Gscad.Geometry
         internal override bool IsBounded
         {
             get { return true; }
-        }
-
-        public double Length
-        {
-            get { return mVector.Length; }
-        }
-
-        public Point2d MidPoint
-        {
-            get { return mOrigin + mVector * 0.5; }
         }
     }
 
@@ -233,26 +200,6 @@ namespace Gssoft.Gscad.Geometry
             }
         }
 
-        public CircularArc2d(Point2d center, double radius, double startAngle, double endAngle, Vector2d referenceVector, bool isClockWise)
-        {
-            mCenter = center;
-            mRadius = radius;
-            mStartAngle = startAngle;
-            mEndAngle = endAngle;
-            while (mEndAngle < mStartAngle)
-            {
-                mEndAngle += 2 * Math.PI;
-            }
-            mReference = referenceVector.Length == 0 ? Vector2d.XAxis : referenceVector.GetNormal();
-            mClockWise = isClockWise;
-        }
-
-        /// <summary>Full circle.</summary>
-        public CircularArc2d(Point2d center, double radius)
-            : this(center, radius, 0, 2 * Math.PI, Vector2d.XAxis, false)
-        {
-        }
-
         private Vector2d Side
         {
             get
@@ -282,54 +229,6 @@ namespace Gssoft.Gscad.Geometry
         public override Point2d EvaluatePoint(double parameter)
         {
             return mCenter + (mReference * Math.Cos(parameter) + Side * Math.Sin(parameter)) * mRadius;
-        }
-
-        public Point2d Center
-        {
-            get { return mCenter; }
-        }
-
-        public double Radius
-        {
-            get { return mRadius; }
-        }
-
-        public double StartAngle
-        {
-            get { return mStartAngle; }
-        }
-
-        public double EndAngle
-        {
-            get { return mEndAngle; }
-        }
-
-        public bool IsClockWise
-        {
-            get { return mClockWise; }
-        }
-
-        public Vector2d ReferenceVector
-        {
-            get { return mReference; }
-        }
-
-        public override Point2d GetClosestPointTo(Point2d point)
-        {
-            if ((point - mCenter).Length == 0)
-            {
-                return StartPoint;
-            }
-            double angle = AngleOf(point);
-            while (angle < mStartAngle)
-            {
-                angle += 2 * Math.PI;
-            }
-            if (angle <= mEndAngle)
-            {
-                return EvaluatePoint(angle);
-            }
-            return StartPoint.GetDistanceTo(point) <= EndPoint.GetDistanceTo(point) ? StartPoint : EndPoint;
         }
     }
 }

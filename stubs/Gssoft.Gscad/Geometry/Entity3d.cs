@@ -60,16 +60,6 @@ namespace Gssoft.Gscad.Geometry
             return GetClosestPointTo(point).Point.DistanceTo(point);
         }
 
-        public bool IsOn(Point3d point, Tolerance tolerance)
-        {
-            return GetDistanceTo(point) <= tolerance.EqualPoint;
-        }
-
-        public bool IsOn(Point3d point)
-        {
-            return IsOn(point, Tolerance.Global);
-        }
-
         /// <summary>Closest parameter found by sampling then narrowing the best bracket (for curves with no closed form).</summary>
         internal double ClosestParameterByRefinement(Point3d point)
         {
@@ -109,13 +99,8 @@ namespace Gssoft.Gscad.Geometry
 
         public PointOnCurve3d(Curve3d curve, double parameter)
         {
-            Curve = curve;
-            Parameter = parameter;
             mPoint = curve.EvaluatePoint(parameter);
         }
-
-        public Curve3d Curve { get; }
-        public double Parameter { get; }
 
         public Point3d Point
         {
@@ -136,11 +121,6 @@ namespace Gssoft.Gscad.Geometry
 
     public class Plane : Entity3d
     {
-        public Plane()
-            : this(Point3d.Origin, Vector3d.ZAxis)
-        {
-        }
-
         public Plane(Point3d origin, Vector3d normal)
         {
             if (normal.Length == 0)
@@ -153,17 +133,6 @@ namespace Gssoft.Gscad.Geometry
 
         public Point3d PointOnPlane { get; private set; }
         public Vector3d Normal { get; private set; }
-
-        /// <summary>Signed distance along the normal.</summary>
-        public double SignedDistanceTo(Point3d point)
-        {
-            return (point - PointOnPlane).DotProduct(Normal);
-        }
-
-        public double DistanceTo(Point3d point)
-        {
-            return Math.Abs(SignedDistanceTo(point));
-        }
 
         public override Entity3d TransformBy(Matrix3d transform)
         {

@@ -28,13 +28,6 @@ namespace Gssoft.Gscad.DatabaseServices
             get { return mMax; }
         }
 
-        public void Set(Point3d min, Point3d max)
-        {
-            mMin = min;
-            mMax = max;
-            mSet = true;
-        }
-
         public void AddPoint(Point3d point)
         {
             if (!mSet)
@@ -46,31 +39,6 @@ namespace Gssoft.Gscad.DatabaseServices
             }
             mMin = new Point3d(System.Math.Min(mMin.X, point.X), System.Math.Min(mMin.Y, point.Y), System.Math.Min(mMin.Z, point.Z));
             mMax = new Point3d(System.Math.Max(mMax.X, point.X), System.Math.Max(mMax.Y, point.Y), System.Math.Max(mMax.Z, point.Z));
-        }
-
-        public void AddExtents(Extents3d extents)
-        {
-            if (!extents.mSet)
-            {
-                return;
-            }
-            AddPoint(extents.mMin);
-            AddPoint(extents.mMax);
-        }
-
-        /// <summary>Replaces the box by the box of its eight transformed corners.</summary>
-        public void TransformBy(Matrix3d transform)
-        {
-            if (!mSet)
-            {
-                return;
-            }
-            Point3d a = mMin, b = mMax;
-            mSet = false;
-            for (int i = 0; i < 8; i++)
-            {
-                AddPoint(transform * new Point3d((i & 1) == 0 ? a.X : b.X, (i & 2) == 0 ? a.Y : b.Y, (i & 4) == 0 ? a.Z : b.Z));
-            }
         }
 
         public bool IsEqualTo(Extents3d other, Tolerance tolerance)
@@ -130,29 +98,6 @@ namespace Gssoft.Gscad.DatabaseServices
         public Point2d MaxPoint
         {
             get { return mMax; }
-        }
-
-        public void AddPoint(Point2d point)
-        {
-            if (!mSet)
-            {
-                mMin = point;
-                mMax = point;
-                mSet = true;
-                return;
-            }
-            mMin = new Point2d(System.Math.Min(mMin.X, point.X), System.Math.Min(mMin.Y, point.Y));
-            mMax = new Point2d(System.Math.Max(mMax.X, point.X), System.Math.Max(mMax.Y, point.Y));
-        }
-
-        public static bool operator ==(Extents2d a, Extents2d b)
-        {
-            return a.mMin == b.mMin && a.mMax == b.mMax;
-        }
-
-        public static bool operator !=(Extents2d a, Extents2d b)
-        {
-            return !(a == b);
         }
 
         public override bool Equals(object obj)

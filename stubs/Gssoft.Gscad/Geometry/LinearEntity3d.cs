@@ -33,11 +33,6 @@ namespace Gssoft.Gscad.Geometry
             return mOrigin + mVector * parameter;
         }
 
-        public Point3d PointOnLine
-        {
-            get { return mOrigin; }
-        }
-
         /// <summary>Unit direction.</summary>
         public Vector3d Direction
         {
@@ -56,19 +51,9 @@ namespace Gssoft.Gscad.Geometry
             return new PointOnCurve3d(this, ClampParameter(t));
         }
 
-        public bool IsParallelTo(LinearEntity3d line)
-        {
-            return IsParallelTo(line, Tolerance.Global);
-        }
-
         public bool IsParallelTo(LinearEntity3d line, Tolerance tolerance)
         {
             return mVector.IsParallelTo(line.mVector, tolerance);
-        }
-
-        public bool IsPerpendicularTo(LinearEntity3d line, Tolerance tolerance)
-        {
-            return mVector.IsPerpendicularTo(line.mVector, tolerance);
         }
 
         public bool IsColinearTo(LinearEntity3d line)
@@ -179,11 +164,6 @@ namespace Gssoft.Gscad.Geometry
         {
         }
 
-        public Line3d(Point3d point, Vector3d vector)
-            : base(point, vector)
-        {
-        }
-
         internal override bool IsBounded
         {
             get { return false; }
@@ -211,11 +191,6 @@ namespace Gssoft.Gscad.Geometry
         public double Length
         {
             get { return mVector.Length; }
-        }
-
-        public Point3d MidPoint
-        {
-            get { return mOrigin + mVector * 0.5; }
         }
     }
 }

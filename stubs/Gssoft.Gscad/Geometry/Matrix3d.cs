@@ -49,11 +49,6 @@ namespace Gssoft.Gscad.Geometry
             return this[row, column];
         }
 
-        public double ElementAt(int row, int column)
-        {
-            return this[row, column];
-        }
-
         public double[] ToArray()
         {
             return mData == null ? new double[16] : (double[])mData.Clone();
@@ -102,16 +97,6 @@ namespace Gssoft.Gscad.Geometry
                 }
             }
             return new Matrix3d(r, true);
-        }
-
-        public Matrix3d PreMultiplyBy(Matrix3d leftSide)
-        {
-            return leftSide * this;
-        }
-
-        public Matrix3d PostMultiplyBy(Matrix3d rightSide)
-        {
-            return this * rightSide;
         }
 
         /// <summary>Inverse by Gauss-Jordan elimination; throws for a singular matrix.</summary>
@@ -177,19 +162,6 @@ namespace Gssoft.Gscad.Geometry
             return new Matrix3d(res, true);
         }
 
-        public Matrix3d Transpose()
-        {
-            double[] r = new double[16];
-            for (int i = 0; i < 4; i++)
-            {
-                for (int j = 0; j < 4; j++)
-                {
-                    r[i * 4 + j] = E(j, i);
-                }
-            }
-            return new Matrix3d(r, true);
-        }
-
         /// <summary>Largest length of the images of the three unit axes (the scale of a uniform scaling).</summary>
         public double GetScale()
         {
@@ -197,19 +169,6 @@ namespace Gssoft.Gscad.Geometry
             double sy = new Vector3d(E(0, 1), E(1, 1), E(2, 1)).Length;
             double sz = new Vector3d(E(0, 2), E(1, 2), E(2, 2)).Length;
             return Math.Max(sx, Math.Max(sy, sz));
-        }
-
-        /// <summary>Determinant of the 3x3 linear part (negative for a mirroring transform).</summary>
-        public double Determinant3x3()
-        {
-            return E(0, 0) * (E(1, 1) * E(2, 2) - E(1, 2) * E(2, 1))
-                 - E(0, 1) * (E(1, 0) * E(2, 2) - E(1, 2) * E(2, 0))
-                 + E(0, 2) * (E(1, 0) * E(2, 1) - E(1, 1) * E(2, 0));
-        }
-
-        public Vector3d Translation
-        {
-            get { return new Vector3d(E(0, 3), E(1, 3), E(2, 3)); }
         }
 
         public bool IsEqualTo(Matrix3d m, Tolerance tolerance)
@@ -275,27 +234,6 @@ namespace Gssoft.Gscad.Geometry
             return new Matrix3d(new double[] { r00, r01, r02, tx, r10, r11, r12, ty, r20, r21, r22, tz, 0, 0, 0, 1 }, true);
         }
 
-        public static Matrix3d Mirroring(Plane plane)
-        {
-            Vector3d n = plane.Normal.GetNormal();
-            Point3d o = plane.PointOnPlane;
-            double[] r = new double[16];
-            double[] nn = { n.X, n.Y, n.Z };
-            for (int i = 0; i < 3; i++)
-            {
-                for (int j = 0; j < 3; j++)
-                {
-                    r[i * 4 + j] = (i == j ? 1 : 0) - 2 * nn[i] * nn[j];
-                }
-            }
-            double d = 2 * (o.X * n.X + o.Y * n.Y + o.Z * n.Z);
-            r[3] = d * n.X;
-            r[7] = d * n.Y;
-            r[11] = d * n.Z;
-            r[15] = 1;
-            return new Matrix3d(r, true);
-        }
-
         /// <summary>
         /// Maps the coordinate system (fromOrigin, fromXAxis, fromYAxis, fromZAxis) onto (toOrigin, toXAxis, toYAxis,
         /// toZAxis): a point with coordinates (a, b, c) in the first system goes to the point with the same
@@ -330,24 +268,9 @@ namespace Gssoft.Gscad.Geometry
             return Displacement(plane.PointOnPlane.GetAsVector()) * PlaneToWorld(plane.Normal);
         }
 
-        public static Matrix3d WorldToPlane(Vector3d normal)
-        {
-            return PlaneToWorld(normal).Inverse();
-        }
-
         public static Matrix3d WorldToPlane(Plane plane)
         {
             return PlaneToWorld(plane).Inverse();
-        }
-
-        public static bool operator ==(Matrix3d a, Matrix3d b)
-        {
-            return a.IsEqualTo(b, Tolerance.Global);
-        }
-
-        public static bool operator !=(Matrix3d a, Matrix3d b)
-        {
-            return !a.IsEqualTo(b, Tolerance.Global);
         }
 
         public override bool Equals(object obj)

@@ -25,11 +25,6 @@ namespace Gssoft.Gscad.Geometry
             return (this - point).Length;
         }
 
-        public Vector2d GetAsVector()
-        {
-            return new Vector2d(X, Y);
-        }
-
         public bool IsEqualTo(Point2d point)
         {
             return IsEqualTo(point, Tolerance.Global);
@@ -40,19 +35,9 @@ namespace Gssoft.Gscad.Geometry
             return GetDistanceTo(point) <= tolerance.EqualPoint;
         }
 
-        public double[] ToArray()
-        {
-            return new[] { X, Y };
-        }
-
         public static Point2d operator +(Point2d point, Vector2d vector)
         {
             return new Point2d(point.X + vector.X, point.Y + vector.Y);
-        }
-
-        public static Point2d operator -(Point2d point, Vector2d vector)
-        {
-            return new Point2d(point.X - vector.X, point.Y - vector.Y);
         }
 
         public static Vector2d operator -(Point2d a, Point2d b)
@@ -60,7 +45,6 @@ namespace Gssoft.Gscad.Geometry
             return new Vector2d(a.X - b.X, a.Y - b.Y);
         }
 
-        /// <summary>Equal within the global point tolerance.</summary>
         public static bool operator ==(Point2d a, Point2d b)
         {
             return a.IsEqualTo(b);
@@ -86,11 +70,6 @@ namespace Gssoft.Gscad.Geometry
             return ToString(null, CultureInfo.InvariantCulture);
         }
 
-        public string ToString(IFormatProvider provider)
-        {
-            return ToString(null, provider);
-        }
-
         public string ToString(string format, IFormatProvider provider)
         {
             return "(" + X.ToString(format, provider) + "," + Y.ToString(format, provider) + ")";
@@ -108,22 +87,9 @@ namespace Gssoft.Gscad.Geometry
         public double X { get; }
         public double Y { get; }
 
-        public static Vector2d XAxis { get { return new Vector2d(1, 0); } }
-        public static Vector2d YAxis { get { return new Vector2d(0, 1); } }
-
         public double Length
         {
             get { return Math.Sqrt(X * X + Y * Y); }
-        }
-
-        /// <summary>Angle from the X axis, 0..2PI.</summary>
-        public double Angle
-        {
-            get
-            {
-                double a = Math.Atan2(Y, X);
-                return a < 0 ? a + 2 * Math.PI : a;
-            }
         }
 
         public Vector2d GetNormal()
@@ -143,16 +109,6 @@ namespace Gssoft.Gscad.Geometry
             return X * v.Y - Y * v.X;
         }
 
-        /// <summary>Angle between the two vectors, 0..PI.</summary>
-        public double GetAngleTo(Vector2d v)
-        {
-            if (Length == 0 || v.Length == 0)
-            {
-                return 0;
-            }
-            return Math.Abs(Math.Atan2(CrossProduct(v), DotProduct(v)));
-        }
-
         public Vector2d Negate()
         {
             return new Vector2d(-X, -Y);
@@ -161,12 +117,6 @@ namespace Gssoft.Gscad.Geometry
         public Vector2d MultiplyBy(double value)
         {
             return new Vector2d(X * value, Y * value);
-        }
-
-        public Vector2d RotateBy(double angle)
-        {
-            double c = Math.Cos(angle), s = Math.Sin(angle);
-            return new Vector2d(X * c - Y * s, X * s + Y * c);
         }
 
         public bool IsParallelTo(Vector2d v, Tolerance tolerance)
@@ -179,44 +129,14 @@ namespace Gssoft.Gscad.Geometry
             return Math.Abs(a.CrossProduct(b)) <= tolerance.EqualVector;
         }
 
-        public bool IsEqualTo(Vector2d v, Tolerance tolerance)
-        {
-            return (this - v).Length <= tolerance.EqualVector;
-        }
-
         public static Vector2d operator +(Vector2d a, Vector2d b)
         {
             return new Vector2d(a.X + b.X, a.Y + b.Y);
         }
 
-        public static Vector2d operator -(Vector2d a, Vector2d b)
-        {
-            return new Vector2d(a.X - b.X, a.Y - b.Y);
-        }
-
-        public static Vector2d operator -(Vector2d v)
-        {
-            return v.Negate();
-        }
-
         public static Vector2d operator *(Vector2d v, double value)
         {
             return v.MultiplyBy(value);
-        }
-
-        public static Vector2d operator *(double value, Vector2d v)
-        {
-            return v.MultiplyBy(value);
-        }
-
-        public static bool operator ==(Vector2d a, Vector2d b)
-        {
-            return a.IsEqualTo(b, Tolerance.Global);
-        }
-
-        public static bool operator !=(Vector2d a, Vector2d b)
-        {
-            return !a.IsEqualTo(b, Tolerance.Global);
         }
 
         public override bool Equals(object obj)

@@ -13,10 +13,6 @@ namespace Gssoft.Gscad.Geometry
             Z = z;
         }
 
-        public Vector3d(double[] xyz) : this(xyz[0], xyz[1], xyz[2])
-        {
-        }
-
         public double X { get; }
         public double Y { get; }
         public double Z { get; }
@@ -35,16 +31,6 @@ namespace Gssoft.Gscad.Geometry
             get { return X * X + Y * Y + Z * Z; }
         }
 
-        public bool IsZeroLength()
-        {
-            return IsZeroLength(Tolerance.Global);
-        }
-
-        public bool IsZeroLength(Tolerance tolerance)
-        {
-            return Length <= tolerance.EqualVector;
-        }
-
         public double DotProduct(Vector3d v)
         {
             return X * v.X + Y * v.Y + Z * v.Z;
@@ -60,11 +46,6 @@ namespace Gssoft.Gscad.Geometry
         {
             double len = Length;
             return len == 0 ? this : new Vector3d(X / len, Y / len, Z / len);
-        }
-
-        public Vector3d GetNormal(Tolerance tolerance)
-        {
-            return GetNormal();
         }
 
         /// <summary>
@@ -92,24 +73,9 @@ namespace Gssoft.Gscad.Geometry
             return new Vector3d(X / value, Y / value, Z / value);
         }
 
-        public Vector3d Add(Vector3d v)
-        {
-            return this + v;
-        }
-
-        public Vector3d Subtract(Vector3d v)
-        {
-            return this - v;
-        }
-
         public Vector3d Negate()
         {
             return new Vector3d(-X, -Y, -Z);
-        }
-
-        public Vector3d TransformBy(Matrix3d leftSide)
-        {
-            return leftSide * this;
         }
 
         /// <summary>Rotates counter-clockwise by angle (radians) about axis (right-hand rule).</summary>
@@ -142,11 +108,6 @@ namespace Gssoft.Gscad.Geometry
             return angle >= 2 * Math.PI ? 0 : angle;
         }
 
-        public bool IsParallelTo(Vector3d v)
-        {
-            return IsParallelTo(v, Tolerance.Global);
-        }
-
         /// <summary>Parallel (same or opposite direction) when the sine of the angle is within EqualVector.</summary>
         public bool IsParallelTo(Vector3d v, Tolerance tolerance)
         {
@@ -156,26 +117,6 @@ namespace Gssoft.Gscad.Geometry
                 return false;
             }
             return a.CrossProduct(b).Length <= tolerance.EqualVector;
-        }
-
-        public bool IsCodirectionalTo(Vector3d v, Tolerance tolerance)
-        {
-            return IsParallelTo(v, tolerance) && DotProduct(v) > 0;
-        }
-
-        public bool IsPerpendicularTo(Vector3d v, Tolerance tolerance)
-        {
-            Vector3d a = GetNormal(), b = v.GetNormal();
-            if (a.Length == 0 || b.Length == 0)
-            {
-                return false;
-            }
-            return Math.Abs(a.DotProduct(b)) <= tolerance.EqualVector;
-        }
-
-        public bool IsUnitLength()
-        {
-            return Math.Abs(Length - 1) <= Tolerance.Global.EqualVector;
         }
 
         public bool IsEqualTo(Vector3d v)
@@ -188,16 +129,6 @@ namespace Gssoft.Gscad.Geometry
             return (this - v).Length <= tolerance.EqualVector;
         }
 
-        public Vector2d Convert2d()
-        {
-            return new Vector2d(X, Y);
-        }
-
-        public double[] ToArray()
-        {
-            return new[] { X, Y, Z };
-        }
-
         public static Vector3d operator +(Vector3d a, Vector3d b)
         {
             return new Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z);
@@ -208,17 +139,7 @@ namespace Gssoft.Gscad.Geometry
             return new Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z);
         }
 
-        public static Vector3d operator -(Vector3d v)
-        {
-            return v.Negate();
-        }
-
         public static Vector3d operator *(Vector3d v, double value)
-        {
-            return v.MultiplyBy(value);
-        }
-
-        public static Vector3d operator *(double value, Vector3d v)
         {
             return v.MultiplyBy(value);
         }
@@ -256,11 +177,6 @@ namespace Gssoft.Gscad.Geometry
         public override string ToString()
         {
             return ToString(null, CultureInfo.InvariantCulture);
-        }
-
-        public string ToString(IFormatProvider provider)
-        {
-            return ToString(null, provider);
         }
 
         public string ToString(string format, IFormatProvider provider)

@@ -29,11 +29,6 @@ namespace Gssoft.Gscad.GraphicsInterface
         /// <summary>Width factor.</summary>
         public double XScale { get; set; }
 
-        /// <summary>Obliquing angle in radians (does not change the box).</summary>
-        public double ObliquingAngle { get; set; }
-
-        public string FileName { get; set; }
-
         /// <summary>
         /// Box of text at the origin, unrotated: from (0, 0) to (measured width, TextSize). Unless raw, the %%
         /// control codes are read first (%%c %%d %%p and %%nnn give one character, %%% gives %, %%o %%u none).
@@ -95,11 +90,6 @@ namespace Gssoft.Gscad.GraphicsInterface
     {
         private Point2dCollection mAptPoints;
 
-        public ClipBoundary()
-            : this(new Point2dCollection(), Matrix3d.Identity, Matrix3d.Identity)
-        {
-        }
-
         public ClipBoundary(Point2dCollection aptPoints, Matrix3d transformToClipSpace, Matrix3d transformInverseBlockRefXForm)
         {
             mAptPoints = aptPoints ?? new Point2dCollection();
@@ -113,29 +103,14 @@ namespace Gssoft.Gscad.GraphicsInterface
             return new Point2dCollection(mAptPoints.ToArray());
         }
 
-        public void SetAptPoints(Point2dCollection points)
-        {
-            mAptPoints = points ?? new Point2dCollection();
-        }
-
         public Matrix3d TransformToClipSpace { get; set; }
         public Matrix3d TransformInverseBlockRefXForm { get; set; }
-        public bool DrawBoundary { get; set; }
     }
 
     /// <summary>A polyline primitive (points with a normal).</summary>
     public class Polyline : DisposableWrapper
     {
-        public Polyline(Point3dCollection points, Vector3d normal, IntPtr subEntityMarker)
-        {
-            Points = points ?? new Point3dCollection();
-            Normal = normal;
-            SubEntityMarker = subEntityMarker;
-        }
-
         public Point3dCollection Points { get; }
-        public Vector3d Normal { get; }
-        public IntPtr SubEntityMarker { get; }
     }
 
     public class PolylineCollection : IEnumerable
@@ -152,12 +127,6 @@ namespace Gssoft.Gscad.GraphicsInterface
             get { return mItems[index]; }
         }
 
-        public int Add(Polyline value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -167,22 +136,6 @@ namespace Gssoft.Gscad.GraphicsInterface
     public class UInt32Collection : IEnumerable
     {
         private readonly List<uint> mItems = new List<uint>();
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public uint this[int index]
-        {
-            get { return mItems[index]; }
-        }
-
-        public int Add(uint value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
 
         public IEnumerator GetEnumerator()
         {
@@ -194,22 +147,6 @@ namespace Gssoft.Gscad.GraphicsInterface
     {
         private readonly List<Linetype> mItems = new List<Linetype>();
 
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Linetype this[int index]
-        {
-            get { return mItems[index]; }
-        }
-
-        public int Add(Linetype value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
         public IEnumerator GetEnumerator()
         {
             return mItems.GetEnumerator();
@@ -219,16 +156,6 @@ namespace Gssoft.Gscad.GraphicsInterface
     /// <summary>A raster image in 32-bit BGRA pixels.</summary>
     public class ImageBGRA32
     {
-        public ImageBGRA32(uint width, uint height, IntPtr pixels)
-        {
-            Width = width;
-            Height = height;
-            Pixels = pixels;
-        }
-
-        public uint Width { get; }
-        public uint Height { get; }
-        public IntPtr Pixels { get; }
     }
 
     /// <summary>Per-edge data of a shell or mesh (colours, layers, visibility).</summary>
@@ -263,17 +190,5 @@ namespace Gssoft.Gscad.GraphicsInterface
     /// <summary>Front and back clipping planes of a view.</summary>
     public struct FrontAndBackClipping
     {
-        public FrontAndBackClipping(bool clipFront, bool clipBack, double front, double back)
-        {
-            ClipFront = clipFront;
-            ClipBack = clipBack;
-            Front = front;
-            Back = back;
-        }
-
-        public bool ClipFront { get; }
-        public bool ClipBack { get; }
-        public double Front { get; }
-        public double Back { get; }
     }
 }

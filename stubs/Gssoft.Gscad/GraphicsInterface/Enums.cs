@@ -24,10 +24,7 @@ namespace Gssoft.Gscad.GraphicsInterface
     public enum RegenType
     {
         StandardDisplay = 0,
-        HideOrShadeCommand = 1,
-        RenderCommand = 2,
-        ForExplode = 3,
-        SaveWorldDrawForProxy = 4
+        ForExplode = 3
     }
 
     public enum DrawableFlags
@@ -54,71 +51,47 @@ namespace Gssoft.Gscad.GraphicsInterface
 
     public enum ImageOrg
     {
-        Bitonal = 1,
-        Palette = 2,
-        Gray = 3,
-        Rgba = 4,
-        Bgra = 5
+        Gray = 3
     }
 
     public enum ImageSource
     {
-        FromDwg = 0,
-        FromOleObject = 1,
-        FromRender = 2
     }
 
     public enum LayerFlags
     {
         None = 0,
         Off = 1,
-        Plottable = 2,
         Locked = 4
     }
 
     public enum Linetype
     {
-        Solid = 0,
-        Dashed = 1,
-        Dotted = 2,
-        DashDot = 3
+        Solid = 0
     }
 
     public enum OrientationBehavior
     {
-        FixedOrientation = 0,
-        ScreenOrientation = 1
     }
 
     public enum PositionBehavior
     {
-        FixedPosition = 0,
-        ScreenPosition = 1
     }
 
     public enum ScaleBehavior
     {
-        FixedScale = 0,
-        ScreenScale = 1
     }
 
     public enum SelectionFlags
     {
-        Normal = 0,
-        SelectionIgnore = 1
+        Normal = 0
     }
 
     public enum ShadowFlags
     {
-        ShadowsCastAndReceive = 0,
-        ShadowsDoesNotCast = 1,
-        ShadowsDoesNotReceive = 2,
-        ShadowsIgnore = 3
     }
 
     public enum TransparencyMode
     {
-        Transparency1Bit = 0,
-        Transparency8Bit = 1
     }
 }

@@ -46,7 +46,6 @@ namespace Gssoft.Gscad.GraphicsInterface
             Color = 0,
             Linetype = 1,
             LinetypeScale = 2,
-            Lineweight = 3,
             Transparency = 4
         }
 

@@ -20,15 +20,12 @@ namespace Gssoft.Gscad.PlottingServices
     {
         NotPlotting = 0,
         ForegroundPlotting = 1,
-        BackgroundPlotting = 2,
     }
 
     public enum MatchingPolicy
     {
         MatchDisabled = 1,
         MatchEnabled = 2,
-        MatchEnabledCustom = 3,
-        MatchEnabledTmpCustom = 4,
     }
 
     public class PlotInfo : RXObject

@@ -78,12 +78,7 @@ namespace Gssoft.Gscad.Runtime
     {
         Modal = 0,
         Transparent = 1,
-        UsePickSet = 2,
         Redraw = 4,
-        NoPerspective = 8,
-        NoMultiple = 16,
-        NoTileMode = 32,
-        NoPaperSpace = 64,
         Session = 0x200000,
     }
 
@@ -91,7 +86,6 @@ namespace Gssoft.Gscad.Runtime
     public sealed class CommandMethodAttribute : Attribute
     {
         public string GlobalName { get; }
-        public CommandFlags Flags { get; }
 
         public CommandMethodAttribute(string globalName)
             : this(globalName, CommandFlags.Modal)
@@ -101,18 +95,14 @@ namespace Gssoft.Gscad.Runtime
         public CommandMethodAttribute(string globalName, CommandFlags flags)
         {
             GlobalName = globalName;
-            Flags = flags;
         }
     }
 
     [AttributeUsage(AttributeTargets.Assembly, AllowMultiple = true)]
     public sealed class CommandClassAttribute : Attribute
     {
-        public Type Type { get; }
-
         public CommandClassAttribute(Type type)
         {
-            Type = type;
         }
     }
 
