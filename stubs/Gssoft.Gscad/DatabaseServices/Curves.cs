@@ -388,14 +388,11 @@ namespace Gssoft.Gscad.DatabaseServices
         }
     }
 
-    // A spline kept as its fit points; drawn and exploded as the chords between them.
-    public class Spline : Curve
+    // A curve kept as a list of points (a spline's fit points, a leader's vertices); drawn and exploded as the
+    // chords between them.
+    public abstract class PointsCurve : Curve
     {
         internal List<Point3d> mPoints = new List<Point3d>();
-
-        public Spline()
-        {
-        }
 
         public override Point3d StartPoint { get { return mPoints[0]; } }
         public override Point3d EndPoint { get { return mPoints[mPoints.Count - 1]; } }
@@ -426,41 +423,12 @@ namespace Gssoft.Gscad.DatabaseServices
         }
     }
 
-    public class Leader : Curve
+    public class Spline : PointsCurve
     {
-        internal List<Point3d> mPoints = new List<Point3d>();
+    }
 
-        public Leader()
-        {
-        }
-
-        public override Point3d StartPoint { get { return mPoints[0]; } }
-        public override Point3d EndPoint { get { return mPoints[mPoints.Count - 1]; } }
-        public Vector3d Normal { get; set; } = G.Z;
-
-        internal override void CopyOwnData()
-        {
-            mPoints = new List<Point3d>(mPoints);
-        }
-
-        public override Extents3d GeometricExtents { get { return G.Of(mPoints); } }
-
-        public override void TransformBy(Matrix3d transform)
-        {
-            mPoints = mPoints.Select(p => transform * p).ToList();
-        }
-
-        public override void Explode(DBObjectCollection entitySet)
-        {
-            for (int i = 0; i + 1 < mPoints.Count; i++) entitySet.Add(CopyProps(new Line(mPoints[i], mPoints[i + 1])));
-        }
-
-        public override bool WorldDraw(WorldDraw wd)
-        {
-            Point3dCollection pts = new Point3dCollection();
-            foreach (Point3d p in mPoints) pts.Add(p);
-            wd.Geometry.Polyline(pts, Normal, IntPtr.Zero);
-            return true;
-        }
+    public class Leader : PointsCurve
+    {
+        public Vector3d Normal { get { return G.Z; } }
     }
 }

@@ -144,28 +144,7 @@ namespace Gssoft.Gscad.DatabaseServices
 
     public enum DxfCode : short
     {
-        Text = 1,
-        XRefPath = 1,
-        Start = 0,
-        Handle = 5,
-        LayerName = 8,
-        XCoordinate = 10,
-        Real = 40,
-        Int16 = 70,
-        Int32 = 90,
-        Bool = 290,
-        ExtendedDataAsciiString = 1000,
         ExtendedDataRegAppName = 1001,
-        ExtendedDataControlString = 1002,
-        ExtendedDataLayerName = 1003,
-        ExtendedDataBinaryChunk = 1004,
-        ExtendedDataHandle = 1005,
-        ExtendedDataXCoordinate = 1010,
-        ExtendedDataReal = 1040,
-        ExtendedDataDist = 1041,
-        ExtendedDataScale = 1042,
-        ExtendedDataInteger16 = 1070,
-        ExtendedDataInteger32 = 1071,
     }
 
     public struct TypedValue

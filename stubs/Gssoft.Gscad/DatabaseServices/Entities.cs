@@ -102,11 +102,6 @@ namespace Gssoft.Gscad.DatabaseServices
         }
     }
 
-    public enum AttachmentPoint
-    {
-        TopLeft = 1,
-    }
-
     // Multiline text; lines are separated by \P in Contents. Drawn and exploded as one DBText per line, the first
     // line's top at Location (top-left attachment), lines 5/3 of the height apart.
     public class MText : Entity

@@ -5,35 +5,25 @@ using System.Collections.Generic;
 
 namespace Gssoft.Gscad.Geometry
 {
-    /// <summary>List of points of 3D space.</summary>
-    public class Point3dCollection : IEnumerable
+    /// <summary>The growable list behind every collection of the stand-in.</summary>
+    public class ItemCollection<T> : IEnumerable
     {
-        private readonly List<Point3d> mItems = new List<Point3d>();
-
-        public Point3dCollection()
-        {
-        }
+        internal readonly List<T> mItems = new List<T>();
 
         public int Count
         {
             get { return mItems.Count; }
         }
 
-        public Point3d this[int index]
+        public T this[int index]
         {
             get { return mItems[index]; }
-            set { mItems[index] = value; }
         }
 
-        public int Add(Point3d value)
+        public int Add(T value)
         {
             mItems.Add(value);
             return mItems.Count - 1;
-        }
-
-        public Point3d[] ToArray()
-        {
-            return mItems.ToArray();
         }
 
         public IEnumerator GetEnumerator()
@@ -42,11 +32,18 @@ namespace Gssoft.Gscad.Geometry
         }
     }
 
-    /// <summary>List of points of the plane.</summary>
-    public class Point2dCollection : IEnumerable
+    /// <summary>List of points of 3D space.</summary>
+    public class Point3dCollection : ItemCollection<Point3d>
     {
-        private readonly List<Point2d> mItems = new List<Point2d>();
+        public Point3d[] ToArray()
+        {
+            return mItems.ToArray();
+        }
+    }
 
+    /// <summary>List of points of the plane.</summary>
+    public class Point2dCollection : ItemCollection<Point2d>
+    {
         public Point2dCollection()
         {
         }
@@ -56,171 +53,39 @@ namespace Gssoft.Gscad.Geometry
             mItems.AddRange(items);
         }
 
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Point2d this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(Point2d value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
         public Point2d[] ToArray()
         {
             return mItems.ToArray();
         }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of 3D vectors.</summary>
-    public class Vector3dCollection : IEnumerable
+    public class Vector3dCollection : ItemCollection<Vector3d>
     {
-        private readonly List<Vector3d> mItems = new List<Vector3d>();
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of numbers (e.g. polyline bulges).</summary>
-    public class DoubleCollection : IEnumerable
+    public class DoubleCollection : ItemCollection<double>
     {
-        private readonly List<double> mItems = new List<double>();
-
-        public DoubleCollection()
-        {
-        }
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public double this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(double value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of integers (e.g. shell face lists).</summary>
-    public class IntegerCollection : IEnumerable
+    public class IntegerCollection : ItemCollection<int>
     {
-        private readonly List<int> mItems = new List<int>();
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public int this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of native handles (sub-entity markers).</summary>
-    public class IntPtrCollection : IEnumerable
+    public class IntPtrCollection : ItemCollection<System.IntPtr>
     {
-        private readonly List<System.IntPtr> mItems = new List<System.IntPtr>();
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of 2D curves (e.g. hatch loop edges).</summary>
-    public class Curve2dCollection : IEnumerable
+    public class Curve2dCollection : ItemCollection<Curve2d>
     {
-        private readonly List<Curve2d> mItems = new List<Curve2d>();
-
-        public Curve2dCollection()
-        {
-        }
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Curve2d this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(Curve2d value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>List of 2D lines (e.g. hatch pattern lines).</summary>
-    public class Line2dCollection : IEnumerable
+    public class Line2dCollection : ItemCollection<Line2d>
     {
-        private readonly List<Line2d> mItems = new List<Line2d>();
-
-        public Line2dCollection()
-        {
-        }
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Line2d this[int index]
-        {
-            get { return mItems[index]; }
-            set { mItems[index] = value; }
-        }
-
-        public int Add(Line2d value)
-        {
-            mItems.Add(value);
-            return mItems.Count - 1;
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 }

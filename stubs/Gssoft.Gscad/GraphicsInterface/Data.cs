@@ -113,44 +113,16 @@ namespace Gssoft.Gscad.GraphicsInterface
         public Point3dCollection Points { get; }
     }
 
-    public class PolylineCollection : IEnumerable
+    public class PolylineCollection : ItemCollection<Polyline>
     {
-        private readonly List<Polyline> mItems = new List<Polyline>();
-
-        public int Count
-        {
-            get { return mItems.Count; }
-        }
-
-        public Polyline this[int index]
-        {
-            get { return mItems[index]; }
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
-    public class UInt32Collection : IEnumerable
+    public class UInt32Collection : ItemCollection<uint>
     {
-        private readonly List<uint> mItems = new List<uint>();
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
-    public class LinetypeCollection : IEnumerable
+    public class LinetypeCollection : ItemCollection<Linetype>
     {
-        private readonly List<Linetype> mItems = new List<Linetype>();
-
-        public IEnumerator GetEnumerator()
-        {
-            return mItems.GetEnumerator();
-        }
     }
 
     /// <summary>A raster image in 32-bit BGRA pixels.</summary>

@@ -5,11 +5,6 @@ namespace Gssoft.Gscad
 {
     public enum ErrorStatus
     {
-        OK = 0,
-        InvalidInput = 5,
-        NotApplicable = 3,
-        KeyNotFound = 105,
-        FileNotFound = 82,
     }
 }
 
@@ -17,7 +12,6 @@ namespace Gssoft.Gscad.Constants
 {
     public static class Version
     {
-        public const string Name = "Gssoft.Gscad stand-in";
     }
 }
 
@@ -25,9 +19,6 @@ namespace Gssoft.Gscad.BoundaryRepresentation
 {
     public enum BrepEntityType
     {
-        Face = 0,
-        Edge = 1,
-        Vertex = 2,
     }
 }
 
