@@ -5,7 +5,6 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Threading;
-using Aliyun.OSS.Common;
 using Aliyun.OSS.Common.Communication;
 
 namespace Aliyun.OSS

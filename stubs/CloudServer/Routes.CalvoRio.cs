@@ -1,6 +1,5 @@
 // Part of the cloud stand-in: the routes CalvoRio's ApiRequest calls, in the shapes it parses.
 using System;
-using System.Collections.Generic;
 using System.Linq;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

@@ -2,7 +2,6 @@
 // entity base class with layer, colour, linetype and line weight, and the CAD's part in drawing an entity
 // (SetAttributes sets the traits, Layer before Color).
 using System;
-using System.Collections.Generic;
 using Gssoft.Gscad.Colors;
 using Gssoft.Gscad.Geometry;
 using Gssoft.Gscad.GraphicsInterface;

@@ -1,9 +1,6 @@
 // Stand-in of the GstarCAD API (Gssoft.Gscad), written for this project: the data passed along with the
 // primitives: text style (with the measured box of a string), clip boundary of a clipped block reference,
 // polylines, and the opaque argument types of the primitives the project accepts and drops.
-using System;
-using System.Collections;
-using System.Collections.Generic;
 using System.Text;
 using Gssoft.Gscad.DatabaseServices;
 using Gssoft.Gscad.Geometry;

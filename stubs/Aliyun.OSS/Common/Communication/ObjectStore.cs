@@ -5,7 +5,6 @@ using System.IO;
 using System.Security.Cryptography;
 using System.Text;
 using System.Text.RegularExpressions;
-using Aliyun.OSS.Common;
 
 namespace Aliyun.OSS.Common.Communication
 {
