@@ -167,14 +167,14 @@ namespace Encap4Pcta.Source.Comm
         /// <summary>
         /// 程序集解析（AssemblyResolve）的回调方法：加载运行时找不到的第三方动态静态库DLL
         /// 搜寻顺序：Dll3rd\Managed、Dll3rd\NotManaged、Dll3rd\NuGet\DotNetFramework48、程序运行的根目录
-        /// 每个程序集只尝试加载一次，加载成功或失败的结果都写入日志；找不到时返回null
+        /// 加载失败的程序集只尝试加载一次，加载成功或失败的结果都写入日志；找不到时返回null
         /// </summary>
         public static Assembly CurrentDomain_AssemblyResolve(object sender, ResolveEventArgs args)
         {
             Assembly assemblyRes = null;
-            // args.Name is the full display name, so each distinct name is probed only once; later
+            // args.Name is the full display name, so each distinct failed name is probed only once; later
             // requests for a known failure return null without touching the disk or logging again.
-            if (!mLoadDllsSuccess.Contains(args.Name) && !mLoadDllsFail.Contains(args.Name))
+            if (!mLoadDllsFail.Contains(args.Name))
             {
                 // Only the simple name is used to build the file name, so version, culture and key
                 // token play no part in which file is picked.
@@ -211,7 +211,7 @@ namespace Encap4Pcta.Source.Comm
                 // dependencies this host could supply.
                 if (assemblyRes != null)//区分依赖Dll是非端会平台的Dlls，还是部分端会平台的Dlls
                 {
-                    mLoadDllsSuccess.Add(args.Name);
+                    if (!mLoadDllsSuccess.Contains(args.Name)) mLoadDllsSuccess.Add(args.Name);
                     log.Add($"mLoadSuccessDlls:");
                     log.AddRange(mLoadDllsSuccess);
                     log.Add($"========");
