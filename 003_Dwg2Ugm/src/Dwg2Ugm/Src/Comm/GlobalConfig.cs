@@ -107,7 +107,7 @@ namespace Dwg2Ugm.Src.Comm
                         // Puts the mode into the log file name once. Inserting at index 5 assumes
                         // the name has at least five characters, so "AppLog.txt" with mode "MQTT"
                         // becomes "AppLoMQTT_g.txt".
-                        if (!tmp_FileName.Contains(mRootDll_IsDwg2UgmDll_FuncTypeStr) )
+                        if (mRootDll_IsDwg2UgmDll_FuncTypeStr != null && !tmp_FileName.Contains(mRootDll_IsDwg2UgmDll_FuncTypeStr) )
                         {
                             string targetFileNameStr = tmp_FileName.Insert(5, $"{mRootDll_IsDwg2UgmDll_FuncTypeStr}_");
 
