@@ -50,6 +50,7 @@ namespace Dwg2Ugm.Src.Comm
 
         public static List<string> mLoadDllsSuccess;
         public static List<string> mLoadDllsFail;
+        private static readonly Dictionary<string, Assembly> mLoadedAssemblies = new Dictionary<string, Assembly>();
 
         public static string mGstarCAD_Word;
         public static string mGstarArch_Word;
@@ -215,15 +216,15 @@ namespace Dwg2Ugm.Src.Comm
         }
 
         /// <summary>
-        /// Returns null when the name was already tried, whether it succeeded or failed, so each
-        /// requested name is searched and logged at most once.
+        /// Returns the earlier assembly when the name already loaded and null when it already
+        /// failed, so each requested name is searched and logged at most once.
         /// </summary>
         public static Assembly CurrentDomain_AssemblyResolve(object sender, ResolveEventArgs args)
         {
             Assembly assemblyRes = null;
 
-            // A name that loaded before also returns null here instead of the loaded assembly, and
-            // the runtime then treats that request as unresolved.
+            // A name that loaded before returns the assembly loaded the first time, without a new
+            // search or log.
             if (!mLoadDllsSuccess.Contains(args.Name) && !mLoadDllsFail.Contains(args.Name))
             {
                 AssemblyName assemblyFinding = new AssemblyName(args.Name);
@@ -260,6 +261,7 @@ namespace Dwg2Ugm.Src.Comm
                 if (assemblyRes != null)
                 {
                     mLoadDllsSuccess.Add(args.Name);
+                    mLoadedAssemblies[args.Name] = assemblyRes;
                     appLogContents.Add($"mLoadSuccessDlls:");
                     appLogContents.AddRange(mLoadDllsSuccess);
                     appLogContents.Add($"========");
@@ -287,6 +289,10 @@ namespace Dwg2Ugm.Src.Comm
                 {
                     UniversalLogGenerator.AppendContents2LogFile4Share(mAppLog_FilePath, appLogContents);
                 }
+            }
+            else if (mLoadedAssemblies.TryGetValue(args.Name, out Assembly loadedAssembly))
+            {
+                assemblyRes = loadedAssembly;
             }
             return assemblyRes;
         }
