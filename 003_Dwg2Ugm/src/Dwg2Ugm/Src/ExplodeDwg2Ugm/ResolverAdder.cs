@@ -1149,11 +1149,11 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                             }
                             List<Point3d> ptCoords = new List<Point3d>() { ext.MinPoint, ext.MaxPoint };
                             ClipBdInfo[] clipBdInfos = (this.mMainDraw.Geometry as ResolverMainGeometry).mClipBdInfo_Stack.ToArray();
-                            // Returns from the whole method, not just this loop, so once one loop
-                            // is filtered out no later loop of the same hatch is written.
+                            // Skips only this loop; later loops of the same hatch are still
+                            // tested and written.
                             if (ResolverFilterComm.IsFlt_AddValid2Ugm(ptCoords, rectRoi, clipBdInfos, this.mMainDraw.Ps))
                             {
-                                return;
+                                continue;
                             }
 
                             AddValid2Ugm_SolidHatchByVertices(ugmLayer, ugmMaterial, verticess_Trans_Loops[i], patternName);
