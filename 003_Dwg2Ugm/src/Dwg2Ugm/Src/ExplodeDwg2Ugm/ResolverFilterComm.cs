@@ -212,14 +212,17 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
             double mBigPoly_LongExt_MinExtLim_ROI = mBigPoly_LongExt_MinExtLim_ROI_Dic[_res.Item1];
             if (vertices.Count > mSimpleVerticesPoly_LilQty_MaxQtyLim_ROI)
             {
-                // This starts from a default Extents3d, so the resulting box may depend on how the
-                // library initializes an empty extent.
+                // The box starts at the first transformed vertex, so it covers only the vertices.
                 Extents3d extents3d = new Extents3d();
                 for (int i = 0; i < vertices.Count; i++)
                 {
                     // Points are transformed first and then added, so the box is taken in the
                     // target space.
-                    extents3d.AddPoint(mat * vertices[i]);
+                    Point3d _pt = mat * vertices[i];
+                    if (i == 0)
+                        extents3d = new Extents3d(_pt, _pt);
+                    else
+                        extents3d.AddPoint(_pt);
                 }
                 if (extents3d.MaxPoint.DistanceTo(extents3d.MinPoint) < mBigPoly_LongExt_MinExtLim_ROI)
                     return true;
