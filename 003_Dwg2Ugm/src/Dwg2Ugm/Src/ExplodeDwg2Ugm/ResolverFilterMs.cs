@@ -27,7 +27,8 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
             mMsFlt_JObj = null;
             if (GlobalFixedConfig.mMsFltJson_FilePath != null
                 && GlobalFixedConfig.mMsFltJson_FilePath != ""
-                && mMsFlt_JObj == null)
+                && mMsFlt_JObj == null
+                && System.IO.File.Exists(GlobalFixedConfig.mMsFltJson_FilePath))
             {
                 var tJsonContents = System.IO.File.ReadAllText(GlobalFixedConfig.mMsFltJson_FilePath);
                 mMsFlt_JObj = JObject.Parse(tJsonContents);
