@@ -23,6 +23,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
             mPsFlt_JObj = null;
             if (GlobalFixedConfig.mPsFltJson_FilePath != null
                 && GlobalFixedConfig.mPsFltJson_FilePath != ""
+                && System.IO.File.Exists(GlobalFixedConfig.mPsFltJson_FilePath)
                 && mPsFlt_JObj == null)
             {
                 var tJsonContents = System.IO.File.ReadAllText(GlobalFixedConfig.mPsFltJson_FilePath);
