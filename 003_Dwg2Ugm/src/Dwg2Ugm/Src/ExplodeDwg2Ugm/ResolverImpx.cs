@@ -85,7 +85,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                     try
                     {
                         // Explode failures are ignored; an empty collection simply yields false.
-                        // The exploded objects are not disposed here.
+                        // The exploded objects are disposed after the check.
                         impxEnt.Explode(objCol);
                     }
                     catch (System.Exception) { }
@@ -98,6 +98,10 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                             isImpxCntHatch = true;
                             break;
                         }
+                    }
+                    foreach (DBObject obj in objCol)
+                    {
+                        obj.Dispose();
                     }
                 }
             }
