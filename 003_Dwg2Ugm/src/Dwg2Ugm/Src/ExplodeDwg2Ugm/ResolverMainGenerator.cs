@@ -322,6 +322,20 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                 // 执行指令
                 ExplodeDwg2UgmSync_Local(dwg_FilePath, rectROI, outputs, reqSrc, drawingType, spaceName, ref isTangent);
             }
+            else
+            {
+                // 文档不存在：移除旧的输出，避免后续步骤使用上一次的结果
+                mStatus.mStatEnum = StatEnum.Fail;
+                mStatus.mResult = $"Fail: {dwg_FilePath} not exist\n";
+                if (outputs.mRawGraphJson_FilePath != null && File.Exists(outputs.mRawGraphJson_FilePath) && !SupportFile.IsFileUsing(outputs.mRawGraphJson_FilePath))
+                {
+                    File.Delete(outputs.mRawGraphJson_FilePath);
+                }
+                if (outputs.mAxisGridJson_FilePath != null && File.Exists(outputs.mAxisGridJson_FilePath) && !SupportFile.IsFileUsing(outputs.mAxisGridJson_FilePath))
+                {
+                    File.Delete(outputs.mAxisGridJson_FilePath);
+                }
+            }
             UniversalLogGenerator.AppendContents2LogFile4Share(GlobalFixedConfig.mAppLog_FilePath,
                 new List<string>() {
                     $"ThreadId: {Thread.CurrentThread.ManagedThreadId}",
@@ -694,7 +708,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
             // 第二步，更新状态为转换
             mStatus.mStatEnum = StatEnum.Uploading;
             mStatus.mResult = "Wait uploading!";
-            await Task.Delay(500);
+            await Task.Delay(500).ConfigureAwait(false);
             UniversalLogGenerator.AppendContents2LogFile4Share(GlobalFixedConfig.mAppLog_FilePath,
                 new List<string>() {
                     $"ThreadId: {Thread.CurrentThread.ManagedThreadId}",
