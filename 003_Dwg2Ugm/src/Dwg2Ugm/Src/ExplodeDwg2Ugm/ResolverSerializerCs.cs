@@ -244,10 +244,15 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                 vertices_arr.Add(ToArr(point));
             }
 
-            // Polylines are never added to an open component, unlike lines, arcs, circles, texts
+            // Polylines join an open component, like lines, arcs, circles, texts
             // and solids.
             Src.UgmSdk.Polyline cruPolyline =
                 mUgmSerializer.AddPolyline(ugmLayer, ugmMaterial, vertices_arr);
+
+            if (mCompoClass != ComponentClass.None && mComponents != null && cruPolyline != null)
+            {
+                mComponents.Add(cruPolyline);
+            }
 
             return cruPolyline;
         }
