@@ -136,28 +136,28 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                     verticesTrans_Loop.Add(v2_Trans);
 
                     lineSegsTrans_Scatter.Add(new LineSegment3d(
-                        verticesTrans_Loop[verticesTrans_Loop.Count - 1], v2_Trans));
+                        verticesTrans_Loop[verticesTrans_Loop.Count - 2], v2_Trans));
                 }
                 if (verticesTrans_Loop[verticesTrans_Loop.Count - 1].DistanceTo(v4_Trans) > 0.3)
                 {
                     verticesTrans_Loop.Add(v4_Trans);
 
                     lineSegsTrans_Scatter.Add(new LineSegment3d(
-                        verticesTrans_Loop[verticesTrans_Loop.Count - 1], v4_Trans));
+                        verticesTrans_Loop[verticesTrans_Loop.Count - 2], v4_Trans));
                 }
                 if (verticesTrans_Loop[verticesTrans_Loop.Count - 1].DistanceTo(v3_Trans) > 0.3)
                 {
                     verticesTrans_Loop.Add(v3_Trans);
 
                     lineSegsTrans_Scatter.Add(new LineSegment3d(
-                        verticesTrans_Loop[verticesTrans_Loop.Count - 1], v3_Trans));
+                        verticesTrans_Loop[verticesTrans_Loop.Count - 2], v3_Trans));
                 }
                 if (verticesTrans_Loop[verticesTrans_Loop.Count - 1].DistanceTo(v1_Trans) > 0.3)
                 {
                     verticesTrans_Loop.Add(v1_Trans);
 
                     lineSegsTrans_Scatter.Add(new LineSegment3d(
-                        verticesTrans_Loop[verticesTrans_Loop.Count - 1], v1_Trans));
+                        verticesTrans_Loop[verticesTrans_Loop.Count - 2], v1_Trans));
                 }
                 else
                 {
