@@ -309,8 +309,8 @@ namespace Dwg2Ugm.Src.Img
                 List<List<Extents3d>> printAreas = GenerateAllPrintAreas(filteredBBox);
                 List<string> allImgs = new List<string>();
                 //输出日志
-                List<string> multiConLogOuts = new List<string> { $"ThreadId: {Thread.CurrentThread.ManagedThreadId}", $"{printAreas.Count} * {printAreas[0].Count}" };
-                editor.WriteMessage($"\nSize:{printAreas.Count} * {printAreas[0].Count}\n");
+                List<string> multiConLogOuts = new List<string> { $"ThreadId: {Thread.CurrentThread.ManagedThreadId}", $"{printAreas.Count} * {(printAreas.Count > 0 ? printAreas[0].Count : 0)}" };
+                editor.WriteMessage($"\nSize:{printAreas.Count} * {(printAreas.Count > 0 ? printAreas[0].Count : 0)}\n");
                 for (int i = 0; i < printAreas.Count; i++)
                 {
                     for (int j = 0; j < printAreas[i].Count; j++)
