@@ -60,7 +60,9 @@ namespace Dwg2Ugm.Src.OperateUgm
                             // The point lies on this edge within tolerance, so the result is true
                             // whatever the count.
                             if (Between2PointYIncludeEndPoint(lastPoint.mY, p.mY, point.mY) &&
-                                IsEqualTo(point.mX, CalcPointXOnLine(lastPoint, p, point.mY)))
+                                (IsEqualTo(lastPoint.mY, p.mY)
+                                    ? (point.mX > Math.Min(lastPoint.mX, p.mX) - 0.001 && point.mX < Math.Max(lastPoint.mX, p.mX) + 0.001)
+                                    : IsEqualTo(point.mX, CalcPointXOnLine(lastPoint, p, point.mY))))
                             {
                                 return true;
                             }
@@ -86,6 +88,20 @@ namespace Dwg2Ugm.Src.OperateUgm
                         }
 
                         lastPoint = p;
+                    }
+
+                    // The touch at the last vertex is paired with the first distinct vertex after it.
+                    int nextIndex = 0;
+                    while (nextIndex < vertices.Count - 1 && IsEqualTo(lastPoint, vertices[nextIndex]))
+                    {
+                        nextIndex++;
+                    }
+
+                    if (IsEqualTo(point.mY, lastPoint.mY) &&
+                        (point.mX < lastPoint.mX) &&
+                        OnTheSameSide(specialLastPoint, lastPoint, vertices[nextIndex]))
+                    {
+                        intersectCount++;
                     }
 
                     // An odd number of crossings means the point is inside.
