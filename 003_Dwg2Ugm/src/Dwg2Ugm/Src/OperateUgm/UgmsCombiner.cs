@@ -158,7 +158,7 @@ namespace Dwg2Ugm.Src.OperateUgm
                 // First-storey stations that were attached to a region are removed from the clone,
                 // and the merged stations are appended in their place. Only storey 0's ids are
                 // removed, because the clone holds only first-storey stations.
-                UpdateUgmStations(ugmNew_JObj_1st, mStorey2StationIdsOri4DelMap[0], mAllStationsMerged4Copy);
+                UpdateUgmStations(ugmNew_JObj_1st, mStorey2StationIdsOri4DelMap.ContainsKey(0) ? mStorey2StationIdsOri4DelMap[0] : new List<string>(), mAllStationsMerged4Copy);
                 Add2UgmFromDic(ugmNew_JObj_1st, "door", mStorey2ModDoors4CopyMap);
                 Add2UgmFromDic(ugmNew_JObj_1st, "window", mStorey2ModWindows4CopyMap);
                 Add2UgmFromDic(ugmNew_JObj_1st, "line", mStorey2ModLines4CopyMap);
