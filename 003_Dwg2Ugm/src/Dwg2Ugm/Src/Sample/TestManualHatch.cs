@@ -129,6 +129,10 @@ namespace Dwg2Ugm.Src.Sample
             {
                  XmlPath = pStrRes.StringResult;
             }
+            else
+            {
+                return;
+            }
             XML xml = new XML(XmlPath);
             List<Entity> wallLineList = new List<Entity>();
             for (int i = 0; i < xml.wallsLevel2.Count; i++)
@@ -238,8 +242,8 @@ namespace Dwg2Ugm.Src.Sample
                     }
                     transaction.Commit();
                 }
-                // The output goes next to the XML file. If the prompt was cancelled, XmlPath stays
-                // empty and the XML reader gets an empty path before this point.
+                // The output goes next to the XML file. A cancelled prompt returns before the XML
+                // reader runs.
                 string savePath = Path.Combine(Path.GetDirectoryName(XmlPath), $"RedrawXml.dwg");
                 xmlToDwgDb.SaveAs(savePath, DwgVersion.Newest);
             }
@@ -535,9 +539,8 @@ namespace Dwg2Ugm.Src.Sample
                             }
                         }
                     }
-                    // Only the loop at index 1 is collected; every other loop is read but
-                    // discarded, and a hatch with a single loop yields an empty list.
-                    if (i == 1)
+                    // Every loop that yields points is collected.
+                    if (curvePoints.Count > 0)
                     {
                         loops.Add(curvePoints);
                     }
