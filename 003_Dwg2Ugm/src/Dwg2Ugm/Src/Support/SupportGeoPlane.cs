@@ -268,13 +268,8 @@ namespace Dwg2Ugm.Src.Support
                                         return true;
                                     }
 
-                                    // A horizontal edge at the point's height, lying wholly to its
-                                    // right, adds a crossing.
-                                    double sideXMin = prePoint.X < curPoint.X ? prePoint.X : curPoint.X;
-                                    if (point.X < sideXMin)
-                                    {
-                                        crossCount++;
-                                    }
+                                    // A horizontal edge at the point's height adds no crossing;
+                                    // the edges beside it decide the count.
                                 }
                             }
                             else
@@ -293,9 +288,9 @@ namespace Dwg2Ugm.Src.Support
                                 }
 
                                 // An edge counts when the point's height is strictly inside its Y
-                                // range or equals its start Y; its end Y is left out.
+                                // range or equals its lower Y; its upper Y is left out.
                                 if (IsValBetween2ValAno(point.Y, prePoint.Y, curPoint.Y)
-                                    || SupportUniversal.IsEqualTo(point.Y, prePoint.Y, 0.001))
+                                    || SupportUniversal.IsEqualTo(point.Y, prePoint.Y < curPoint.Y ? prePoint.Y : curPoint.Y, 0.001))
                                 {
                                     if (point.X < crossX)
                                     {
