@@ -494,7 +494,8 @@ namespace Dwg2Ugm.Src.Support
         {
             // Colinearity uses a 0.01 point and 2 vector tolerance; an existing segment is
             // replaced when both of its endpoints lie within mPointOnLineSeg_NearDis_MaxDisLim of
-            // the new one, so later segments replace earlier ones they cover.
+            // the new one, so later segments replace earlier ones they cover, and a new segment
+            // whose endpoints both lie on an existing one is dropped.
             Tolerance tol = new Tolerance(0.01, 2);
             List<LineSegment3d> result = new List<LineSegment3d>();
             for (int i = 0; i < lineSegs_Scatter.Count; i++)
@@ -509,13 +510,18 @@ namespace Dwg2Ugm.Src.Support
                             index = j;
                             break;
                         }
+                        else if (result[j].GetDistanceTo(lineSegs_Scatter[i].StartPoint) < mPointOnLineSeg_NearDis_MaxDisLim && result[j].GetDistanceTo(lineSegs_Scatter[i].EndPoint) < mPointOnLineSeg_NearDis_MaxDisLim)
+                        {
+                            index = -2;
+                            break;
+                        }
                     }
                 }
                 if (index == -1)
                 {
                     result.Add(lineSegs_Scatter[i]);
                 }
-                else
+                else if (index >= 0)
                 {
                     result[index] = lineSegs_Scatter[i];
                 }
@@ -883,7 +889,8 @@ namespace Dwg2Ugm.Src.Support
             }
             else if (index == 0)
             {
-                vecPrevAxis = polyOri[0] - polyOri[polyOri.Count - 1];
+                int prevIndex = (polyOri[polyOri.Count - 1] == polyOri[0]) ? polyOri.Count - 2 : polyOri.Count - 1;
+                vecPrevAxis = polyOri[0] - polyOri[prevIndex];
                 vecPostAxis = polyOri[1] - polyOri[0];
             }
             else if (index == polyOri.Count - 1)
@@ -1039,7 +1046,11 @@ namespace Dwg2Ugm.Src.Support
         public static Ellipse GetDbEllipse_PosZ_ByGeoElArc(EllipticalArc3d geoElArc)
         {
             Point3d center = geoElArc.Center;
-            Vector3d majorAxis = geoElArc.MajorAxis;
+            Vector3d majorAxis = geoElArc.MajorAxis * geoElArc.MajorRadius;
+            if (geoElArc.Normal.Z <= 0)
+            {
+                majorAxis = majorAxis.Negate();
+            }
             double ratio = geoElArc.MinorRadius / geoElArc.MajorRadius;
             ElArcInfo elArcInfo = GetElArcInfo_PosZ_ByGeoElArc(geoElArc);
             double startAngle = elArcInfo.mStartAngle;
@@ -1464,6 +1475,10 @@ namespace Dwg2Ugm.Src.Support
                 }
             }
 
+            if (lineSegs1D.Count > 0 && SerialLineSegsMaybeClosed(lineSegs1D, pointSerialStart, pointSerialEnd))
+            {
+                lineSegsLoops.Add(lineSegs1D);
+            }
             return lineSegsLoops;
         }
         /// <summary>
