@@ -288,7 +288,7 @@ namespace Dwg2Ugm.Src.Support
             // reference to it in model space, and moves all of them to layer ltrName if that layer
             // exists. The entities must not already belong to a database.
             BlockTableRecord btrRedraw = new BlockTableRecord();
-            btrRedraw.Name = btrName;
+            btrRedraw.Name = btrName.Replace("/", "-").Replace("\\", "-");
             // The counter prefix in btrName is what keeps block names from colliding within one
             // drawing.
             try
@@ -296,7 +296,7 @@ namespace Dwg2Ugm.Src.Support
                 blockTable.Add(btrRedraw);
                 transactionRedraw.AddNewlyCreatedDBObject(btrRedraw, true);
             }
-            catch (Exception) { }
+            catch (Exception) { return; }
 
             for (int n = 0; n < entities4Redraw.Count; n++)
             {
