@@ -271,19 +271,27 @@ namespace Dwg2Ugm.Src.Support
             if(str.Contains(@"\U+") == true)
             {
                 System.Text.StringBuilder unicodeBytes = new System.Text.StringBuilder();
-                // Splits on the literal "\U+". Each piece is treated as one UTF-16 code unit
-                // written as four hex digits, for example "\U+4E2D" → 0x4E,0x2D, and the bytes are
-                // placed little-endian for Encoding.Unicode. Any plain text before the first
-                // escape is parsed as hex as well. A piece shorter than three characters throws.
-                string[] hexVals = str.Split(new string[] { @"\U+" }, StringSplitOptions.RemoveEmptyEntries);//字符串拆分，获取字符unicode
-                foreach (string hex in hexVals)
+                // Splits on the literal "\U+". The first four characters of each piece after an
+                // escape are one UTF-16 code unit written as four hex digits, for example
+                // "\U+4E2D" → 0x4E,0x2D, and the bytes are placed little-endian for
+                // Encoding.Unicode. Plain text before the first escape, and after the four hex
+                // digits, is kept as it is. A piece shorter than four characters is kept literally.
+                string[] hexVals = str.Split(new string[] { @"\U+" }, StringSplitOptions.None);//字符串拆分，获取字符unicode
+                for (int i = 0; i < hexVals.Length; i++)
                 {
+                    string hex = hexVals[i];
+                    if (i == 0 || hex.Length < 4)
+                    {
+                        unicodeBytes.Append(i == 0 ? hex : @"\U+" + hex);
+                        continue;
+                    }
                     int first = Convert.ToInt32(hex.Substring(0, 2), 16);
-                    int second = Convert.ToInt32(hex.Substring(2), 16);
+                    int second = Convert.ToInt32(hex.Substring(2, 2), 16);
                     byte[] c = new byte[2];
                     c[0] = (byte)second;
                     c[1] = (byte)first;
                     unicodeBytes.Append(System.Text.Encoding.Unicode.GetString(c));
+                    unicodeBytes.Append(hex.Substring(4));
                 }
                 return unicodeBytes.ToString();
             }
