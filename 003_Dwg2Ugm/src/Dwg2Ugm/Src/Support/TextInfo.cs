@@ -38,12 +38,12 @@ namespace Dwg2Ugm.Src.Support
             mHeight = _height;
             mContent = _content;
             // The upper-right corner is found by going width along the direction and height along
-            // its right-hand normal from mLd.
-            mRu = mLd + mDir.GetNormal()*mWidth + mDir.CrossProduct(Vector3d.ZAxis).GetNormal() * mHeight;
+            // its normal turned a quarter turn counterclockwise about Z from mLd.
+            mRu = mLd + mDir.GetNormal()*mWidth + Vector3d.ZAxis.CrossProduct(mDir).GetNormal() * mHeight;
             mRotAngle = mDir.GetAngleTo(Vector3d.XAxis);
-            // Only a positive Z of the direction keeps the unsigned angle; every other case gives
-            // 2π minus it, so directions in the XY plane always take that branch.
-            if (mDir.Z > 0)
+            // A non-negative Y of the direction keeps the unsigned angle; a negative Y gives
+            // 2π minus it, so the angle is measured counterclockwise from the X axis.
+            if (mDir.Y >= 0)
             {
 
             }
