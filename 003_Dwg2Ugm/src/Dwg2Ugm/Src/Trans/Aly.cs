@@ -186,8 +186,8 @@ namespace Dwg2Ugm.Src.Trans
         }
 
         /// <summary>
-        /// Overwrites download_FilePath. OpenOrCreate does not truncate, so an existing longer file
-        /// keeps its old tail bytes past the new content.
+        /// Overwrites download_FilePath. Create truncates an existing file, so no old tail bytes
+        /// remain past the new content.
         /// </summary>
         public bool DownloadFromAly(String accessKeyId, String accessKeySecret, String securityToken, String objName, String download_FilePath, ref String contectDownload)
         {
@@ -200,7 +200,7 @@ namespace Dwg2Ugm.Src.Trans
                 var obj = client.GetObject(mBucketName, objName);
                 using (var requestStream = obj.Content)
                 {
-                    using (var fs = File.Open(download_FilePath, FileMode.OpenOrCreate))
+                    using (var fs = File.Open(download_FilePath, FileMode.Create))
                     {
                         // Copies in 1024-byte chunks until Read returns 0, which marks the end of
                         // the object stream.
