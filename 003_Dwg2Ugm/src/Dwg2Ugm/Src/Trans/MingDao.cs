@@ -133,7 +133,7 @@ namespace Dwg2Ugm.Src.Trans
                     //触发post
                     var postTask = httpClient.PostAsync(mMingDao_UploadRules_Url, content);
                     // Blocks synchronously on the async post. Exceptions arrive wrapped in
-                    // AggregateException, which the HttpRequestException catch does not catch.
+                    // AggregateException.
                     postTask.Wait();
                     postTask.Result.EnsureSuccessStatusCode();
 
@@ -141,6 +141,14 @@ namespace Dwg2Ugm.Src.Trans
                     isSuccess = postTask.Result.IsSuccessStatusCode;
                 }
                 catch (HttpRequestException)
+                {
+                    isSuccess = false;
+                }
+                catch (AggregateException)
+                {
+                    isSuccess = false;
+                }
+                catch (InvalidOperationException)
                 {
                     isSuccess = false;
                 }
