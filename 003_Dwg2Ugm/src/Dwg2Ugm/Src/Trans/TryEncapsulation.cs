@@ -30,14 +30,19 @@ namespace Dwg2Ugm.Src.Trans
             List<String> contectList = new List<String>();
 
             bool isSuccess = false;
+            bool downloadStarted = false;
             // Two attempts, each with freshly fetched keys. A failed key fetch uses up an attempt
             // without downloading.
             for (int cot = 0; cot < 2; cot++)
             {
                 try
                 {
-                    // An existing local file counts as success and skips the download, even if it
-                    // was left incomplete by an earlier failed attempt.
+                    if (downloadStarted && File.Exists(download_FilePath))
+                    {
+                        File.Delete(download_FilePath);
+                    }
+                    // An existing local file counts as success and skips the download; a file left
+                    // by an earlier failed attempt of this call is removed first.
                     if (!File.Exists(download_FilePath))
                     {
                         //获取 SSR
@@ -56,8 +61,9 @@ namespace Dwg2Ugm.Src.Trans
 
                             //DownloadFromAly
                             String contectDownload = "";
-                            // A failed write may leave a partial file, so the second attempt then
-                            // sees it as existing and reports success.
+                            // A failed write may leave a partial file, which is removed before the
+                            // next attempt or when all attempts fail.
+                            downloadStarted = true;
                             isSuccess = aly.DownloadFromAly(accessKeyId, accessKeySecret, securityToken, objName, download_FilePath, ref contectDownload);
                             contectList.Add(contectDownload);
 
@@ -84,6 +90,21 @@ namespace Dwg2Ugm.Src.Trans
                 {
                     contectList.Add(String.Format("Exception:\nStackTrace:{0}\nMessage:{1}\n", e.StackTrace, e.Message));
                     isSuccess = false;
+                }
+            }
+
+            if (!isSuccess && downloadStarted)
+            {
+                try
+                {
+                    if (File.Exists(download_FilePath))
+                    {
+                        File.Delete(download_FilePath);
+                    }
+                }
+                catch (Exception e)
+                {
+                    contectList.Add(String.Format("Exception:\nStackTrace:{0}\nMessage:{1}\n", e.StackTrace, e.Message));
                 }
             }
 
