@@ -604,12 +604,13 @@ namespace Dwg2Ugm.Src.UgmSdk
         }
 
         /// <summary>
-        /// The vertices are turned into node objects here; edgeObjs is placed in elements exactly
-        /// as it stands when this runs.
+        /// The vertices are turned into node objects and the edges into edge objects here, and
+        /// both are placed in elements.
         /// </summary>
         internal void GetElements()
         {
             this.GetNodeObjs();
+            this.GetEdgeObjs();
 
             var elements = new Dictionary<string, object>{
                 { "nodes",this.nodeObjs },
