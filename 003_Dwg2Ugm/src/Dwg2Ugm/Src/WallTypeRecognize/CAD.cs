@@ -112,18 +112,18 @@ namespace Dwg2Ugm.Src.WallTypeRecognize
         }
 
         /// <summary>
-        /// Divides coordinates by scale and adds border pixels. For example, with scale 50 and
-        /// border 4, x=1000 becomes pixel 24. Lines are drawn white and 2 px thick, and OpenCV
-        /// clips parts outside the image.
+        /// Adds the offsets, divides coordinates by scale and adds border pixels. For example, with
+        /// zero offsets, scale 50 and border 4, x=1000 becomes pixel 24. Lines are drawn white and
+        /// 2 px thick, and OpenCV clips parts outside the image.
         /// </summary>
         public static Mat DrawImg(List<GeoLine> walls, Mat img, double xOffset, double yOffset, double scale,int border)
         {
             foreach (var wall in walls)
             {
-                var start = new OpenCvSharp.Point(x: (int)Math.Round(wall.start[0]/scale)+border,
-                    y: (int)Math.Round(wall.start[1]/scale)+border);
-                var end = new OpenCvSharp.Point(x: (int)Math.Round(wall.end[0]/scale)+border,
-                    y: (int)Math.Round(wall.end[1]/scale)+border);
+                var start = new OpenCvSharp.Point(x: (int)Math.Round((wall.start[0]+xOffset)/scale)+border,
+                    y: (int)Math.Round((wall.start[1]+yOffset)/scale)+border);
+                var end = new OpenCvSharp.Point(x: (int)Math.Round((wall.end[0]+xOffset)/scale)+border,
+                    y: (int)Math.Round((wall.end[1]+yOffset)/scale)+border);
                 Cv2.Line(img, start, end, new Scalar(255, 255, 255), thickness: 2);
             }
 
