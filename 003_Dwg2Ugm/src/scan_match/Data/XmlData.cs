@@ -45,9 +45,8 @@ namespace scan_match.Data
             }
 
             
-            // The root is taken as the first child. If the file starts with an XML declaration,
-            // that node has no children and no section is read.
-            XmlNode rootNode = xmlDocument.FirstChild;
+            // The root is taken as the document element, so a leading XML declaration is skipped.
+            XmlNode rootNode = xmlDocument.DocumentElement;
             // Section names other than the four below are ignored.
             foreach (XmlNode node in rootNode.ChildNodes)
             {
