@@ -24,10 +24,9 @@ namespace CalvoRio
         {
             try
             {
-                // FileMode.Open with no FileShare argument gives ReadWrite access, so a file
-                // locked by another process, or a read-only file, lands in the catch and returns
-                // null.
-                FileStream fileStream = new FileStream(path, FileMode.Open);
+                // Read access with FileShare.ReadWrite lets a read-only file, or one held open by
+                // another process, still be read.
+                FileStream fileStream = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                 StreamReader sr = new StreamReader(fileStream);
                 string text = sr.ReadToEnd();
                 sr.Close();
@@ -314,7 +313,7 @@ namespace CalvoRio
         {
             try
             {
-                FileStream fileR = new FileStream(path, FileMode.Open);
+                FileStream fileR = new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);
                 //以二进制形式读文件
                 byte[] buffer = new byte[fileR.Length];
                 fileR.Read(buffer, 0, buffer.Length);
@@ -355,8 +354,9 @@ namespace CalvoRio
             // HFILE_ERROR (-1) means it is taken. A missing or unreadable file also reports as
             // occupied.
             IntPtr vHandle = _lopen(filePath, OF_READWRITE | OF_SHARE_DENY_NONE);//得到结果
-            CloseHandle(vHandle);//关闭系统句柄，如果不关闭则会导致资源浪费
-            if (vHandle != HFILE_ERROR)
+            int vResult = unchecked((int)vHandle.ToInt64());
+            CloseHandle(new IntPtr(vResult));//关闭系统句柄，如果不关闭则会导致资源浪费
+            if (vResult != HFILE_ERROR.ToInt32())
             {
                 return false;
             }
