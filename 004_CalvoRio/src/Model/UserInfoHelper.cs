@@ -52,11 +52,12 @@ namespace CalvoRio.Model
             return currentDir;
         }
 
-        public static void logout()
+        public static void logout(string workingHome = null)
         {
-            if (File.Exists(UserInfoHelper.USER_PATH))
+            string path = getUserConfigFilePath(workingHome);
+            if (File.Exists(path))
             {
-                File.Delete(UserInfoHelper.USER_PATH);
+                File.Delete(path);
             }
         }
     }
