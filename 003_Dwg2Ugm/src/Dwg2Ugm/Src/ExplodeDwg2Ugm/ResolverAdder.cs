@@ -1142,7 +1142,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                     {
                         if (verticess_Trans_Loops[i].Count > 0)
                         {
-                            Extents3d ext = new Extents3d();
+                            Extents3d ext = new Extents3d(verticess_Trans_Loops[i][0], verticess_Trans_Loops[i][0]);
                             for (int j = 0; j < verticess_Trans_Loops[i].Count; j++)
                             {
                                 ext.AddPoint(verticess_Trans_Loops[i][j]);

@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using Newtonsoft.Json.Linq;
 using Gssoft.Gscad.Geometry;
 using Gssoft.Gscad.DatabaseServices;
@@ -982,8 +983,9 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 
                     // The extents are built from the unfiltered map, including label positions.
                     // Crossings are therefore clipped to the area spanned by every candidate line
-                    // and label, not only by the filtered ones.
-                    Extents3d axExt = new Extents3d();
+                    // and label, not only by the filtered ones. The box starts at the first label.
+                    Point3d axExtStart = axLabel2AxLineSeg_Map.Keys.First().mLoc;
+                    Extents3d axExt = new Extents3d(axExtStart, axExtStart);
                     foreach (KeyValuePair<AxisLabel, LineSegment3d> entry in axLabel2AxLineSeg_Map)
                     {
                         axExt.AddPoint(entry.Key.mLoc);
