@@ -385,7 +385,7 @@ static int held_elsewhere(dev_t dev, ino_t ino, int self_fd)
 }
 
 /* HFILE _lopen: OF_READ 0, OF_WRITE 1, OF_READWRITE 2; share bits 0x10-0x40. -1 (HFILE_ERROR) on failure. */
-long _lopen(const char *name, int mode)
+int _lopen(const char *name, int mode)
 {
     char *path = unix_path(name);
     if (path == NULL) return -1;
