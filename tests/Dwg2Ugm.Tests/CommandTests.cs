@@ -50,6 +50,8 @@ namespace Dwg2Ugm.Tests
                 Directory.CreateDirectory(Path.GetDirectoryName(obj));
                 File.WriteAllText(obj, "GSCAD-DRAWING 1\n# object " + key + "\n");
             }
+            // TestHttp overwrites an older, longer file.
+            File.WriteAllText(Path.Combine(Site.DllDir, "2d6bd5de14f4139474163b414164efd9.dwg"), new string('#', 100));
 
             Output = Gcad(Site, dwg, "TestPaperSpace", "TestVp", "B1", "TestCalc", "TestB", "TestDiff", "TestCSUGM", "TestMU",
                 "TestXml", Xml, "TestHttp", "TestDownload", "quit");

@@ -94,8 +94,8 @@ namespace Dwg2Ugm.Tests
             Assert.Contains("Filter arc (saved/all): 0/", File.ReadAllText(Directory.GetFiles(mRuns.Site.DataFolder, "*_Stats.log").Single()));
         }
 
-        // Inside a region curves, blocks (exploded, with their attributes), hatches and all texts stay; MText lines are
-        // texts of their own.
+        // Inside a region curves, blocks (exploded, with their attributes), hatches, solids and all texts stay; MText
+        // lines are texts of their own, \U+ escapes are decoded and level texts are at rotation 0.
         [Fact]
         public void Region_KeepsCurvesBlocksAttributesHatchAndTexts()
         {
@@ -103,9 +103,11 @@ namespace Dwg2Ugm.Tests
             Assert.Equal(8, CadSite.Nodes(graph, "Circle").Count);
             Assert.Contains(CadSite.Nodes(graph, "Arc"), a => Math.Abs((double)a["radius"] - 900) < 1e-6);
             Assert.Contains(CadSite.Nodes(graph, "Arc"), a => (double)a["radius"] == 1500);
-            Assert.Subset(new HashSet<string>(mRuns.Texts("R1")), new HashSet<string> { "M1", "M2", "客厅", "卧室", "说明", "墙厚200", "1", "A", "D" });
+            Assert.Subset(new HashSet<string>(mRuns.Texts("R1")), new HashSet<string> { "M1", "M2", "客厅", "卧室", "走廊", "说明", "墙厚200", "1", "A", "D" });
+            Assert.Equal(0, (double)CadSite.Nodes(graph, "Text").Single(t => (string)t["content"] == "客厅")["rotation"]);
             Assert.Subset(new HashSet<string>(mRuns.Layers("R1")), new HashSet<string> { "DOOR", "DOOR.DOOR", "HATCH.ANSI31", "AXIS", "WALL" });
-            Assert.Single(CadSite.Nodes(graph, "Solid"));
+            Assert.Equal(new[] { "ANSI31", "SOLID" }, CadSite.Nodes(graph, "Solid").Select(s => (string)s["pattern"]).OrderBy(p => p));
+            Assert.Equal(1600, (double)CadSite.Nodes(graph, "Solid").Single(s => (string)s["pattern"] == "SOLID")["contourLength"], 6);
             Assert.DoesNotContain("FROZEN", mRuns.Layers("R1"));
             Assert.DoesNotContain("OFF", mRuns.Layers("R1"));
             Assert.DoesNotContain("M?", mRuns.Texts("R1"));

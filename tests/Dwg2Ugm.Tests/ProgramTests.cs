@@ -80,6 +80,8 @@ namespace Dwg2Ugm.Tests
             Assert.Equal(3, CadSite.Nodes(graph, "Point").Count);
             var lines = CadSite.Nodes(graph, "Line");
             Assert.Equal((string)lines[0]["end"], (string)lines[1]["start"]);
+            // Each line is linked to its layer.
+            Assert.Equal(2, graph["elements"]["edges"].Count(e => (string)e["data"]["Target"] == layer.id));
             Assert.Single(CadSite.Nodes(graph, "RenderMaterial"));
         }
 
