@@ -1,4 +1,0 @@
-Partial Public Class FrmMain
-    Inherits System.Windows.Forms.Form
-
-End Class
