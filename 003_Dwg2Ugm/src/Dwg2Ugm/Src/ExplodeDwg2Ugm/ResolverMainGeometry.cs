@@ -85,19 +85,19 @@ public class ResolverMainGeometry : WorldGeometry
 	public override bool Circle(Point3d center, double radius, Vector3d normal)
 	{
 		// Z is dropped before transforming, so every output primitive lies on the XY plane.
-		Point3d point3d = new Point3d(center.X, center.Y, 0.0);
-		Point3d point3d2 = this.ModelToWorldTransform * point3d;
-		double num = radius;
+		Point3d flatCenter = new Point3d(center.X, center.Y, 0.0);
+		Point3d worldCenter = this.ModelToWorldTransform * flatCenter;
+		double worldRadius = radius;
 		double scale = this.ModelToWorldTransform.GetScale();
 		// Radius is scaled only when the transform's scale differs from 1 by more than 0.001. For
 		// example, a scale of 2.0 turns radius 5 into 10, while 1.0005 leaves it unchanged.
 		if (Math.Abs(scale - 1.0) > 0.001)
 		{
-			num = radius * scale;
+			worldRadius = radius * scale;
 		}
 		Layer ugmLayer = this.mMainDraw.Adder.GetUgmLayer(null);
 		RenderMaterial ugmMaterial = this.mMainDraw.Adder.GetUgmMaterial();
-		this.mMainDraw.Adder.AddValid2Ugm_Circle(ugmLayer, ugmMaterial, point3d2, num);
+		this.mMainDraw.Adder.AddValid2Ugm_Circle(ugmLayer, ugmMaterial, worldCenter, worldRadius);
 		return true;
 	}
 
@@ -122,11 +122,11 @@ public class ResolverMainGeometry : WorldGeometry
 
 	public override bool CircularArc(Point3d center, double radius, Vector3d normal, Vector3d startVector, double sweepAngle, ArcType arcType)
 	{
-		Vector3d normal2 = startVector.GetNormal();
-		Point3d point3d = center + normal2 * radius;
-		Point3d point3d2 = center + normal2.RotateBy(sweepAngle, normal) * radius;
-		Point3d point3d3 = center + normal2.RotateBy(sweepAngle / 2.0, normal) * radius;
-		return this.CircularArc(point3d, point3d3, point3d2, arcType);
+		Vector3d startDirection = startVector.GetNormal();
+		Point3d startPoint = center + startDirection * radius;
+		Point3d endPoint = center + startDirection.RotateBy(sweepAngle, normal) * radius;
+		Point3d midPoint = center + startDirection.RotateBy(sweepAngle / 2.0, normal) * radius;
+		return this.CircularArc(startPoint, midPoint, endPoint, arcType);
 	}
 
 	public override bool Draw(Drawable value)
@@ -264,10 +264,10 @@ public class ResolverMainGeometry : WorldGeometry
 			entity.Explode(dboc);
 			for (int i = 0; i < dboc.Count; i++)
 			{
-				Entity entity2 = dboc[i] as Entity;
-				if (entity2 != null)
+				Entity explodedEntity = dboc[i] as Entity;
+				if (explodedEntity != null)
 				{
-					this.Draw(entity2);
+					this.Draw(explodedEntity);
 				}
 			}
 		}
@@ -295,13 +295,13 @@ public class ResolverMainGeometry : WorldGeometry
 
 	public override bool EllipticalArc(Point3d center, Vector3d normal, double majorAxisLength, double minorAxisLength, double startDegreeInRads, double endDegreeInRads, double tiltDegreeInRads, ArcType arcType)
 	{
-		Vector3d normal2 = normal.GetPerpendicularVector().GetNormal();
-		normal2 = Matrix3d.Rotation(tiltDegreeInRads, normal, Point3d.Origin) * normal2;
-		Vector3d normal3 = normal.CrossProduct(normal2).GetNormal();
+		Vector3d majorDirection = normal.GetPerpendicularVector().GetNormal();
+		majorDirection = Matrix3d.Rotation(tiltDegreeInRads, normal, Point3d.Origin) * majorDirection;
+		Vector3d minorDirection = normal.CrossProduct(majorDirection).GetNormal();
 		// The circularity test and the closed-loop test both use 1% of the major axis. With a
 		// major axis of 200, axes within 2 units count as a circle.
 		Tolerance tolerance = new Tolerance(majorAxisLength / 100.0, majorAxisLength / 100.0);
-		EllipticalArc3d ellipticalArc3d = new EllipticalArc3d(center, normal2, normal3, majorAxisLength, minorAxisLength, startDegreeInRads, endDegreeInRads);
+		EllipticalArc3d ellipticalArc3d = new EllipticalArc3d(center, majorDirection, minorDirection, majorAxisLength, minorAxisLength, startDegreeInRads, endDegreeInRads);
 		if (ellipticalArc3d.IsCircular(tolerance))
 		{
 			// Start and end nearly coincide, so this is a full loop. Three sample points on it
@@ -324,14 +324,14 @@ public class ResolverMainGeometry : WorldGeometry
 			{
 				this.mMainDraw.Adder.AddValid2Ugm_EllipticalArc(ugmLayer, ugmMaterial, geoElArc_ByGeoElArcMat);
 			}
-			Point3d center2 = geoElArc_ByGeoElArcMat.Center;
+			Point3d worldCenter = geoElArc_ByGeoElArcMat.Center;
 			Point3d startPoint = geoElArc_ByGeoElArcMat.StartPoint;
 			Point3d endPoint = geoElArc_ByGeoElArcMat.EndPoint;
 			switch (arcType)
 			{
 			case ArcType.ArcSector:
-				this.mMainDraw.Adder.AddValid2Ugm_Line(ugmLayer, ugmMaterial, center2, startPoint);
-				this.mMainDraw.Adder.AddValid2Ugm_Line(ugmLayer, ugmMaterial, center2, endPoint);
+				this.mMainDraw.Adder.AddValid2Ugm_Line(ugmLayer, ugmMaterial, worldCenter, startPoint);
+				this.mMainDraw.Adder.AddValid2Ugm_Line(ugmLayer, ugmMaterial, worldCenter, endPoint);
 				break;
 			case ArcType.ArcChord:
 				this.mMainDraw.Adder.AddValid2Ugm_Line(ugmLayer, ugmMaterial, startPoint, endPoint);
@@ -374,19 +374,19 @@ public class ResolverMainGeometry : WorldGeometry
 		}
 		else
 		{
-			List<Point3d> list = new List<Point3d>();
+			List<Point3d> worldPoints = new List<Point3d>();
 			for (int i = 0; i < points.Count; i++)
 			{
-				Point3d point3d = new Point3d(points[i].X, points[i].Y, 0.0);
-				list.Add(this.ModelToWorldTransform * point3d);
+				Point3d flatPoint = new Point3d(points[i].X, points[i].Y, 0.0);
+				worldPoints.Add(this.ModelToWorldTransform * flatPoint);
 			}
-			for (int j = 0; j < list.Count - 1; j++)
+			for (int j = 0; j < worldPoints.Count - 1; j++)
 			{
-				this.WorldLine(list[j], list[j + 1]);
+				this.WorldLine(worldPoints[j], worldPoints[j + 1]);
 			}
 			// Polygons are closed by joining the last point back to the first. This needs at least
 			// one point, or the index is out of range.
-			this.WorldLine(list[list.Count - 1], list[0]);
+			this.WorldLine(worldPoints[worldPoints.Count - 1], worldPoints[0]);
 			result = true;
 		}
 		return result;
@@ -401,15 +401,15 @@ public class ResolverMainGeometry : WorldGeometry
 		}
 		else
 		{
-			List<Point3d> list = new List<Point3d>();
-			foreach (Point3d point3d in points)
+			List<Point3d> worldPoints = new List<Point3d>();
+			foreach (Point3d point in points)
 			{
-				Point3d point3d2 = new Point3d(point3d.X, point3d.Y, 0.0);
-				list.Add(this.ModelToWorldTransform * point3d2);
+				Point3d flatPoint = new Point3d(point.X, point.Y, 0.0);
+				worldPoints.Add(this.ModelToWorldTransform * flatPoint);
 			}
-			for (int i = 0; i < list.Count - 1; i++)
+			for (int i = 0; i < worldPoints.Count - 1; i++)
 			{
-				this.WorldLine(list[i], list[i + 1]);
+				this.WorldLine(worldPoints[i], worldPoints[i + 1]);
 			}
 			result = true;
 		}
@@ -431,10 +431,9 @@ public class ResolverMainGeometry : WorldGeometry
 		for (int i = fromIndex; i < segments; i++)
 		{
 			SegmentType segmentType = value.GetSegmentType(i);
-			SegmentType segmentType2 = segmentType;
-			if (segmentType2 != SegmentType.Line)
+			if (segmentType != SegmentType.Line)
 			{
-				if (segmentType2 == SegmentType.Arc)
+				if (segmentType == SegmentType.Arc)
 				{
 					this.AddArcSegment(value, i);
 				}
@@ -453,15 +452,15 @@ public class ResolverMainGeometry : WorldGeometry
 		// The closing line is added only when it is reached and the end points differ in XY.
 		if (fromIndex == 0 && segments == 0 && value.Closed)
 		{
-			Point3d pointN_ = value.GetPoint3dAt(0);
-			Point3d pointN_2 = value.GetPoint3dAt(value.NumberOfVertices - 1);
-			Point3d point3d = new Point3d(pointN_.X, pointN_.Y, 0.0);
-			Point3d point3d2 = new Point3d(pointN_2.X, pointN_2.Y, 0.0);
-			if (point3d != point3d2)
+			Point3d firstVertex = value.GetPoint3dAt(0);
+			Point3d lastVertex = value.GetPoint3dAt(value.NumberOfVertices - 1);
+			Point3d flatFirst = new Point3d(firstVertex.X, firstVertex.Y, 0.0);
+			Point3d flatLast = new Point3d(lastVertex.X, lastVertex.Y, 0.0);
+			if (flatFirst != flatLast)
 			{
-				Point3d point3d3 = this.ModelToWorldTransform * point3d;
-				Point3d point3d4 = this.ModelToWorldTransform * point3d2;
-				this.WorldLine(point3d4, point3d3);
+				Point3d worldFirst = this.ModelToWorldTransform * flatFirst;
+				Point3d worldLast = this.ModelToWorldTransform * flatLast;
+				this.WorldLine(worldLast, worldFirst);
 			}
 		}
 		return true;
@@ -544,15 +543,15 @@ public class ResolverMainGeometry : WorldGeometry
 		}
 		else
 		{
-			List<Point3d> list = new List<Point3d>();
-			foreach (Point3d point3d in polyline.Points)
+			List<Point3d> worldPoints = new List<Point3d>();
+			foreach (Point3d point in polyline.Points)
 			{
-				Point3d point3d2 = new Point3d(point3d.X, point3d.Y, 0.0);
-				list.Add(this.ModelToWorldTransform * point3d2);
+				Point3d flatPoint = new Point3d(point.X, point.Y, 0.0);
+				worldPoints.Add(this.ModelToWorldTransform * flatPoint);
 			}
-			for (int i = 0; i < list.Count - 1; i++)
+			for (int i = 0; i < worldPoints.Count - 1; i++)
 			{
-				this.WorldLine(list[i], list[i + 1]);
+				this.WorldLine(worldPoints[i], worldPoints[i + 1]);
 			}
 			// Returns false after drawing, unlike the other Polyline overloads.
 			result = false;
@@ -606,54 +605,54 @@ public class ResolverMainGeometry : WorldGeometry
 		// ExploDbObjsMainDraw_WhenExcep compares when unwinding after a failure.
 		string currentHandle = this.mCurHandle;
 		ClipBdInfo clipBdInfo_ByBrGroupCodes = this.mCurClipBdInfo_ByBrGroupCodes;
-		List<Point2d> list = new List<Point2d>();
-		List<Point2d> source = new List<Point2d>();
-		bool flag = false;
-		Matrix3d identity = Matrix3d.Identity;
+		List<Point2d> boundaryPoly = new List<Point2d>();
+		List<Point2d> groupCodePoly = new List<Point2d>();
+		bool inverted = false;
+		Matrix3d clipToWorld = Matrix3d.Identity;
 		if (boundary != null)
 		{
-			list = new List<Point2d>(boundary.GetAptPoints().ToArray());
+			boundaryPoly = new List<Point2d>(boundary.GetAptPoints().ToArray());
 			// Maps clip-space boundary points back into this geometry's world space: out of clip
 			// space, through the inverse block transform, then through the current model-to-world
 			// matrix.
-			identity = this.ModelToWorldTransform * boundary.TransformInverseBlockRefXForm * boundary.TransformToClipSpace.Inverse();
+			clipToWorld = this.ModelToWorldTransform * boundary.TransformInverseBlockRefXForm * boundary.TransformToClipSpace.Inverse();
 		}
 		if (clipBdInfo_ByBrGroupCodes != null)
 		{
-			source = clipBdInfo_ByBrGroupCodes.mPoly;
-			flag = clipBdInfo_ByBrGroupCodes.mInvertedFlag;
+			groupCodePoly = clipBdInfo_ByBrGroupCodes.mPoly;
+			inverted = clipBdInfo_ByBrGroupCodes.mInvertedFlag;
 		}
 		// Two points describe a rectangle by opposite corners and are expanded to a full polygon
 		// before transforming.
-		if (list.Count == 2)
+		if (boundaryPoly.Count == 2)
 		{
-			list = SupportGeoPlane.GetPolyFromLdru(list);
+			boundaryPoly = SupportGeoPlane.GetPolyFromLdru(boundaryPoly);
 		}
-		if (source.Count == 2)
+		if (groupCodePoly.Count == 2)
 		{
-			source = SupportGeoPlane.GetPolyFromLdru(source);
+			groupCodePoly = SupportGeoPlane.GetPolyFromLdru(groupCodePoly);
 		}
-		List<Point2d> source2 = SupportGeoPlane.TransPoly(list, identity);
-		List<Point2d> source3 = SupportGeoPlane.TransPoly(source, identity);
-		List<Point2d> list2 = new List<Point2d>();
+		List<Point2d> worldBoundaryPoly = SupportGeoPlane.TransPoly(boundaryPoly, clipToWorld);
+		List<Point2d> worldGroupCodePoly = SupportGeoPlane.TransPoly(groupCodePoly, clipToWorld);
+		List<Point2d> clipPoly = new List<Point2d>();
 		// A clip polygon read from the block reference's group codes wins unless it matches the
 		// boundary's own polygon. When it is absent or empty, the boundary polygon is used.
-		if (source3 != null && source3.Count != 0)
+		if (worldGroupCodePoly != null && worldGroupCodePoly.Count != 0)
 		{
-			if (SupportGeoPlane.ArePolysSame(source2, source3))
+			if (SupportGeoPlane.ArePolysSame(worldBoundaryPoly, worldGroupCodePoly))
 			{
-				list2 = source2;
+				clipPoly = worldBoundaryPoly;
 			}
 			else
 			{
-				list2 = source3;
+				clipPoly = worldGroupCodePoly;
 			}
 		}
 		else
 		{
-			list2 = source2;
+			clipPoly = worldBoundaryPoly;
 		}
-		this.mClipBdInfo_Stack.Push(new ClipBdInfo(currentHandle, boundary, list2, flag));
+		this.mClipBdInfo_Stack.Push(new ClipBdInfo(currentHandle, boundary, clipPoly, inverted));
 		return true;
 	}
 
@@ -665,17 +664,17 @@ public class ResolverMainGeometry : WorldGeometry
 
 	public override bool PushModelTransform(Matrix3d matrix)
 	{
-		Matrix3d matrix3d = matrix;
+		Matrix3d flatMatrix = matrix;
 		// Element [2,3] is the Z translation. When its magnitude exceeds 1, it is zeroed (index 11
 		// of the row-major array) so that nested blocks stay on the flat Z=0 plane that all output
 		// geometry is projected to.
 		if (Math.Abs(matrix[2, 3]) > 1.0)
 		{
-			double[] array = matrix.ToArray();
-			array[11] = 0.0;
-			matrix3d = new Matrix3d(array);
+			double[] entries = matrix.ToArray();
+			entries[11] = 0.0;
+			flatMatrix = new Matrix3d(entries);
 		}
-		Matrix3d validMatrixWhenIncludeNaN = SupportGeoSpace.GetValidMatrixWhenIncludeNaN(matrix3d);
+		Matrix3d validMatrixWhenIncludeNaN = SupportGeoSpace.GetValidMatrixWhenIncludeNaN(flatMatrix);
 		// Each pushed matrix is keyed by the handle current at push time. On a drawing failure
 		// this lets ExploDbObjsMainDraw_WhenExcep unwind only the entries belonging to the failed
 		// object.
@@ -724,86 +723,80 @@ public class ResolverMainGeometry : WorldGeometry
 		// Collapses shell vertices that land within the hash tolerance of 1.0 after transforming
 		// to world space. Each distinct point gets a dense index in first-seen order, so face
 		// edges can be compared by index.
-		Dictionary<HashablePoint, int> dictionary = new Dictionary<HashablePoint, int>();
+		Dictionary<HashablePoint, int> pointIndices = new Dictionary<HashablePoint, int>();
 		for (int i = 0; i < points.Count; i++)
 		{
-			Point3d point3d = new Point3d(points[i].X, points[i].Y, 0.0);
-			Point3d point3d2 = this.ModelToWorldTransform * point3d;
-			HashablePoint hashablePoint = new HashablePoint(point3d2, 1.0);
-			if (!dictionary.ContainsKey(hashablePoint))
+			Point3d flatPoint = new Point3d(points[i].X, points[i].Y, 0.0);
+			Point3d worldPoint = this.ModelToWorldTransform * flatPoint;
+			HashablePoint pointKey = new HashablePoint(worldPoint, 1.0);
+			if (!pointIndices.ContainsKey(pointKey))
 			{
-				dictionary.Add(hashablePoint, dictionary.Count);
+				pointIndices.Add(pointKey, pointIndices.Count);
 			}
 		}
-		Point3d[] array = new Point3d[dictionary.Count];
-		foreach (KeyValuePair<HashablePoint, int> keyValuePair in dictionary)
+		Point3d[] uniquePoints = new Point3d[pointIndices.Count];
+		foreach (KeyValuePair<HashablePoint, int> pointIndex in pointIndices)
 		{
-			array[keyValuePair.Value] = keyValuePair.Key.GetPoint();
+			uniquePoints[pointIndex.Value] = pointIndex.Key.GetPoint();
 		}
-		Dictionary<FaceEdge, int> dictionary2 = new Dictionary<FaceEdge, int>();
+		Dictionary<FaceEdge, int> edgeUseCounts = new Dictionary<FaceEdge, int>();
 		for (int j = 0; j < faces.Count; j++)
 		{
 			// A face list is a count followed by that many vertex indices. A negative count marks
 			// a hole loop, so only its magnitude is used as the vertex count.
-			int num = faces[j];
-			if (num < 0)
+			int vertexCount = faces[j];
+			if (vertexCount < 0)
 			{
-				num = -num;
+				vertexCount = -vertexCount;
 			}
-			int num3;
-			// Moves j onto the first index of the face and keeps num3 there, so the loop below can
+			int firstIndex;
+			// Moves j onto the first index of the face and keeps firstIndex there, so the loop below can
 			// close the face back to its first vertex.
-			j = (num3 = j + 1);
-			for (int k = 0; k < num - 1; k++)
+			j = (firstIndex = j + 1);
+			for (int k = 0; k < vertexCount - 1; k++)
 			{
-				Point3d point3d3 = new Point3d(points[faces[j]].X, points[faces[j]].Y, 0.0);
-				Point3d point3d4 = new Point3d(points[faces[j + 1]].X, points[faces[j + 1]].Y, 0.0);
-				HashablePoint hashablePoint2 = new HashablePoint(this.ModelToWorldTransform * point3d3, 1.0);
-				HashablePoint hashablePoint3 = new HashablePoint(this.ModelToWorldTransform * point3d4, 1.0);
+				Point3d edgeStart = new Point3d(points[faces[j]].X, points[faces[j]].Y, 0.0);
+				Point3d edgeEnd = new Point3d(points[faces[j + 1]].X, points[faces[j + 1]].Y, 0.0);
+				HashablePoint edgeStartKey = new HashablePoint(this.ModelToWorldTransform * edgeStart, 1.0);
+				HashablePoint edgeEndKey = new HashablePoint(this.ModelToWorldTransform * edgeEnd, 1.0);
 				// Edges are keyed by deduplicated vertex indices, so two faces sharing a side
 				// produce the same key. The lookups always succeed, because every point was added
 				// to the dictionary above with the same transform and tolerance.
-				FaceEdge faceEdge = new FaceEdge(dictionary[hashablePoint2], dictionary[hashablePoint3]);
-				if (dictionary2.ContainsKey(faceEdge))
+				FaceEdge faceEdge = new FaceEdge(pointIndices[edgeStartKey], pointIndices[edgeEndKey]);
+				if (edgeUseCounts.ContainsKey(faceEdge))
 				{
-					Dictionary<FaceEdge, int> dictionary3 = dictionary2;
-					FaceEdge key = faceEdge;
-					int num4 = dictionary3[key];
-					dictionary3[key] = num4 + 1;
+					edgeUseCounts[faceEdge]++;
 				}
 				else
 				{
-					dictionary2[faceEdge] = 1;
+					edgeUseCounts[faceEdge] = 1;
 				}
 				// After the inner loop, j rests on the face's last index. The outer loop's j++
 				// then steps past it onto the next count.
 				j++;
 			}
-			Point3d point3d5 = new Point3d(points[faces[j]].X, points[faces[j]].Y, 0.0);
-			Point3d point3d6 = new Point3d(points[faces[num3]].X, points[faces[num3]].Y, 0.0);
-			HashablePoint hashablePoint4 = new HashablePoint(this.ModelToWorldTransform * point3d5, 1.0);
-			HashablePoint hashablePoint5 = new HashablePoint(this.ModelToWorldTransform * point3d6, 1.0);
-			FaceEdge faceEdge2 = new FaceEdge(dictionary[hashablePoint4], dictionary[hashablePoint5]);
-			if (dictionary2.ContainsKey(faceEdge2))
+			Point3d lastVertex = new Point3d(points[faces[j]].X, points[faces[j]].Y, 0.0);
+			Point3d firstVertex = new Point3d(points[faces[firstIndex]].X, points[faces[firstIndex]].Y, 0.0);
+			HashablePoint lastKey = new HashablePoint(this.ModelToWorldTransform * lastVertex, 1.0);
+			HashablePoint firstKey = new HashablePoint(this.ModelToWorldTransform * firstVertex, 1.0);
+			FaceEdge closingEdge = new FaceEdge(pointIndices[lastKey], pointIndices[firstKey]);
+			if (edgeUseCounts.ContainsKey(closingEdge))
 			{
-				Dictionary<FaceEdge, int> dictionary4 = dictionary2;
-				FaceEdge key2 = faceEdge2;
-				int num4 = dictionary4[key2];
-				dictionary4[key2] = num4 + 1;
+				edgeUseCounts[closingEdge]++;
 			}
 			else
 			{
-				dictionary2[faceEdge2] = 1;
+				edgeUseCounts[closingEdge] = 1;
 			}
 		}
 		// Only edges used by exactly one face are drawn, which leaves the outline and hole
 		// boundaries and drops interior triangulation seams. For example, two triangles sharing a
 		// side draw 4 lines, not 6.
-		foreach (FaceEdge faceEdge3 in dictionary2.Keys)
+		foreach (FaceEdge edge in edgeUseCounts.Keys)
 		{
-			if (dictionary2[faceEdge3] == 1)
+			if (edgeUseCounts[edge] == 1)
 			{
-				this.WorldLine(array[faceEdge3.from], array[faceEdge3.to]);
+				this.WorldLine(uniquePoints[edge.from], uniquePoints[edge.to]);
 			}
 		}
 		return true;
@@ -815,23 +808,23 @@ public class ResolverMainGeometry : WorldGeometry
 		// Text width is measured from the style's extents, so the output box matches the rendered
 		// string length instead of an estimate from height alone.
 		Extents2d extents2d = textStyle.ExtentsBox(message, true, true, this.mMainDraw);
-		double num = extents2d.MaxPoint.X - extents2d.MinPoint.X;
+		double textWidth = extents2d.MaxPoint.X - extents2d.MinPoint.X;
 		string text = SupportUniversal.UnBaseUnicode(message);
-		TextInfo textInfo_PosZ_ByParamsMat = SupportGeoSpace.GetTextInfo_PosZ_ByParamsMat(position, direction, textStyle.XScale, num, textSize, text, this.ModelToWorldTransform);
+		TextInfo textInfo = SupportGeoSpace.GetTextInfo_PosZ_ByParamsMat(position, direction, textStyle.XScale, textWidth, textSize, text, this.ModelToWorldTransform);
 		Layer ugmLayer = this.mMainDraw.Adder.GetUgmLayer(null);
 		RenderMaterial ugmMaterial = this.mMainDraw.Adder.GetUgmMaterial();
 		// All text is emitted in the FangSong font, whatever the source style uses.
-		this.mMainDraw.Adder.AddValid2Ugm_Text(ugmLayer, ugmMaterial, "FangSong", textInfo_PosZ_ByParamsMat);
+		this.mMainDraw.Adder.AddValid2Ugm_Text(ugmLayer, ugmMaterial, "FangSong", textInfo);
 		return true;
 	}
 
 	public override bool Text(Point3d position, Vector3d normal, Vector3d direction, double height, double width, double oblique, string message)
 	{
 		string text = SupportUniversal.UnBaseUnicode(message);
-		TextInfo textInfo_PosZ_ByParamsMat = SupportGeoSpace.GetTextInfo_PosZ_ByParamsMat(position, direction, 1.0, width, height, text, this.ModelToWorldTransform);
+		TextInfo textInfo = SupportGeoSpace.GetTextInfo_PosZ_ByParamsMat(position, direction, 1.0, width, height, text, this.ModelToWorldTransform);
 		Layer ugmLayer = this.mMainDraw.Adder.GetUgmLayer(null);
 		RenderMaterial ugmMaterial = this.mMainDraw.Adder.GetUgmMaterial();
-		this.mMainDraw.Adder.AddValid2Ugm_Text(ugmLayer, ugmMaterial, "FangSong", textInfo_PosZ_ByParamsMat);
+		this.mMainDraw.Adder.AddValid2Ugm_Text(ugmLayer, ugmMaterial, "FangSong", textInfo);
 		return true;
 	}
 
