@@ -7,8 +7,7 @@ Partial Public Class FrmMain
     ''' Resets the form to its defaults. Values from the command-line JSON are not reapplied.
     ''' </summary>
     Private Sub BtnCls_Click(sender As Object, e As EventArgs) Handles BtnCls.Click
-        Dim num As Integer = Result_Count
-        For i As Integer = 1 To num
+        For i As Integer = 1 To Result_Count
             Dim ChkOutDirName As String = "ChkOutDir" & i
             ' The indexer returns Nothing for a name that is not among the form's direct controls,
             ' hence the check.
@@ -370,8 +369,7 @@ Partial Public Class FrmMain
             Dim folderPath As String = files(0)
 
             If Directory.Exists(folderPath) Then
-                Dim num As Integer = Result_Count
-                For i As Integer = 1 To num
+                For i As Integer = 1 To Result_Count
                     Dim ChkOutDirName As String = "ChkOutDir" & i
                     Dim ChkOutDir As System.Windows.Forms.CheckBox = Controls(ChkOutDirName)
                     Dim TxtOutDirName As Control = Me.Controls("TxtOutDir" & i)
@@ -503,8 +501,7 @@ Partial Public Class FrmMain
             ' example, "ChkOutDir3" gives 3. Only single-digit suffixes map this way.
             Dim ChkNum As Integer = Mid(ThisChk.Name, 10, 1)
             If ChkOutDir.Checked Then
-                Dim num As Integer = Result_Count
-                For i As Integer = 1 To num
+                For i As Integer = 1 To Result_Count
                     If i = ChkNum Then
                         Continue For
                     End If
