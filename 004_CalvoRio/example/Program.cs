@@ -48,7 +48,7 @@ namespace CalvoRioExample
             return ok ? 0 : 1;
         }
 
-        // C7: OutLog writes through NLog into logs/ beside the exe (NLog.config).
+        // OutLog writes through NLog into logs/ beside the exe (NLog.config).
         private static bool Log()
         {
             OutLog.info("[example] info line");
@@ -60,7 +60,7 @@ namespace CalvoRioExample
             return file != null && File.ReadAllText(file).Contains("[example] warn line");
         }
 
-        // C1: folders, text files, zip, base64, copy, occupied test, clean and delete.
+        // Folders, text files, zip, base64, copy, occupied test, clean and delete.
         private static bool Files()
         {
             string src = Path.Combine(work, "files", "scan");
@@ -98,7 +98,7 @@ namespace CalvoRioExample
             return zipped && !free && held && Directory.GetFileSystemEntries(src).Length == 0;
         }
 
-        // C2 + C3 login: sign in, keep the session, save the login and read it back, log out.
+        // Login: sign in, keep the session, save the login and read it back, log out.
         private static bool Login()
         {
             CloudResult<UserInfo> result = ApiRequest.login(companyNo, password, phone);
@@ -112,7 +112,7 @@ namespace CalvoRioExample
             return last.sessionId == result.data.sessionId;
         }
 
-        // C2: log out drops the saved login.
+        // Log out drops the saved login.
         private static bool Logout()
         {
             UserInfoHelper.logout();
@@ -121,7 +121,7 @@ namespace CalvoRioExample
             return last == null;
         }
 
-        // C3: the other cloud calls, with the saved login's session.
+        // The other cloud calls, with the saved login's session.
         private static bool Cloud()
         {
             UserInfo user = UserInfoHelper.getLastUserInfo();
@@ -145,7 +145,7 @@ namespace CalvoRioExample
             return ota != null && otas != null && keys != null && updated && plugins != null && plugins.Contains("2.0.2") && url != null;
         }
 
-        // C4: upload a zip every way the library offers and download it back.
+        // Upload a zip every way the library offers and download it back.
         private static bool Storage()
         {
             string dir = Path.Combine(work, "storage");
@@ -178,7 +178,7 @@ namespace CalvoRioExample
                 && viaUrl.SequenceEqual(File.ReadAllBytes(file));
         }
 
-        // C5: connect, receive what we publish on our own topic, close.
+        // Connect, receive what we publish on our own topic, close.
         private static bool Mqtt()
         {
             string topic = "calvorio/example/" + Guid.NewGuid().ToString("N").Substring(0, 8);
@@ -196,7 +196,7 @@ namespace CalvoRioExample
             return connected && pushed && got && !mqtt.IsConnect();
         }
 
-        // C6: no licence key can be had, so the check refuses.
+        // No licence key can be had, so the check refuses.
         private static bool Licence()
         {
             bool licensed = ThalesLicense.CheckStatus();

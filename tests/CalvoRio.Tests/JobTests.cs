@@ -14,7 +14,7 @@ using Xunit;
 
 namespace CalvoRio.Tests
 {
-    /// <summary>One test per job C1-C7, through the library's public calls as a client makes them.</summary>
+    /// <summary>One test per job, through the library's public calls as a client makes them.</summary>
     public class JobTests
     {
         public static string TempDir()
@@ -33,7 +33,7 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C1_files_are_written_zipped_read_copied_and_deleted()
+        public void Files_are_written_zipped_read_copied_and_deleted()
         {
             string dir = TempDir(), scan = Path.Combine(dir, "scan");
             IOHelper.CreateDirectory(Path.Combine(scan, "sub"));
@@ -54,7 +54,7 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C2_login_is_saved_loaded_and_logged_out()
+        public void Login_is_saved_loaded_and_logged_out()
         {
             string dir = TempDir(), cwd = Environment.CurrentDirectory;
             try
@@ -75,7 +75,7 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C3_cloud_api_calls_answer_after_login()
+        public void Cloud_api_calls_answer_after_login()
         {
             using (var cloud = new Cloud())
             {
@@ -97,7 +97,7 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C4_uploaded_file_downloads_back_the_same()
+        public void Uploaded_file_downloads_back_the_same()
         {
             using (var cloud = new Cloud())
             {
@@ -113,7 +113,7 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C5_mqtt_message_published_is_received()
+        public void Mqtt_message_published_is_received()
         {
             string topic = "calvorio/test/" + Guid.NewGuid().ToString("N");
             var mqtt = new MqttHelper("calvorio-test-" + Guid.NewGuid().ToString("N").Substring(0, 8), new[] { topic }, new byte[] { 1 });
@@ -129,13 +129,13 @@ namespace CalvoRio.Tests
         }
 
         [Fact]
-        public void C6_licence_check_refuses_without_a_key()
+        public void Licence_check_refuses_without_a_key()
         {
             Assert.False(ThalesLicense.CheckStatus());
         }
 
         [Fact]
-        public void C7_outlog_writes_through_nlog()
+        public void Outlog_writes_through_nlog()
         {
             string mark = Guid.NewGuid().ToString("N");
             OutLog.info("info " + mark);

@@ -18,7 +18,7 @@ namespace Dwg2Ugm.Tests
             mFixture = fixture;
         }
 
-        // D4: the command UVersion writes the version file only when it is absent.
+        // The command UVersion writes the version file only when it is absent.
         [Fact]
         public void UVersion_WritesVersionFileOnlyWhenAbsent()
         {

@@ -92,7 +92,7 @@ namespace Dwg2Ugm.Tests
             mRuns = runs;
         }
 
-        // D13, D10, D18: read-only commands (layouts; viewports, XData and explode of the picked axis label; geometry
+        // Read-only commands (layouts; viewports, XData and explode of the picked axis label; geometry
         // maths) run through on the open drawing.
         [Theory]
         [InlineData("TestPaperSpace")]
@@ -103,7 +103,7 @@ namespace Dwg2Ugm.Tests
             Assert.DoesNotContain("Exception", mRuns.Output[command]);
         }
 
-        // D19: TestB reads new.txt from the fixed desktop path; without it the command fails with the missing file.
+        // TestB reads new.txt from the fixed desktop path; without it the command fails with the missing file.
         [Fact]
         public void TestB_ReadsNewTxt_FailsWithoutIt()
         {
@@ -111,7 +111,7 @@ namespace Dwg2Ugm.Tests
             Assert.Contains("NotFoundException", mRuns.OutputNoInput["TestB"]);
         }
 
-        // D12: TestDiff walks elements.nodes of the fixed origin JSON; a file without them fails.
+        // TestDiff walks elements.nodes of the fixed origin JSON; a file without them fails.
         [Fact]
         public void TestDiff_WalksNodes_FailsWithoutThem()
         {
@@ -119,7 +119,7 @@ namespace Dwg2Ugm.Tests
             Assert.Contains("NullReferenceException", mRuns.OutputNoInput["TestDiff"]);
         }
 
-        // D9: TestCSUGM builds 10000 lines, a wall and a main wall through the UGM SDK into graph.json (working
+        // TestCSUGM builds 10000 lines, a wall and a main wall through the UGM SDK into graph.json (working
         // folder) and stamps start and end into time.log beside the plug-in.
         [Fact]
         public void TestCSUGM_WritesGraphAndTimeLog()
@@ -135,7 +135,7 @@ namespace Dwg2Ugm.Tests
             Assert.StartsWith("End:", log[1]);
         }
 
-        // D11: TestMU merges the 2nd and 3rd storeys into the 1st (aligned by their main walls' boxes), writes
+        // TestMU merges the 2nd and 3rd storeys into the 1st (aligned by their main walls' boxes), writes
         // 1st_new.json(.gz) and redraws regions, stations and copied elements as drawings.
         [Fact]
         public void TestMU_MergesStoreysAndRedraws()
@@ -163,7 +163,7 @@ namespace Dwg2Ugm.Tests
             Assert.Contains(dwgs, d => File.ReadAllText(d).Contains("room1"));
         }
 
-        // D16: TestXml draws the scan XML's upper-storey walls, doors (opening, leaf and swing) and windows on their
+        // TestXml draws the scan XML's upper-storey walls, doors (opening, leaf and swing) and windows on their
         // layers into RedrawXml.dwg beside the XML.
         [Fact]
         public void TestXml_DrawsWallsDoorsWindows()
@@ -184,7 +184,7 @@ namespace Dwg2Ugm.Tests
             }
         }
 
-        // D15: TestHttp fetches a storage key from the cloud and downloads the object into the plug-in folder.
+        // TestHttp fetches a storage key from the cloud and downloads the object into the plug-in folder.
         [Fact]
         public void TestHttp_DownloadsObjectWithCloudKey()
         {
@@ -192,7 +192,7 @@ namespace Dwg2Ugm.Tests
                 File.ReadAllText(Path.Combine(mRuns.Site.DllDir, "2d6bd5de14f4139474163b414164efd9.dwg")));
         }
 
-        // D20: TestDownload (key, then object) to the fixed desktop path, logged.
+        // TestDownload (key, then object) to the fixed desktop path, logged.
         [Fact]
         public void TestDownload_DownloadsObjectToDesktop()
         {
@@ -211,7 +211,7 @@ namespace Dwg2Ugm.Tests
         {
         }
 
-        // D17: counts of IcDbWall/IcDbColumn/IcDbOpening objects; more than ten make a "Tangent" drawing.
+        // Counts of IcDbWall/IcDbColumn/IcDbOpening objects; more than ten make a "Tangent" drawing.
         [Fact]
         public void DetectT_CountsArchitectureObjects_TangentAboveTen()
         {
@@ -222,7 +222,7 @@ namespace Dwg2Ugm.Tests
             Assert.Equal(new[] { "Dwg is Not Tangent !|IcDbWall: 6\nIcDbColumn: 3\nIcDbOpening: 1\n" }, OnDrawing(ten, TestManualHatch.DetectTangent));
         }
 
-        // D21: the CAD class name of each picked entity.
+        // The CAD class name of each picked entity.
         [Fact]
         public void TestM_ShowsClassNameOfEachPick()
         {

@@ -51,7 +51,7 @@ namespace Dwg2Ugm.Tests
             mRuns = runs;
         }
 
-        // D5: graph JSON in Cache/Dwg2UgmData, statistics log (whole) or axis grid (region), both uploaded with a key
+        // Graph JSON in Cache/Dwg2UgmData, statistics log (whole) or axis grid (region), both uploaded with a key
         // from the cloud, then the status service told.
         [Fact]
         public void UWindowDwg2Ugm_WholeAndRegion_WriteUploadAndNotify()

@@ -10,7 +10,7 @@ namespace Dwg2Ugm.Tests
     [Collection("PlugIn")]
     public class HostJobTests
     {
-        // D1: gcad.exe loads the plug-in (Initialize) and, once idle, runs the mode of GlobalConfig.json: PCTA checks its
+        // gcad.exe loads the plug-in (Initialize) and, once idle, runs the mode of GlobalConfig.json: PCTA checks its
         // caller (not PCTA here: nothing more), MQTT subscribes to its tasks, Debug does nothing.
         [Theory]
         [InlineData("Debug", null)]
@@ -42,7 +42,7 @@ namespace Dwg2Ugm.Tests
             }
         }
 
-        // D8: ULoop reads sub-commands until _Quit; _UWindowDwg2Jpg plots the drawing (here its extents, as PNG) beside
+        // ULoop reads sub-commands until _Quit; _UWindowDwg2Jpg plots the drawing (here its extents, as PNG) beside
         // it with a _res.json; other words are ignored; the CAD then takes commands again.
         [Fact]
         public void ULoop_RunsSubCommandsUntilQuit()

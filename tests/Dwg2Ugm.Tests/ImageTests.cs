@@ -58,7 +58,7 @@ namespace Dwg2Ugm.Tests
             mPlots = plots;
         }
 
-        // D6: a window plot to PNG beside the drawing, named by time and window, and its _res.json.
+        // A window plot to PNG beside the drawing, named by time and window, and its _res.json.
         [Fact]
         public void UWindowDwg2Img_Window_WritesPngOfWindowAndResult()
         {
@@ -80,7 +80,7 @@ namespace Dwg2Ugm.Tests
             }
         }
 
-        // D6 without a window: the extents plotted to a one-page PDF holding the image.
+        // UWindowDwg2Img without a window: the extents plotted to a one-page PDF holding the image.
         [Fact]
         public void UWindowDwg2Img_NoWindow_PlotsExtentsToPdf()
         {
@@ -94,7 +94,7 @@ namespace Dwg2Ugm.Tests
             Assert.EndsWith("%%EOF\n", text);
         }
 
-        // D7: the extents trimmed of the sparse halves, tiles of 120000 units around the trimmed box's centre (counts
+        // The extents trimmed of the sparse halves, tiles of 120000 units around the trimmed box's centre (counts
         // made even), one PNG each in the folder named after the drawing, then _res.json and _imgs.log.
         [Fact]
         public void UWindowDwg2Imgs_TrimsAndTiles()

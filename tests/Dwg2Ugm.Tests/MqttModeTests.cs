@@ -13,7 +13,7 @@ namespace Dwg2Ugm.Tests
     [Collection("PlugIn")]
     public class MqttModeTests
     {
-        // D2: gcad.exe with GlobalConfig's mode MQTT (it pumps WinForms messages: needs the display test.sh starts) takes
+        // gcad.exe with GlobalConfig's mode MQTT (it pumps WinForms messages: needs the display test.sh starts) takes
         // tasks from the broker on 127.0.0.1:1883; the drawing comes from the object store, the graph goes back to
         // it, and "finish" carries each task's time stamp and end state. A message naming no drawing is dropped; a
         // failed task does not stop the next one.

@@ -18,7 +18,7 @@ namespace Dwg2Ugm.Tests
             mFixture = fixture;
         }
 
-        // D3: gcad.exe installed as GstarCAD R24; PCTA.exe registers the plug-in (Dwg2UgmDll_Gstar2024), writes the task
+        // gcad.exe installed as GstarCAD R24; PCTA.exe registers the plug-in (Dwg2UgmDll_Gstar2024), writes the task
         // where ParJson points and starts the CAD; the plug-in checks its caller, converts each region into
         // <outPath>/<row id>/, deletes the task and quits.
         [Fact]

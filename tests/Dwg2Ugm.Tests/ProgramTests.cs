@@ -11,7 +11,7 @@ using Sdk = Dwg2Ugm.Src.UgmSdk;
 namespace Dwg2Ugm.Tests
 {
     /// <summary>
-    /// The programs WallTypeRecognize.exe and TestUgmSdk.exe, and the public calls of D24, on the UGM files of
+    /// The programs WallTypeRecognize.exe and TestUgmSdk.exe, and the plug-in's public UGM calls, on the UGM files of
     /// tests/Dwg2Ugm.Tests/Data: structure.json (a 10 x 8 m box of main walls, axes 1/A at 0) and architecture.json
     /// (the same box on a "Wall" layer plus a partition on another, drawn 89100 higher, axis 1 at 89100).
     /// </summary>
@@ -31,7 +31,7 @@ namespace Dwg2Ugm.Tests
         [DllImport("libdl.so.2")]
         private static extern IntPtr dlopen(string file, int mode);
 
-        // D22: the fixed structure/architecture paths (shift 0,-89100); the layer on the structure's walls becomes
+        // The fixed structure/architecture paths (shift 0,-89100); the layer on the structure's walls becomes
         // MainWall, the partition's DryWall, and the drawing is marked as recognized.
         [Fact]
         public void WallTypeRecognize_TagsWallLayers()
@@ -46,7 +46,7 @@ namespace Dwg2Ugm.Tests
             AssertRecognized(CadSite.Json(Path.Combine(testFile, "new.json")));
         }
 
-        // D23: TestUgmSdk writes graph.json in the working folder: two lines and a circle on one layer, an axis grid,
+        // TestUgmSdk writes graph.json in the working folder: two lines and a circle on one layer, an axis grid,
         // a wall and a main wall of the three.
         [Fact]
         public void TestUgmSdk_WritesGraph()
@@ -61,7 +61,7 @@ namespace Dwg2Ugm.Tests
             Assert.Single(CadSite.Nodes(graph, "AxisGrid"));
         }
 
-        // D24 UgmSdk: elements added through UGM are written by SaveUgm(path); a point is shared by every element
+        // UgmSdk: elements added through UGM are written by SaveUgm(path); a point is shared by every element
         // at its x and y.
         [Fact]
         public void UgmSdk_AddAndSave_SharesPoints()
@@ -85,7 +85,7 @@ namespace Dwg2Ugm.Tests
             Assert.Single(CadSite.Nodes(graph, "RenderMaterial"));
         }
 
-        // D24 AutoVisionRecogArchiFunc: aligned by the axes of the same name (AlignUgmsCoor), then recognized as D22.
+        // AutoVisionRecogArchiFunc: aligned by the axes of the same name (AlignUgmsCoor), then recognized as WallTypeRecognize does.
         [Fact]
         public void AutoVisionRecogArchiFunc_AlignsByAxesAndRecognizes()
         {
@@ -105,7 +105,7 @@ namespace Dwg2Ugm.Tests
             Assert.False(File.Exists(output));
         }
 
-        // D24 DiffUgmsTool: per kind, the ids changed, added or removed between two UGM files, and duplicate ids.
+        // DiffUgmsTool: per kind, the ids changed, added or removed between two UGM files, and duplicate ids.
         [Fact]
         public void DiffUgmsTool_ListsChangedAddedRemovedAndDuplicates()
         {

@@ -12,7 +12,7 @@ namespace Dwg2Ugm.Tests
     [Collection("PlugIn")]
     public class StraightSkeletonTests
     {
-        // D14: TestCGAL typed in gcad.exe computes the skeleton of its notched rectangle.
+        // TestCGAL typed in gcad.exe computes the skeleton of its notched rectangle.
         [Fact]
         public void TestCGAL_RunsInCad()
         {
@@ -24,7 +24,7 @@ namespace Dwg2Ugm.Tests
             }
         }
 
-        // D24: a large region of long thin loops (spokes about 200 * sqrt 2 / 2, skeleton over 3 times that) or a small
+        // A large region of long thin loops (spokes about 200 * sqrt 2 / 2, skeleton over 3 times that) or a small
         // region of flat loops counts; too little area (each loop's area with its closing edge), too long spokes, or too
         // few long loops do not.
         [Fact]

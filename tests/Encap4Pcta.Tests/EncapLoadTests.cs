@@ -8,11 +8,11 @@ using Xunit;
 
 namespace Encap4Pcta.Tests
 {
-    /// <summary>E4: what Encap4Pcta.dll does on load, here beside PCTA.exe as PCTA lays it.</summary>
+    /// <summary>What Encap4Pcta.dll does on load, here beside PCTA.exe as PCTA lays it.</summary>
     public class EncapLoadTests
     {
         [Fact]
-        public void E4_OnLoadDetectsPctaModeReadsEncapConfigAndLogs()
+        public void OnLoadDetectsPctaModeReadsEncapConfigAndLogs()
         {
             new Interface();
 

@@ -3,7 +3,7 @@ using Xunit;
 
 namespace Encap4Pcta.Tests
 {
-    /// <summary>E1-E3 as PCTA runs them, then the rules they rest on.</summary>
+    /// <summary>What PCTA does through Encap4Pcta.dll, then the rules it rests on.</summary>
     public class PctaJobTests
     {
         private const string User = @"Users\S-1-5-21-1000\Software\Gstarsoft";
@@ -11,7 +11,7 @@ namespace Encap4Pcta.Tests
         private const string Dwg2Ugm = @"zh-CN\Applications\Dwg2Ugm";
 
         [Fact]
-        public void E1_RegistersThePlugInWithEveryInstalledVersion()
+        public void RegistersThePlugInWithEveryInstalledVersion()
         {
             using (PctaRun pcta = new PctaRun())
             {
@@ -30,7 +30,7 @@ namespace Encap4Pcta.Tests
         }
 
         [Fact]
-        public void E2_StartsTheNewestInstalledGstarCadAndWaitsForIt()
+        public void StartsTheNewestInstalledGstarCadAndWaitsForIt()
         {
             using (PctaRun pcta = new PctaRun())
             {
@@ -45,7 +45,7 @@ namespace Encap4Pcta.Tests
         }
 
         [Fact]
-        public void E3_FindsTheRegisteredParJsonPath()
+        public void FindsTheRegisteredParJsonPath()
         {
             using (PctaRun pcta = new PctaRun())
             {

@@ -3,13 +3,13 @@ Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>
-''' V2: BtnMake makes the report .docx from the template in res\, the form and the result folders;
+''' BtnMake makes the report .docx from the template in res\, the form and the result folders;
 ''' then the rules it rests on.
 ''' </summary>
 Public Class DocXTests
 
     <Fact>
-    Sub V2_MakeReport_FillsTextsPicturesAndTablesFromFormAndFolders()
+    Sub MakeReport_FillsTextsPicturesAndTablesFromFormAndFolders()
         Dim root = NewFolder()
         Using f = Prepare(root, ResultFolder(root, "r1", "1#楼", 2), ResultFolder(root, "r2", "2#楼", 1))
             WritePicture(Path.Combine(root, "cover.jpg"), 70, 60)

@@ -3,7 +3,7 @@ Imports DocumentFormat.OpenXml.Packaging
 Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>
-''' For the report (V2) tests, beside Ui: result folders laid out the way the generator reads them,
+''' For the report tests, beside Ui: result folders laid out the way the generator reads them,
 ''' the form filled for a report, and the made .docx read back with OpenXml.
 ''' </summary>
 Module DocXUi

@@ -1,8 +1,8 @@
-''' <summary>One test per job V1, V3-V12, each through FrmMain as the program creates it.</summary>
+''' <summary>One test per job, each through FrmMain as the program creates it.</summary>
 Public Class JobTests
 
     <Fact>
-    Public Sub V1_StartMakesSaveFolderAndSettingsAndLoadsTemplatesAndLanguage()
+    Public Sub StartMakesSaveFolderAndSettingsAndLoadsTemplatesAndLanguage()
         File.Delete(IniPath)
         Using f = Open()
             Assert.True(f.Visible)
@@ -23,7 +23,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V3_JsonOnCommandLinePrefillsForm()
+    Public Sub JsonOnCommandLinePrefillsForm()
         Dim json = Path.Combine(NewFolder(), "project.json")
         File.WriteAllText(json, "{""Language"":""en"",""BuildCompanyName"":""甲建设"",""ConstructCompanyName"":""乙施工"",""TestCompanyName"":""丙检测"",""TestControlUnitName"":""丁监理"",""CoverImagePath"":""/p/cover.jpg"",""LogoImagePath"":""/p/logo.png"",""ProjectName"":""一号楼"",""TestDate"":""2026年12月01日"",""OutFolder"":""/p/out""}")
         Using f = Open(json)
@@ -42,7 +42,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V4_LoadProjectInfoFromTxt()
+    Public Sub LoadProjectInfoFromTxt()
         Dim info = Path.Combine(NewFolder(), "project.txt")
         File.WriteAllLines(info, {"建设A", "施工B", "检测C", "监理D", "/p/cover.jpg", "/p/logo.jpg", "二号楼"})
         Using f = Open()
@@ -53,7 +53,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V5_ChooseResultFolders()
+    Public Sub ChooseResultFolders()
         Dim a = NewFolder(), b = NewFolder()
         Using f = Open()
             Answering(Sub() Click(f, "BtnBrowse_OutDir2"), a)
@@ -77,7 +77,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V6_PickCoverAndLogo()
+    Public Sub PickCoverAndLogo()
         Dim folder = NewFolder()
         Dim cover = Path.Combine(folder, "cover.jpg"), logo = Path.Combine(folder, "logo.jpg")
         File.WriteAllBytes(cover, {1})
@@ -91,7 +91,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V7_PickTestDateFromCalendar()
+    Public Sub PickTestDateFromCalendar()
         Using f = Open()
             Dim cal = Ctl(Of MonthCalendar)(f, "MonthCalendar1")
             Raise(Ctl(Of TextBox)(f, "TxtCheckDate"), "OnMouseClick", New MouseEventArgs(MouseButtons.Left, 1, 5, 5, 0))
@@ -105,7 +105,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V8_ImageNameRulesAndPictureFolder()
+    Public Sub ImageNameRulesAndPictureFolder()
         File.Delete(IniPath)
         Using f = Open()
         End Using
@@ -137,7 +137,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V9_UnitConversionIsKeptInSettings()
+    Public Sub UnitConversionIsKeptInSettings()
         File.Delete(IniPath)
         Using f = Open()
             Dim units = Ctl(Of ComboBox)(f, "Cmb_UnitConversion")
@@ -154,7 +154,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V10_ResetClearsTheForm()
+    Public Sub ResetClearsTheForm()
         Dim folder = NewFolder()
         Using f = Open()
             For Each box In {"TxtJSDW", "TxtSGDW", "TxtJCDW", "TxtJLDW", "TxtPic_Cover", "TxtPic_Logo", "Txt_ProjectName", "TxtCheckDate", "TxtOutDir1", "TxtOutDir8"}
@@ -187,7 +187,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V11_SwitchLanguage()
+    Public Sub SwitchLanguage()
         Using f = Open()
             Click(f, "BtnLanguage")
             Assert.Equal("en", CStr(GetVar("Mdl_MyFunc", "DefaultLang")))
@@ -201,7 +201,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub V12_OpenSaveFolderAndSettingsStartExplorerAndNotepad()
+    Public Sub OpenSaveFolderAndSettingsStartExplorerAndNotepad()
         ' Programs named explorer.exe and notepad.exe first on the PATH write down what they are given.
         Dim bin = NewFolder(), log = Path.Combine(bin, "started.txt")
         For Each name In {"explorer.exe", "notepad.exe"}

@@ -1,4 +1,4 @@
-''' <summary>One test per job G1-G11, each through FrmMain as the program creates it.</summary>
+''' <summary>One test per job, each through FrmMain as the program creates it.</summary>
 Public Class JobTests
 
     Private Shared ReadOnly PhotoBlue As Color = Color.FromArgb(30, 60, 150)
@@ -19,7 +19,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub G1_StartOpensMainWindowWithLegendList()
+    Public Sub StartOpensMainWindowWithLegendList()
         Using f = Open()
             Assert.True(f.Visible)
             Assert.Contains("外立面报告贴图助手_", f.Text)
@@ -30,7 +30,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G2_LoadReloadAndClearSlots()
+    Public Sub LoadReloadAndClearSlots()
         Using f = Open()
             Dim dir = NewFolder()
             Dim cloud = MakeImage(dir, "cloud.png", 300, 200, CloudGreen)
@@ -55,7 +55,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G3_DoubleClickShowsSlotInMainView()
+    Public Sub DoubleClickShowsSlotInMainView()
         Using f = Open()
             LoadTwo(f)
             DoubleClick(f, "Pic_3")
@@ -65,7 +65,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G4_PickPointsAndEditList()
+    Public Sub PickPointsAndEditList()
         Using f = Open()
             LoadTwo(f)
             DoubleClick(f, "Pic_3")
@@ -102,7 +102,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G5_CropCurrentImage()
+    Public Sub CropCurrentImage()
         Using f = Open()
             Dim main = Ctl(Of PictureBox)(f, "Pic_Main")
             ' Twice as wide as the view: every displayed pixel is two image pixels (ScaleType 1).
@@ -121,7 +121,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G6_VertexPreviewRectangleAndPolygon()
+    Public Sub VertexPreviewRectangleAndPolygon()
         Using f = Open()
             Dim dir = NewFolder()
             Drop(f, "TableLayoutPanel2", MakeImage(dir, "cloud.png", 300, 200, CloudGreen))
@@ -143,7 +143,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G7_TwoInOneWarpsContourOntoPhotoAndDrawsRange()
+    Public Sub TwoInOneWarpsContourOntoPhotoAndDrawsRange()
         Using f = Open()
             LoadTwo(f)
             ' A trapezoid on the photo, corners top-left, bottom-left, bottom-right, top-right.
@@ -171,7 +171,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G8_ThreeInOnePutsContourOnPointCloud()
+    Public Sub ThreeInOnePutsContourOnPointCloud()
         Using f = Open()
             Dim dir = LoadTwo(f)
             Drop(f, "TableLayoutPanel2", MakeImage(dir, "cloud.png", 300, 200, CloudGreen))
@@ -190,7 +190,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G9_AddLegendPastesColorBar()
+    Public Sub AddLegendPastesColorBar()
         Using f = Open()
             LoadTwo(f)
             Click(f, "Btn_2In1")
@@ -209,7 +209,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G10_SaveCompositeAsJpeg()
+    Public Sub SaveCompositeAsJpeg()
         Using f = Open()
             Dim dir = LoadTwo(f)
             Click(f, "Btn_2In1")
@@ -226,7 +226,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub G11_ClearPenWidthWheelAndExit()
+    Public Sub ClearPenWidthWheelAndExit()
         Using f = Open()
             LoadTwo(f)
             Click(f, "Btn_2In1")

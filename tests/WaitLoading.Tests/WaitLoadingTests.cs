@@ -30,7 +30,7 @@ namespace WaitLoading.Tests
         }
 
         [Fact]
-        public void W1_ShowLoadTintsTheBoundPanelWithThePictureInTheMiddle_HideLoadClearsIt()
+        public void ShowLoadTintsTheBoundPanelWithThePictureInTheMiddle_HideLoadClearsIt()
         {
             using (Form form = new Form { ClientSize = new Size(300, 200), StartPosition = FormStartPosition.Manual, Location = new Point(20, 20) })
             {
