@@ -69,7 +69,7 @@ namespace CalvoRio.Mqtt
                 
                 string userName = "Signature" + "|" + LANTERIO_MQTT_ACCESSKEY + "|" + LANTERIO_MQTT_ID;
                 string passWord = HMACSHA1(LANTERIO_MQTT_SECRET, clientId);
-                client.Connect((String)clientId, (String)userName, (String)passWord, (Boolean)true, (UInt16)60);
+                client.Connect(clientId, userName, passWord, true, 60);
                 if(subTopicArray!=null)
                 {
                     Subscribe(subTopicArray);

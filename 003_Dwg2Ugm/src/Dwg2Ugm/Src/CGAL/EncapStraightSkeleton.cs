@@ -103,9 +103,9 @@ namespace Dwg2Ugm.Src.CGAL
             }
             // Each share is of the loop count; for no loops these are NaN and the method returns
             // false.
-            double p_45 = (double)cnt_45 / (double)vertices_Loops.Count;
-            double p_k = (double)cnt_k / (double)vertices_Loops.Count;
-            double p_less5 = (double)cnt_less5 / (double)vertices_Loops.Count;
+            double p_45 = (double)cnt_45 / vertices_Loops.Count;
+            double p_k = (double)cnt_k / vertices_Loops.Count;
+            double p_less5 = (double)cnt_less5 / vertices_Loops.Count;
 
             bool retVal = false;
             // The large case needs total area above 7,000,000, total skeleton length above 20,000,

@@ -521,7 +521,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                 // 0/0 gives NaN and a positive count over 0 gives infinity. Both fail the
                 // comparison, so a layer with no counted elements is never tagged. Example: 3
                 // solids out of 30 gives 0.1, which is tagged if the limit is above 0.1.
-                if ((double)elementsInOneLayer.mSolid / (double)elementsInOneLayer.mAll < mSolidsInOneWallLayer_LilQtyRatio_MaxQtyRatioLim)
+                if ((double)elementsInOneLayer.mSolid / elementsInOneLayer.mAll < mSolidsInOneWallLayer_LilQtyRatio_MaxQtyRatioLim)
                 {
                     // layerNamesNew is a set, so Add never meets a duplicate key here.
                     ugmLayerName2BcTag_Map.Add(item, "MainWall");

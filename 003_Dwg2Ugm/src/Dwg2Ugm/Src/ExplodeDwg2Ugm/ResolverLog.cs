@@ -161,7 +161,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                 // or NaN rather than throwing.
                 if ((mCurSch_Count - mLastSch_Count) >= 10)
                 {
-                    double percent = (double)mCurSch_Count / (double)mAllSch * (double)100.0;
+                    double percent = (double)mCurSch_Count / mAllSch * 100.0;
                     string schInfo = string.Format("######## Resolving: {0}_{1}_{2}%",
                         DateTime.Now.ToString("yyyyMMdd-hhmmss-ffff"), mCurSch_Count, percent.ToString("0.0000"));
                     ResolverMainGenerator.mStatus.mResult = schInfo;

@@ -806,7 +806,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                         // The percentage is computed in double. For example, 150 of 600 gives
                         // "25.0000%". An mAllSch of zero yields Infinity or NaN rather than an
                         // exception.
-                        double schPercent = (double)sch.mCurSch_Count / (double)sch.mAllSch * 100.0;
+                        double schPercent = (double)sch.mCurSch_Count / sch.mAllSch * 100.0;
                         string tempHeartInfo = $"Resolving:{DateTime.Now.ToString("yyyyMMdd-hhmmss-ffff")}_{sch.mCurSch_Count}_{schPercent.ToString("0.0000")}%\n";
                         mStatus.mResult = tempHeartInfo;
                         sw.WriteLine(tempHeartInfo);

@@ -536,7 +536,7 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
 
                             // A window layer is rejected when texts make up too large a share of
                             // its elements.
-                            if ((double)count4OneLayer.mText / (double)count4OneLayer.mAll <
+                            if ((double)count4OneLayer.mText / count4OneLayer.mAll <
                                 ResolverAutoRecogDrawing.mTextsInOneWindowLayer_LilQtyRatio_MaxQtyRatioLim_Archi)
                             {
                                 curBcTag = "Window";

@@ -192,13 +192,13 @@ namespace Dwg2Ugm.Src.Sample
                     BlockTableRecord blockTableRecord = transaction.GetObject(blockTable[BlockTableRecord.ModelSpace], OpenMode.ForWrite) as BlockTableRecord;
                     LayerTableRecord xmlWallLayer = new LayerTableRecord();
                     xmlWallLayer.Name = $"Xml_Wall";
-                    xmlWallLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, (short)2);
+                    xmlWallLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, 2);
                     LayerTableRecord xmlDoorLayer = new LayerTableRecord();
                     xmlDoorLayer.Name = $"Xml_Door";
-                    xmlDoorLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, (short)7);
+                    xmlDoorLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, 7);
                     LayerTableRecord xmlWindowLayer = new LayerTableRecord();
                     xmlWindowLayer.Name = $"Xml_Window";
-                    xmlWindowLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, (short)4);
+                    xmlWindowLayer.Color = Gssoft.Gscad.Colors.Color.FromColorIndex(ColorMethod.ByAci, 4);
 
                     // Adding a layer whose name already exists throws; the exception is swallowed
                     // so the entities below can still use the existing layer by name.

@@ -25,7 +25,7 @@ namespace Dwg2Ugm.Src.WallTypeRecognize
         {
             using (StreamReader file = File.OpenText(path))
             {
-                Ugm = (UGM)JToken.ReadFrom(new JsonTextReader(file)).ToObject<UGM>();
+                Ugm = JToken.ReadFrom(new JsonTextReader(file)).ToObject<UGM>();
             }
 
             InitAttrs(Ugm,cadType,vector);
