@@ -327,13 +327,12 @@ namespace Dwg2Ugm.Src.ExplodeDwg2Ugm
                 // 文档不存在：移除旧的输出，避免后续步骤使用上一次的结果
                 mStatus.mStatEnum = StatEnum.Fail;
                 mStatus.mResult = $"Fail: {dwg_FilePath} not exist\n";
-                if (outputs.mRawGraphJson_FilePath != null && File.Exists(outputs.mRawGraphJson_FilePath) && !SupportFile.IsFileUsing(outputs.mRawGraphJson_FilePath))
+                foreach (string oldOutput_FilePath in new[] { outputs.mRawGraphJson_FilePath, outputs.mAxisGridJson_FilePath })
                 {
-                    File.Delete(outputs.mRawGraphJson_FilePath);
-                }
-                if (outputs.mAxisGridJson_FilePath != null && File.Exists(outputs.mAxisGridJson_FilePath) && !SupportFile.IsFileUsing(outputs.mAxisGridJson_FilePath))
-                {
-                    File.Delete(outputs.mAxisGridJson_FilePath);
+                    if (oldOutput_FilePath != null && File.Exists(oldOutput_FilePath) && !SupportFile.IsFileUsing(oldOutput_FilePath))
+                    {
+                        File.Delete(oldOutput_FilePath);
+                    }
                 }
             }
             UniversalLogGenerator.AppendContents2LogFile4Share(GlobalFixedConfig.mAppLog_FilePath,
