@@ -26,6 +26,7 @@ namespace Encap4Pcta.Source.Comm
         public static string mNuGet_FolderPath;//Pcta和Tester共用的环境部署目录(Dll3rd.NuGet)
         public static string mDotNet_FolderPath;//Pcta和Tester共用的环境部署目录(Dll3rd.NuGet.DotNetFramework48)
         public static List<string> mLoadDllsSuccess;//AssemblyResolve程序集解析动态静态加载成功的Dlls（部分依赖Dll可能为非端会平台的Dlls，导致回调响应报异常）
+        private static readonly Dictionary<string, Assembly> mLoadedAssemblies = new Dictionary<string, Assembly>();
         public static List<string> mLoadDllsFail;//AssemblyResolve程序集解析加载失败的Dlls（避免端会平台运行时程序有某一反复调用 Load Dll时发生异常，反复的报异常，确保只报一次异常）
 
         /// <summary>
@@ -167,14 +168,15 @@ namespace Encap4Pcta.Source.Comm
         /// <summary>
         /// 程序集解析（AssemblyResolve）的回调方法：加载运行时找不到的第三方动态静态库DLL
         /// 搜寻顺序：Dll3rd\Managed、Dll3rd\NotManaged、Dll3rd\NuGet\DotNetFramework48、程序运行的根目录
-        /// 加载失败的程序集只尝试加载一次，加载成功或失败的结果都写入日志；找不到时返回null
+        /// 每个程序集只尝试加载一次，加载成功或失败的结果都写入日志；已加载成功的返回首次加载的程序集，找不到时返回null
         /// </summary>
         public static Assembly CurrentDomain_AssemblyResolve(object sender, ResolveEventArgs args)
         {
             Assembly assemblyRes = null;
-            // args.Name is the full display name, so each distinct failed name is probed only once; later
-            // requests for a known failure return null without touching the disk or logging again.
-            if (!mLoadDllsFail.Contains(args.Name))
+            // args.Name is the full display name, so each distinct name is probed only once; later
+            // requests return the assembly loaded the first time, or null for a known failure, without
+            // touching the disk or logging again.
+            if (!mLoadDllsSuccess.Contains(args.Name) && !mLoadDllsFail.Contains(args.Name))
             {
                 // Only the simple name is used to build the file name, so version, culture and key
                 // token play no part in which file is picked.
@@ -211,7 +213,8 @@ namespace Encap4Pcta.Source.Comm
                 // dependencies this host could supply.
                 if (assemblyRes != null)//区分依赖Dll是非端会平台的Dlls，还是部分端会平台的Dlls
                 {
-                    if (!mLoadDllsSuccess.Contains(args.Name)) mLoadDllsSuccess.Add(args.Name);
+                    mLoadDllsSuccess.Add(args.Name);
+                    mLoadedAssemblies[args.Name] = assemblyRes;
                     log.Add($"mLoadSuccessDlls:");
                     log.AddRange(mLoadDllsSuccess);
                     log.Add($"========");
@@ -232,6 +235,10 @@ namespace Encap4Pcta.Source.Comm
                 }
                 log.Add($"********>> EncapGlobalFixedConfig.CurrentDomain_AssemblyResolve() End <<********");
                 Logger.LogOut(log);
+            }
+            else if (mLoadedAssemblies.TryGetValue(args.Name, out Assembly loadedAssembly))
+            {
+                assemblyRes = loadedAssembly;
             }
             return assemblyRes;
         }
