@@ -37,13 +37,9 @@ namespace Dwg2Ugm.Src.Trans
             {
                 try
                 {
-                    if (downloadStarted && File.Exists(download_FilePath))
-                    {
-                        File.Delete(download_FilePath);
-                    }
                     // An existing local file counts as success and skips the download; a file left
-                    // by an earlier failed attempt of this call is removed first.
-                    if (!File.Exists(download_FilePath))
+                    // by an earlier failed attempt of this call is downloaded again over it.
+                    if (downloadStarted || !File.Exists(download_FilePath))
                     {
                         //获取 SSR
                         Aly aly = new Aly(AlyConfigEnum.AlyCadConfig);
@@ -61,8 +57,8 @@ namespace Dwg2Ugm.Src.Trans
 
                             //DownloadFromAly
                             String contectDownload = "";
-                            // A failed write may leave a partial file, which is removed before the
-                            // next attempt or when all attempts fail.
+                            // A failed write may leave a partial file, which the next attempt
+                            // overwrites and which is removed when all attempts fail.
                             downloadStarted = true;
                             isSuccess = aly.DownloadFromAly(accessKeyId, accessKeySecret, securityToken, objName, download_FilePath, ref contectDownload);
                             contectList.Add(contectDownload);
