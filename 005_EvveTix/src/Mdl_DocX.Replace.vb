@@ -50,6 +50,9 @@ Partial Module Mdl_DocX
     ''' <param name="FindText">被替换文字</param>
     ''' <param name="ReplaceText">替换文字</param>
     Public Sub ReplaceTextWithTextWithPattern(ByVal doc As DocX, ByVal FindText As String, ByVal ReplaceText As String)
+        If Not String.IsNullOrEmpty(FindText) Then
+            doc.ReplaceText(New StringReplaceTextOptions With {.SearchValue = FindText, .NewValue = ReplaceText})
+        End If
         ' This check needs at least one tag of four or more word, space or '=' characters. Once
         ' one exists, the looser pattern below sends every <...> span to ReplaceFunc, shorter ones
         ' too, and the replacements get bold green formatting.
