@@ -61,6 +61,7 @@ Module Mdl_JSON
 
 
         Dim check_loaded_count As Integer = 0
+        Dim has_incomplete As Boolean = False
 
         For i As Integer = 1 To Result_Count
             Dim tb_name = "TxtOutDir" & i
@@ -75,18 +76,32 @@ Module Mdl_JSON
 
                 If File.Exists(param_file_path) Then
                     Dim param_file_content As String = File.ReadAllText(param_file_path)
-                    Dim param_obj As JObject = JObject.Parse(param_file_content)
+                    Dim param_obj As JObject = Nothing
+                    Try
+                        param_obj = JObject.Parse(param_file_content)
+                    Catch ex As Exception
+                        Return False
+                    End Try
                     Param_Array(i) = param_obj
                     check_loaded_count += 1
                 End If
 
                 If File.Exists(json_file_path) Then
                     Dim json_file_content As String = File.ReadAllText(json_file_path)
-                    Dim result_obj As JObject = JObject.Parse(json_file_content)
+                    Dim result_obj As JObject = Nothing
+                    Try
+                        result_obj = JObject.Parse(json_file_content)
+                    Catch ex As Exception
+                        Return False
+                    End Try
                     Result_Array(i) = result_obj
                     ' The folder is recorded only when its result.json exists.
                     OutDir_Array(i) = tb.Text.ToString()
                     check_loaded_count += 1
+                End If
+
+                If (Param_Array(i) Is Nothing) <> (Result_Array(i) Is Nothing) Then
+                    has_incomplete = True
                 End If
             Else
                 Result_Array(i) = Nothing
@@ -97,7 +112,7 @@ Module Mdl_JSON
 
         ' Each folder adds up to 2. Example: three complete folders give 6, so True; one lone
         ' param.json gives 1, so False.
-        If check_loaded_count > 0 And check_loaded_count Mod 2 = 0 Then
+        If check_loaded_count > 0 And check_loaded_count Mod 2 = 0 And Not has_incomplete Then
             Return True
         End If
         Return False

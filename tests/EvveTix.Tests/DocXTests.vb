@@ -80,6 +80,21 @@ Public Class DocXTests
     End Sub
 
     <Fact>
+    Sub HalfOrBrokenFolders_GiveTheMessageAndNoReport()
+        Dim root = NewFolder()
+        Dim onlyParam = ResultFolder(root, "r1", "1#楼", 1), onlyResult = ResultFolder(root, "r2", "2#楼", 1)
+        File.Delete(onlyParam & "result.json")
+        File.Delete(onlyResult & "param.json")
+        Using f = Prepare(root, onlyParam, onlyResult)
+            Assert.Equal({"param.json 或 result.json文件不存在！"}, Answering(Sub() Click(f, "BtnMake")))
+            File.WriteAllText(onlyParam & "result.json", "{""walls"": [")
+            File.Copy(onlyParam & "param.json", onlyResult & "param.json")
+            Assert.Equal({"param.json 或 result.json文件不存在！"}, Answering(Sub() Click(f, "BtnMake")))
+            Assert.Empty(Directory.GetFiles(CStr(GetVar("Mdl_MyFunc", "SaveDir")), "*.docx"))
+        End Using
+    End Sub
+
+    <Fact>
     Sub UncheckedChapters_LoseTitleTableAndPictures()
         Dim root = NewFolder()
         Using f = Prepare(root, ResultFolder(root, "r1", "1#楼", 1))
