@@ -40,12 +40,21 @@ Partial Public Class FrmMain
             If IO.Directory.Exists(filePath) Then
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
-                ' The path is stored before loading, so if FromFile throws on a non-image file,
-                ' Pic_1_Path already points at it while the old image stays shown.
+                ' The image is loaded before the path is stored, so a non-image file leaves
+                ' Pic_1_Path and the old image as they were.
+                ' Image.FromFile keeps the file open until the image is disposed; an image that the
+                ' main box shows after a double-click stays.
+                Dim newImage As Image
+                Try
+                    newImage = Image.FromFile(filePath)
+                Catch ex As OutOfMemoryException
+                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return
+                End Try
+                Pic_1.Image = newImage
+                If Pic_1_Image IsNot Nothing AndAlso Pic_1_Image IsNot Pic_Main_Image Then Pic_1_Image.Dispose()
+                Pic_1_Image = newImage
                 Pic_1_Path = filePath
-                ' Image.FromFile keeps the file open until the image is disposed.
-                Pic_1_Image = Image.FromFile(Pic_1_Path)
-                Pic_1.Image = Pic_1_Image
             End If
         End If
     End Sub
@@ -74,9 +83,17 @@ Partial Public Class FrmMain
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
                 'pic path
+                Dim newImage As Image
+                Try
+                    newImage = Image.FromFile(filePath)
+                Catch ex As OutOfMemoryException
+                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return
+                End Try
+                Pic_2.Image = newImage
+                If Pic_2_Image IsNot Nothing AndAlso Pic_2_Image IsNot Pic_Main_Image Then Pic_2_Image.Dispose()
+                Pic_2_Image = newImage
                 Pic_2_Path = filePath
-                Pic_2_Image = Image.FromFile(Pic_2_Path)
-                Pic_2.Image = Pic_2_Image
                 '保存路径
                 CheckAndCreadSaveDir(filePath)
             End If
@@ -102,9 +119,17 @@ Partial Public Class FrmMain
             If IO.Directory.Exists(filePath) Then
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
+                Dim newImage As Image
+                Try
+                    newImage = Image.FromFile(filePath)
+                Catch ex As OutOfMemoryException
+                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                    Return
+                End Try
+                Pic_3.Image = newImage
+                If Pic_3_Image IsNot Nothing AndAlso Pic_3_Image IsNot Pic_Main_Image Then Pic_3_Image.Dispose()
+                Pic_3_Image = newImage
                 Pic_3_Path = filePath
-                Pic_3_Image = Image.FromFile(Pic_3_Path)
-                Pic_3.Image = Pic_3_Image
             End If
         End If
     End Sub

@@ -193,6 +193,18 @@ Public Class RuleTests
             Dim text As New DragEventArgs(New DataObject(DataFormats.Text, "x"), 0, 0, 0, DragDropEffects.All, DragDropEffects.Copy)
             Raise(Ctl(Of Control)(f, "TableLayoutPanel4"), "OnDragEnter", text)
             Assert.Equal(DragDropEffects.None, text.Effect)
+
+            ' A file that is no image leaves the slot as it was.
+            Drop(f, "TableLayoutPanel4", photo)
+            Dim note = Path.Combine(dir, "note.txt")
+            File.WriteAllText(note, "text")
+            Assert.Equal({"请拖入一个有效的图片文件。"}, Answering(Sub() Drop(f, "TableLayoutPanel4", note)))
+            Assert.Equal(photo, f.Pic_3_Path)
+            Assert.Equal(New Size(400, 150), f.Pic_3_Image.Size)
+            ' A new photo on the slot that the main view shows leaves the main view's image whole.
+            DoubleClick(f, "Pic_3")
+            Drop(f, "TableLayoutPanel4", MakeImage(dir, "photo2.png", 200, 100, PhotoBlue))
+            Assert.Equal(New Size(400, 150), Ctl(Of PictureBox)(f, "Pic_Main").Image.Size)
         End Using
     End Sub
 
