@@ -123,9 +123,10 @@ Partial Public Class FrmMain
             ' arguments from loading.
             Try
                 For i = 0 To My.Application.CommandLineArgs.Count - 1
-                    Dim TempBmp As New Bitmap(My.Application.CommandLineArgs.Item(i))
-                    ListOfBack.Add(New Bitmap(TempBmp))
-                    ListOfPen.Add(New Bitmap(TempBmp))
+                    Using TempBmp As New Bitmap(My.Application.CommandLineArgs.Item(i))
+                        ListOfBack.Add(New Bitmap(TempBmp))
+                        ListOfPen.Add(New Bitmap(TempBmp))
+                    End Using
                 Next
             Catch ex As Exception
                 MsgBox(ex.Message & vbCrLf & "————————————————————" & vbCrLf & "不支持的文件")
@@ -194,6 +195,7 @@ Partial Public Class FrmMain
         End If
     End Sub
     Private Sub Pic_Main_MouseMove(sender As Object, e As MouseEventArgs) Handles Pic_Main.MouseMove
+        If g IsNot Nothing Then g.Dispose()
         g = Pic_Main.CreateGraphics()
         Dim x As Double = Math.Abs(CDbl(x1 - e.X))
         Dim y As Double = Math.Abs(CDbl(y1 - e.Y))
@@ -230,7 +232,9 @@ Partial Public Class FrmMain
                 Using g As Graphics = Graphics.FromImage(croppedImage)
                     g.DrawImage(Pic_Main.Image, New Rectangle(0, 0, clipRect.Width, clipRect.Height), Clip, GraphicsUnit.Pixel)
                 End Using
+                Dim oldZoomerImage As Image = Pic_Zoomer.Image
                 Pic_Zoomer.Image = croppedImage
+                If oldZoomerImage IsNot Nothing Then oldZoomerImage.Dispose()
                 ' The crosshair is drawn into the bitmap itself. This is harmless because each
                 ' move creates a new bitmap.
                 DrawCrosshair(Pic_Zoomer)
@@ -246,7 +250,9 @@ Partial Public Class FrmMain
             If Filled = False Then
                 g.DrawRectangle(_drawPen, PointList(New Point(x1, y1), New Point(e.X, e.Y)))
             Else
-                g.FillRectangle(New SolidBrush(_drawPen.Color), PointList(New Point(x1, y1), New Point(e.X, e.Y)))
+                Using fillBrush As New SolidBrush(_drawPen.Color)
+                    g.FillRectangle(fillBrush, PointList(New Point(x1, y1), New Point(e.X, e.Y)))
+                End Using
             End If
 
         End If
@@ -259,8 +265,9 @@ Partial Public Class FrmMain
 
 
     Private Sub Pic_Main_MouseUp(sender As Object, e As MouseEventArgs) Handles Pic_Main.MouseUp
-        ' This mode is set on the Graphics from load, before g1 is replaced on the next line.
+        ' This mode is set on the Graphics from load, before g1 is disposed and replaced below.
         g1.CompositingMode = CompositingMode.SourceCopy
+        g1.Dispose()
         ' From here on g1 draws on the control surface, not on penImg. The outline drawn at crop
         ' time is therefore not stored in penImg.
         g1 = Pic_Main.CreateGraphics()
@@ -348,7 +355,9 @@ Partial Public Class FrmMain
             If Filled = False Then
                 g1.DrawRectangle(_drawPen, PointList(New Point(x1, y1), New Point(e.X, e.Y)))
             Else
-                g1.FillRectangle(New SolidBrush(_drawPen.Color), PointList(New Point(x1, y1), New Point(e.X, e.Y)))
+                Using fillBrush As New SolidBrush(_drawPen.Color)
+                    g1.FillRectangle(fillBrush, PointList(New Point(x1, y1), New Point(e.X, e.Y)))
+                End Using
             End If
             CorpRect = New Rectangle
             CorpRect = PointList(New Point(x1, y1), New Point(e.X, e.Y))
