@@ -197,6 +197,7 @@ Partial Public Class FrmMain
         ' This name matches no case in the crop confirm handler, so cropping the preview changes
         ' Pic_Main only and leaves the three source images alone.
         CurImage = "Preview_2In1"
+        If G_Show IsNot Nothing Then G_Show.Dispose()
         G_Show = Nothing
         ' Zero size means no crop range, so cropping the preview needs a new range.
         Cropwidth = 0
@@ -284,12 +285,14 @@ Partial Public Class FrmMain
 
         G_tmp = Graphics.FromImage(B_tmp)
         G_tmp.DrawImage(Pic_2_Image, New Rectangle(0, 0, MyWidth, MyHeight), CropRect, GraphicsUnit.Pixel)
+        G_tmp.Dispose()
 
         Dim MyNewImage As Image = B_tmp
 
         '透明处理
         Dim RectSource As Rectangle = New Rectangle(0, 0, B_tmp.Width, B_tmp.Height)
         GetTransparentImage2(B_tmp)
+        B_tmp.Dispose()
 
         Dim FilePathName As String = Path.Combine(AppPath, "temp_Transparent.png")
 
@@ -385,6 +388,7 @@ Partial Public Class FrmMain
                     Dim destRectSource As Rectangle = New Rectangle(0, 0, ImgTemp_Width, ImgTemp_Height)
 
                     G_Show.DrawImage(tempPicToPicture, sourceRectInPicToPicture, destRectSource, GraphicsUnit.Pixel)
+                    tempPicToPicture.Dispose()
 
                 End Using
 
