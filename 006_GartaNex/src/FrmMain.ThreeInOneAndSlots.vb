@@ -7,7 +7,7 @@ Partial Public Class FrmMain
     ''' </summary>
     Private Sub Btn_3In1_Click(sender As Object, e As EventArgs) Handles Btn_3In1.Click
         CurImage = "Preview_3In1"
-        CurImage = "Preview_2In1"
+        If G_Show IsNot Nothing Then G_Show.Dispose()
         G_Show = Nothing
         Cropwidth = 0
         Cropheight = 0
@@ -124,12 +124,14 @@ Partial Public Class FrmMain
         Dim drawer2 As Graphics = Graphics.FromImage(tempImage2)
         Dim recDest2 As Rectangle = New Rectangle(0, 0, w1, h1)
         drawer2.DrawImage(Pic_2_Image, recDest2, rectSrc2, GraphicsUnit.Pixel)
+        drawer2.Dispose()
 
         img2 = tempImage2
         Dim RectSrc3 As Rectangle = New Rectangle(0, 0, img2.Width, img2.Height)
         ' The drawing below reads temp_Transparent.png from AppPath, so this call must leave that
         ' file there first.
         GetTransparentImage2(tempImage2)
+        tempImage2.Dispose()
         Dim filname As String = System.IO.Path.Combine(AppPath, "temp_Transparent.png")
 
         ' Disposing the loaded image releases the lock Image.FromFile holds on the file, so the
@@ -201,6 +203,7 @@ Partial Public Class FrmMain
                     Dim rectDest1 As Rectangle = New Rectangle(CInt(iHeight1 / Pic_1_Image.Height * Pic_1_Image.Width) + CInt(iHeight1 / Pic_2_Image.Height * Pic_2_Image.Width) + CInt(iRectx1 * iHeight1 / Pic_3_Image.Height), iRecty1 * iHeight1 / Pic_3_Image.Height, realWidth * iHeight1 / Pic_3_Image.Height, realHeight * iHeight1 / Pic_3_Image.Height)
                     Dim rectSrc1 As Rectangle = New Rectangle(0, 0, realWidth, realHeight)
                     G_Show.DrawImage(img_new, rectDest1, rectSrc1, GraphicsUnit.Pixel)
+                    img_new.Dispose()
                 End Using
             End Using
         End If
