@@ -6,6 +6,7 @@ Partial Public Class FrmMain
     Inherits System.Windows.Forms.Form
 
     Private Sub 顶点描线矩形ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles 顶点描线矩形ToolStripMenuItem.Click
+        If G_Show IsNot Nothing Then G_Show.Dispose()
         G_Show = Nothing
         ' This runs from the context menu, so Picturebox_Is_Selected names the picture box that
         ' the menu was opened on.
@@ -73,6 +74,7 @@ Partial Public Class FrmMain
     End Sub
 
     Private Sub 顶点描线多边形ToolStripMenuItem_Click(sender As Object, e As EventArgs) Handles 顶点描线多边形ToolStripMenuItem.Click
+        If G_Show IsNot Nothing Then G_Show.Dispose()
         G_Show = Nothing
         Select Case Picturebox_Is_Selected.Name.ToString()
             Case "Pic_3"
@@ -155,7 +157,7 @@ Partial Public Class FrmMain
     Private Sub Btn_MoveDown_Click(sender As Object, e As EventArgs) Handles Btn_MoveDown.Click
         If Lst41_XY.SelectedItems.Count > 1 Then
             MsgBox("请仅选中一项数据", MsgBoxStyle.ApplicationModal, "错误")
-        ElseIf Lst41_XY.SelectedIndex < Lst41_XY.Items.Count - 1 Then
+        ElseIf Lst41_XY.SelectedIndex >= 0 AndAlso Lst41_XY.SelectedIndex < Lst41_XY.Items.Count - 1 Then
             Dim i As Object = Lst41_XY.SelectedItem
             Dim selected As Integer = Lst41_XY.SelectedIndex
             ' The item is removed, reinserted one place lower and reselected, so repeated clicks
@@ -401,6 +403,7 @@ Partial Public Class FrmMain
                 Nud_PenWidth.Value -= 1
                 If Nud_PenWidth.Value <= 0 Then Nud_PenWidth.Value = 1
             End If
+            If _drawPen IsNot Nothing Then _drawPen.Dispose()
             _drawPen = New Pen(Color.Red, Convert.ToSingle(Nud_PenWidth.Value))
         End If
     End Sub
@@ -408,6 +411,7 @@ Partial Public Class FrmMain
     Private Sub Nud_PenWidth_ValueChanged(sender As Object, e As EventArgs) Handles Nud_PenWidth.ValueChanged
         ' All drawing uses _drawPen, so it must be created before any drawing menu is used. A new
         ' red pen is built on every width change.
+        If _drawPen IsNot Nothing Then _drawPen.Dispose()
         _drawPen = New Pen(Color.Red, Convert.ToSingle(Nud_PenWidth.Value))
     End Sub
 

@@ -91,6 +91,8 @@ Public Class JobTests
             Click(f, "Btn_MoveDown")
             Assert.Same(last, list.Items(2))
             list.ClearSelected()
+            Click(f, "Btn_MoveDown")
+            Assert.Same(last, list.Items(2))
             list.SelectedIndex = 0
             Menu(f, "Lst41_XY", "反选ToolStripMenuItem")
             Assert.Equal(2, list.SelectedItems.Count)
