@@ -29,6 +29,9 @@ Module Mdl_EmguCV
 
         Dim bt As Bitmap
         bt = BitmapExtension.ToBitmap(dst)
+        src.Dispose()
+        markMatrix.Dispose()
+        dst.Dispose()
         Return bt
     End Function
 
@@ -127,7 +130,10 @@ Module Mdl_EmguCV
         ' so the returned bitmap is always 3-channel.
         Dim img = BitmapExtension.ToImage(Of Bgr, Byte)(bmp)
 
-        Return BitmapExtension.ToBitmap(img)
+        Dim result = BitmapExtension.ToBitmap(img)
+        img.Dispose()
+        bmp.Dispose()
+        Return result
     End Function
 
 #End Region

@@ -4,7 +4,7 @@ using Emgu.CV.Structure;
 
 namespace Emgu.CV
 {
-    public class Image<TColor, TDepth> where TColor : struct
+    public class Image<TColor, TDepth> : System.IDisposable where TColor : struct
     {
         internal OpenCvSharp.Mat Inner;
 
@@ -19,6 +19,11 @@ namespace Emgu.CV
                 case 4: OpenCvSharp.Cv2.CvtColor(source, Inner, OpenCvSharp.ColorConversionCodes.BGRA2BGR); break;
                 default: source.CopyTo(Inner); break;
             }
+        }
+
+        public void Dispose()
+        {
+            Inner.Dispose();
         }
     }
 }

@@ -4,7 +4,7 @@ using Emgu.CV.CvEnum;
 
 namespace Emgu.CV
 {
-    public class Mat
+    public class Mat : System.IDisposable
     {
         internal OpenCvSharp.Mat Inner;
 
@@ -30,5 +30,10 @@ namespace Emgu.CV
         public int Height => Inner.Rows;
 
         public System.Drawing.Size Size => new System.Drawing.Size(Inner.Cols, Inner.Rows);
+
+        public void Dispose()
+        {
+            Inner.Dispose();
+        }
     }
 }
