@@ -40,6 +40,10 @@ Module Mdl_Image
             End Using
         End Try
 
+        If src IsNot Img Then
+            src.Dispose()
+        End If
+
         Return resultImg
     End Function
 
@@ -80,7 +84,7 @@ Module Mdl_Image
 
             ' Set the Graphics object's transform to the matrix
             G.Transform = matrix
-            G.DrawImage(inputImage, sourcePoints)
+            G.DrawImage(inputImage, New PointF() {sourcePoints(0), sourcePoints(1), sourcePoints(2)})
         End Using
     End Sub
 
@@ -138,7 +142,7 @@ Module Mdl_Image
                         gr.Transform = matrix
 
                         ' Draw the input image to the Graphics object
-                        gr.DrawImage(inputImage, sourcePoints)
+                        gr.DrawImage(inputImage, New PointF() {sourcePoints(0), sourcePoints(1), sourcePoints(2)})
                     End Using
                 End Using
 
