@@ -8,9 +8,9 @@ Module Mdl_MyFunc
     ''' setting.ini is written beside the executable, so that folder must allow writes.
     ''' </summary>
     Public AppPath = Application.StartupPath
-    Public ResPath = AppPath & "Res\"
+    Public ResPath = AppPath & "\Res\"
 
     '配置文件
-    Public IniFile As String = AppPath & "setting.ini"
+    Public IniFile As String = AppPath & "\setting.ini"
 
 End Module
