@@ -41,16 +41,10 @@ Partial Public Class FrmMain
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
                 ' The image is loaded before the path is stored, so a non-image file leaves
-                ' Pic_1_Path and the old image as they were.
-                ' Image.FromFile keeps the file open until the image is disposed; an image that the
-                ' main box shows after a double-click stays.
-                Dim newImage As Image
-                Try
-                    newImage = Image.FromFile(filePath)
-                Catch ex As OutOfMemoryException
-                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    Return
-                End Try
+                ' Pic_1_Path and the old image as they were. The old image is disposed, which frees
+                ' its file, unless the main box shows it after a double-click.
+                Dim newImage As Image = LoadDroppedImage(filePath)
+                If newImage Is Nothing Then Return
                 Pic_1.Image = newImage
                 If Pic_1_Image IsNot Nothing AndAlso Pic_1_Image IsNot Pic_Main_Image Then Pic_1_Image.Dispose()
                 Pic_1_Image = newImage
@@ -58,6 +52,19 @@ Partial Public Class FrmMain
             End If
         End If
     End Sub
+
+    ''' <summary>
+    ''' Image.FromFile keeps the file open until the image is disposed. A file that is no image
+    ''' gives a warning and Nothing.
+    ''' </summary>
+    Private Function LoadDroppedImage(filePath As String) As Image
+        Try
+            Return Image.FromFile(filePath)
+        Catch ex As OutOfMemoryException
+            MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            Return Nothing
+        End Try
+    End Function
 
     Private Sub TableLayoutPanel3_DragEnter(sender As Object, e As DragEventArgs) Handles TableLayoutPanel3.DragEnter
         ' 检查拖动的数据是否是文件
@@ -83,13 +90,8 @@ Partial Public Class FrmMain
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
                 'pic path
-                Dim newImage As Image
-                Try
-                    newImage = Image.FromFile(filePath)
-                Catch ex As OutOfMemoryException
-                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    Return
-                End Try
+                Dim newImage As Image = LoadDroppedImage(filePath)
+                If newImage Is Nothing Then Return
                 Pic_2.Image = newImage
                 If Pic_2_Image IsNot Nothing AndAlso Pic_2_Image IsNot Pic_Main_Image Then Pic_2_Image.Dispose()
                 Pic_2_Image = newImage
@@ -119,13 +121,8 @@ Partial Public Class FrmMain
             If IO.Directory.Exists(filePath) Then
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
-                Dim newImage As Image
-                Try
-                    newImage = Image.FromFile(filePath)
-                Catch ex As OutOfMemoryException
-                    MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    Return
-                End Try
+                Dim newImage As Image = LoadDroppedImage(filePath)
+                If newImage Is Nothing Then Return
                 Pic_3.Image = newImage
                 If Pic_3_Image IsNot Nothing AndAlso Pic_3_Image IsNot Pic_Main_Image Then Pic_3_Image.Dispose()
                 Pic_3_Image = newImage
