@@ -17,18 +17,16 @@ Module Mdl_EmguCV
         ' which always load 3-channel BGR.
         Dim src = New Mat(ImgPath, ImreadModes.Unchanged)
 
-        Dim markMatrix = New Mat
         ' srcPoint and destPoint must each hold exactly four points in the same corner order;
         ' srcPoint(i) is mapped onto destPoint(i).
-        markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
+        Dim markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
 
         Dim dst = New Mat
         ' The output keeps the source size, so content mapped outside it is cut off and uncovered
         ' areas are filled with zero pixels.
         CvInvoke.WarpPerspective(src, dst, markMatrix, src.Size)
 
-        Dim bt As Bitmap
-        bt = BitmapExtension.ToBitmap(dst)
+        Dim bt = BitmapExtension.ToBitmap(dst)
         src.Dispose()
         markMatrix.Dispose()
         dst.Dispose()
@@ -51,8 +49,7 @@ Module Mdl_EmguCV
         ' the top corners move to x=300 and x=600.
         Dim destPoint = {New PointF(CType(src.Width / 3, Single), CType(0, Single)), New PointF(CType(2 * src.Width / 3, Single), CType(0, Single)), New PointF(CType(0, Single), CType(src.Height, Single)), New PointF(CType(src.Width, Single), CType(src.Height, Single))}
 
-        Dim markMatrix = New Mat
-        markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
+        Dim markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
 
         Dim dst = New Mat
         CvInvoke.WarpPerspective(src, dst, markMatrix, src.Size)
@@ -70,8 +67,7 @@ Module Mdl_EmguCV
 
         Dim destPoint = {New PointF(CType(src.Width / 3, Single), CType(0, Single)), New PointF(CType(2 * src.Width / 3, Single), CType(0, Single)), New PointF(CType(0, Single), CType(src.Height, Single)), New PointF(CType(src.Width, Single), CType(src.Height, Single))}
 
-        Dim markMatrix = New Mat
-        markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
+        Dim markMatrix = CvInvoke.GetPerspectiveTransform(srcPoint, destPoint)
 
         Dim dst = New Mat
         CvInvoke.WarpPerspective(src, dst, markMatrix, src.Size)
@@ -107,16 +103,14 @@ Module Mdl_EmguCV
     ''' <returns></returns>
     Private Function Bitmap2Mat(ImgPath As String) As Mat
         Dim bt = New Bitmap(ImgPath)  '加载图片文件到Bitmap对象
-        Dim result = New Mat
-        result = BitmapExtension.ToMat(bt)
+        Dim result = BitmapExtension.ToMat(bt)
 
         Return result
     End Function
 
 
     Private Function Bitmap2Mat(bmp As Bitmap) As Mat
-        Dim result = New Mat
-        result = BitmapExtension.ToMat(bmp)
+        Dim result = BitmapExtension.ToMat(bmp)
 
         Return result
     End Function
