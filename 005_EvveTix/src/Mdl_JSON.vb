@@ -61,7 +61,6 @@ Module Mdl_JSON
 
 
         Dim check_loaded_count As Integer = 0
-        Dim has_incomplete As Boolean = False
 
         For i As Integer = 1 To Result_Count
             Dim tb_name = "TxtOutDir" & i
@@ -100,8 +99,9 @@ Module Mdl_JSON
                     check_loaded_count += 1
                 End If
 
+                ' A folder with only one of the two files makes the whole set incomplete.
                 If (Param_Array(i) Is Nothing) <> (Result_Array(i) Is Nothing) Then
-                    has_incomplete = True
+                    Return False
                 End If
             Else
                 Result_Array(i) = Nothing
@@ -112,7 +112,7 @@ Module Mdl_JSON
 
         ' Each folder adds up to 2. Example: three complete folders give 6, so True; one lone
         ' param.json gives 1, so False.
-        If check_loaded_count > 0 And check_loaded_count Mod 2 = 0 And Not has_incomplete Then
+        If check_loaded_count > 0 And check_loaded_count Mod 2 = 0 Then
             Return True
         End If
         Return False
