@@ -41,29 +41,31 @@ Partial Public Class FrmMain
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
                 ' The image is loaded before the path is stored, so a non-image file leaves
-                ' Pic_1_Path and the old image as they were. The old image is disposed, which frees
-                ' its file, unless the main box shows it after a double-click.
-                Dim newImage As Image = LoadDroppedImage(filePath)
-                If newImage Is Nothing Then Return
-                Pic_1.Image = newImage
-                If Pic_1_Image IsNot Nothing AndAlso Pic_1_Image IsNot Pic_Main_Image Then Pic_1_Image.Dispose()
-                Pic_1_Image = newImage
+                ' Pic_1_Path and the old image as they were.
+                If Not ShowDroppedImage(filePath, Pic_1, Pic_1_Image) Then Return
                 Pic_1_Path = filePath
             End If
         End If
     End Sub
 
     ''' <summary>
-    ''' Image.FromFile keeps the file open until the image is disposed. A file that is no image
-    ''' gives a warning and Nothing.
+    ''' Loads the dropped file into slotImage and shows it in box. A file that is no image gives a
+    ''' warning and False, and leaves both as they were. Image.FromFile keeps the file open until the
+    ''' image is disposed, so the old image is disposed, unless the main box shows it after a
+    ''' double-click.
     ''' </summary>
-    Private Function LoadDroppedImage(filePath As String) As Image
+    Private Function ShowDroppedImage(filePath As String, box As PictureBox, ByRef slotImage As Image) As Boolean
+        Dim newImage As Image
         Try
-            Return Image.FromFile(filePath)
+            newImage = Image.FromFile(filePath)
         Catch ex As OutOfMemoryException
             MessageBox.Show("请拖入一个有效的图片文件。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-            Return Nothing
+            Return False
         End Try
+        box.Image = newImage
+        If slotImage IsNot Nothing AndAlso slotImage IsNot Pic_Main_Image Then slotImage.Dispose()
+        slotImage = newImage
+        Return True
     End Function
 
     Private Sub TableLayoutPanel3_DragEnter(sender As Object, e As DragEventArgs) Handles TableLayoutPanel3.DragEnter
@@ -90,11 +92,7 @@ Partial Public Class FrmMain
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
                 'pic path
-                Dim newImage As Image = LoadDroppedImage(filePath)
-                If newImage Is Nothing Then Return
-                Pic_2.Image = newImage
-                If Pic_2_Image IsNot Nothing AndAlso Pic_2_Image IsNot Pic_Main_Image Then Pic_2_Image.Dispose()
-                Pic_2_Image = newImage
+                If Not ShowDroppedImage(filePath, Pic_2, Pic_2_Image) Then Return
                 Pic_2_Path = filePath
                 '保存路径
                 CheckAndCreadSaveDir(filePath)
@@ -121,11 +119,7 @@ Partial Public Class FrmMain
             If IO.Directory.Exists(filePath) Then
                 MessageBox.Show("请拖入一个有效的文件夹。", "无效操作", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Else
-                Dim newImage As Image = LoadDroppedImage(filePath)
-                If newImage Is Nothing Then Return
-                Pic_3.Image = newImage
-                If Pic_3_Image IsNot Nothing AndAlso Pic_3_Image IsNot Pic_Main_Image Then Pic_3_Image.Dispose()
-                Pic_3_Image = newImage
+                If Not ShowDroppedImage(filePath, Pic_3, Pic_3_Image) Then Return
                 Pic_3_Path = filePath
             End If
         End If
