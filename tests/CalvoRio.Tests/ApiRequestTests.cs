@@ -36,6 +36,26 @@ namespace CalvoRio.Tests
             }
         }
 
+        // The local zone is one on summer time today: Sydney from October to April, else Berlin.
+        [Fact]
+        public void Timestamp_is_unix_milliseconds_also_on_summer_time()
+        {
+            string tz = Environment.GetEnvironmentVariable("TZ");
+            bool sydney = TimeZoneInfo.FindSystemTimeZoneById("Australia/Sydney").IsDaylightSavingTime(DateTime.UtcNow);
+            Environment.SetEnvironmentVariable("TZ", sydney ? "Australia/Sydney" : "Europe/Berlin");
+            TimeZoneInfo.ClearCachedData();
+            try
+            {
+                Assert.True(TimeZoneInfo.Local.IsDaylightSavingTime(DateTime.Now));
+                Assert.InRange(long.Parse(ApiRequest.getTimestamp()) - DateTimeOffset.UtcNow.ToUnixTimeMilliseconds(), -60000, 60000);
+            }
+            finally
+            {
+                Environment.SetEnvironmentVariable("TZ", tz);
+                TimeZoneInfo.ClearCachedData();
+            }
+        }
+
         [Fact]
         public void Unreachable_cloud_gives_the_network_error_and_nulls()
         {

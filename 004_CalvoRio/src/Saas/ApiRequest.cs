@@ -66,9 +66,9 @@ namespace CalvoRio.Saas
 
         public static string getTimestamp()
         {
-            DateTime UNIX_Time = System.TimeZone.CurrentTimeZone.ToLocalTime(new DateTime(1970, 1, 1, 0, 0, 0, 0));
+            DateTime UNIX_Time = new DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc);
 
-            long timestamp = (long)Math.Round((DateTime.Now - UNIX_Time).TotalMilliseconds, MidpointRounding.AwayFromZero);
+            long timestamp = (long)Math.Round((DateTime.UtcNow - UNIX_Time).TotalMilliseconds, MidpointRounding.AwayFromZero);
             return timestamp.ToString();
 
         }
