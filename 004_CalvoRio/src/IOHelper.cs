@@ -496,9 +496,9 @@ namespace CalvoRio
         /// <returns>true 包含特殊字符，false没有包含特殊字符</returns>
         public static bool ContainsSpecialCharacters(string path)
         {
-            // Any space, hyphen, underscore, dot, slash or other punctuation counts, so almost
-            // every absolute path returns true.
-            Regex regex = new Regex("[ \\[ \\] \\^ \\-_*×――(^)$%~!＠@＃#$…&%￥—+=<>《》!！??？：•`·、。，；,.;/'\"{}（）‘’“”-]");
+            // Any space, hyphen, underscore or other punctuation counts; dots and the folder
+            // separators do not, so a plain absolute path such as C:\scan\a.zip returns false.
+            Regex regex = new Regex("[ \\[ \\] \\^ \\-_*×――(^)$%~!＠@＃#$…&%￥—+=<>《》!！??？：•`·、。，；,;'\"{}（）‘’“”-]");
             // Also matches the common CJK ideograph range.
             Regex reg = new Regex(@"[\u4e00-\u9fa5]");
             if (regex.IsMatch(path) || reg.IsMatch(path))//如果含有特殊字符

@@ -64,5 +64,14 @@ namespace CalvoRio.Tests
             Assert.False(IOHelper.CopyFileByPath(Path.Combine(dir, "none.txt"), Path.Combine(dir, "c.txt")));
             IOHelper.DeleteDirectory(dir);
         }
+
+        [Fact]
+        public void Special_characters_are_told_apart_from_plain_path_parts()
+        {
+            Assert.False(IOHelper.ContainsSpecialCharacters("/data/scan/result.zip"));
+            Assert.False(IOHelper.ContainsSpecialCharacters(@"D:\scan\result.zip"));
+            Assert.True(IOHelper.ContainsSpecialCharacters("/data/scan 1/result.zip"));
+            Assert.True(IOHelper.ContainsSpecialCharacters("/data/扫描/result.zip"));
+        }
     }
 }
