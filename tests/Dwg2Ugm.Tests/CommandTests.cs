@@ -136,7 +136,8 @@ namespace Dwg2Ugm.Tests
         }
 
         // TestMU merges the 2nd and 3rd storeys into the 1st (aligned by their main walls' boxes), writes
-        // 1st_new.json(.gz) and redraws regions, stations and copied elements as drawings.
+        // 1st_new.json(.gz) and redraws regions, stations and copied elements as drawings. The two storeys' living
+        // rooms share the region id B_sp.
         [Fact]
         public void TestMU_MergesStoreysAndRedraws()
         {

@@ -1414,22 +1414,22 @@ namespace Dwg2Ugm.Src.OperateUgm
             List<JObject> modStations_merged = new List<JObject>();
             if (storey2SpatialRegionsMap != null)
             {
-                Dictionary<string, bool> used_SpReIds = new Dictionary<string, bool>();
+                Dictionary<SpatialRegion, bool> used_SpReIds = new Dictionary<SpatialRegion, bool>();
                 foreach (KeyValuePair<int, List<SpatialRegion>> kvp in storey2SpatialRegionsMap)
                 {
                     for (int i = 0; i < kvp.Value.Count; i++)
                     {
-                        // Adding a second region with the same id from another storey throws,
-                        // because Dictionary.Add rejects duplicate keys.
-                        used_SpReIds.Add(kvp.Value[i].mSpReId, false);
+                        // Keyed by the region itself, because two storey files may use the same
+                        // region id.
+                        used_SpReIds.Add(kvp.Value[i], false);
                     }
                 }
                 for (int i = 0; i < storey2SpatialRegionsMap[0].Count; i++)
                 {
                     SpatialRegion spRe_1st = storey2SpatialRegionsMap[0][i];
-                    if (!used_SpReIds[spRe_1st.mSpReId])
+                    if (!used_SpReIds[spRe_1st])
                     {
-                        used_SpReIds[spRe_1st.mSpReId] = true;
+                        used_SpReIds[spRe_1st] = true;
                         List<JObject> sameSpatialRegionStationBeam = new List<JObject>();
                         for (int j = 0; j < spRe_1st.mModStations4Merge.Count; j++)
                         {
@@ -1452,11 +1452,11 @@ namespace Dwg2Ugm.Src.OperateUgm
                             for (int j = 0; j < kvp.Value.Count; j++)
                             {
                                 SpatialRegion spRe_other = kvp.Value[j];
-                                if (!used_SpReIds[spRe_other.mSpReId])
+                                if (!used_SpReIds[spRe_other])
                                 {
                                     if (GeometrySupporter.RectsHaveIntersection(spRe_1st.mBBoxTrans, spRe_other.mBBoxTrans))
                                     {
-                                        used_SpReIds[spRe_other.mSpReId] = true;
+                                        used_SpReIds[spRe_other] = true;
                                         for (int k = 0; k < spRe_other.mModStations4Merge.Count; k++)
                                         {
                                             JObject station_JObj = spRe_other.mModStations4Merge[k];
