@@ -5,6 +5,7 @@ using System.IO;
 using System.Linq;
 using System.Text;
 using Dwg2Ugm.Src.Img;
+using Gssoft.Gscad.ApplicationServices;
 using Gssoft.Gscad.DatabaseServices;
 using Gssoft.Gscad.Geometry;
 using Newtonsoft.Json.Linq;
@@ -122,6 +123,26 @@ namespace Dwg2Ugm.Tests
                     Assert.Contains(Pixels(tile), c => c.R > 200 && c.G < 100);
                 }
             });
+        }
+
+        // In the CAD's own process: after the plot the open drawing's database is the working one again.
+        [Fact]
+        public void UWindowDwg2Img_GivesTheWorkingDatabaseBack()
+        {
+            Document doc = (Document)Application.DocumentManager.AppContextOpenDocument(mPlots.Site.Drawing("arch.dwg", "working/open.dwg"));
+            TextReader input = HostSession.Input;
+            HostSession.Input = new StringReader(mPlots.Site.Drawing("img.dwg", "working/img.dwg") + "\npng\n\n");
+            try
+            {
+                WindowPlot.WindowPlotImgFromDwg();
+                Assert.Single(Directory.GetFiles(Path.Combine(mPlots.Site.Root, "working"), "img_*_res.json"));
+                Assert.Same(doc.Database, HostApplicationServices.WorkingDatabase);
+            }
+            finally
+            {
+                HostSession.Input = input;
+                doc.CloseAndDiscard();
+            }
         }
 
         // A drawing path that does not exist, or a file that is no drawing, ends the command with a failure and no file.

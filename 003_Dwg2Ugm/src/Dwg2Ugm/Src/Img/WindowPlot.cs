@@ -33,6 +33,8 @@ namespace Dwg2Ugm.Src.Img
         {
             Gssoft.Gscad.ApplicationServices.Document docCurr = Gssoft.Gscad.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
             Gssoft.Gscad.DatabaseServices.Database dbWorking = null;
+            // The drawing is made the working database for the plot; the one before is restored after it.
+            Gssoft.Gscad.DatabaseServices.Database dbPrevious = HostApplicationServices.WorkingDatabase;
             Gssoft.Gscad.EditorInput.Editor editor = docCurr.Editor;
             string dwgPath = "";
             string dwgName = "";
@@ -189,6 +191,10 @@ namespace Dwg2Ugm.Src.Img
                     editor.WriteMessage($"\nFail:Plot exception====Database fileName:{dbWorking.Filename}\nStackTrace:{ex.StackTrace}\nMessage:{ex.Message}\nString:{ex.ToString()}\n");
                     return;
                 }
+                finally
+                {
+                    HostApplicationServices.WorkingDatabase = dbPrevious;
+                }
                 // An image counts as a success only once it exists and no other process holds it.
                 if (File.Exists(imgName))
                 {
@@ -226,6 +232,8 @@ namespace Dwg2Ugm.Src.Img
         {
             Gssoft.Gscad.ApplicationServices.Document docCurr = Gssoft.Gscad.ApplicationServices.Core.Application.DocumentManager.MdiActiveDocument;
             Gssoft.Gscad.DatabaseServices.Database dbWorking = null;
+            // The drawing is made the working database for the plot; the one before is restored after it.
+            Gssoft.Gscad.DatabaseServices.Database dbPrevious = HostApplicationServices.WorkingDatabase;
             Gssoft.Gscad.EditorInput.Editor editor = docCurr.Editor;
             string dwgPath = "";
             //inputOptions
@@ -335,10 +343,12 @@ namespace Dwg2Ugm.Src.Img
                         catch (System.Exception ex)
                         {
                             editor.WriteMessage($"\nFail:Plot exception====Database fileName:{dbWorking.Filename}\nStackTrace:{ex.StackTrace}\nMessage:{ex.Message}\n");
+                            HostApplicationServices.WorkingDatabase = dbPrevious;
                             return;
                         }
                     }
                 }
+                HostApplicationServices.WorkingDatabase = dbPrevious;
                 //判断是否已经正确生成
                 for (int i = 0; i < printAreas.Count; i++)
                 {
