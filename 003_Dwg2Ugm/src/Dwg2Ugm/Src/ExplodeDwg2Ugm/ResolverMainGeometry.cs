@@ -275,20 +275,21 @@ public class ResolverMainGeometry : WorldGeometry
 
 	public void ExploDbObjsMainDraw_WhenExcep(Drawable value)
 	{
-		this.ExploDbObjsMainDraw(value);
 		DBObject dbobject = value as DBObject;
 		if (dbobject != null)
 		{
 			// WorldDraw threw partway through, so pushes made for this object may never have been
-			// popped. Matching entries are unwound by handle, clip entries first, then transforms,
-			// so the stacks are balanced before the caller's EndComponent and Pop calls.
-			while (this.mClipBdInfo_Stack.Count != 0 && dbobject.Handle.ToString() == this.mClipBdInfo_Stack.Peek().mHandle)
-			{
-				this.PopClipBoundary();
-			}
+			// popped. Matching entries are unwound by handle: transforms before the exploded pieces,
+			// which are already in the owner's space, are drawn, clip entries after them, so the
+			// stacks are balanced before the caller's EndComponent and Pop calls.
 			while (this.mHandle2TransformKv_Stack.Count != 0 && dbobject.Handle.ToString() == this.mHandle2TransformKv_Stack.Peek().Key)
 			{
 				this.PopModelTransform();
+			}
+			this.ExploDbObjsMainDraw(value);
+			while (this.mClipBdInfo_Stack.Count != 0 && dbobject.Handle.ToString() == this.mClipBdInfo_Stack.Peek().mHandle)
+			{
+				this.PopClipBoundary();
 			}
 		}
 	}
