@@ -84,7 +84,9 @@ Module Mdl_Image
 
             ' Set the Graphics object's transform to the matrix
             G.Transform = matrix
-            G.DrawImage(inputImage, New PointF() {sourcePoints(0), sourcePoints(1), sourcePoints(2)})
+            ' The image's upper-left, upper-right and lower-left corners go to the first three
+            ' destination points; DrawImage takes no fourth point.
+            G.DrawImage(inputImage, New PointF() {destinationPoints(0), destinationPoints(1), destinationPoints(2)})
         End Using
     End Sub
 
@@ -142,7 +144,7 @@ Module Mdl_Image
                         gr.Transform = matrix
 
                         ' Draw the input image to the Graphics object
-                        gr.DrawImage(inputImage, New PointF() {sourcePoints(0), sourcePoints(1), sourcePoints(2)})
+                        gr.DrawImage(inputImage, New PointF() {destinationPoints(0), destinationPoints(1), destinationPoints(2)})
                     End Using
                 End Using
 

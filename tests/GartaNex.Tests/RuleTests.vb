@@ -110,6 +110,22 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub MatrixTransformDrawsOntoDestinationPoints()
+        Dim transform = GetType(FrmMain).Assembly.GetType("GartaNex.Mdl_Image").GetMethod("MatrixTransform")
+        Using src As New Bitmap(100, 100), canvas As New Bitmap(300, 300)
+            Using g = Graphics.FromImage(src)
+                g.Clear(Color.Red)
+            End Using
+            Using g = Graphics.FromImage(canvas)
+                g.Clear(Color.White)
+                transform.Invoke(Nothing, New Object() {g, src, New PointF() {New PointF(150, 150), New PointF(250, 150), New PointF(150, 250), New PointF(250, 250)}})
+            End Using
+            Assert.True(Near(Px(canvas, 200, 200), Color.Red))
+            Assert.True(Near(Px(canvas, 50, 50), Color.White))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub OverlayClearsNearWhiteAndNearGreyOnly()
         Using f = Open()
             Assert.True(f.IsWithinTolerance(Color.FromArgb(223, 250, 255), Color.White, 32))
